@@ -1,0 +1,5 @@
+''' <summary>
+''' The base class for all configmgr association classes.
+''' </summary>
+Public MustInherit Class SMS_BaseAssociation
+End Class
