@@ -15,7 +15,7 @@ Public Class SMS_R_SystemRepository
     ''' <param name="MacAddress">The Mac address</param>
     ''' <param name="UUID">The Universally unique identifier</param>
     ''' <returns>Enumerable List of System Objects matching the given criteria</returns>
-    Public Function Find(MacAddress As String, UUID As String) As IEnumerable(Of SMS_R_System)
+    Public Overloads Function Find(MacAddress As String, UUID As String) As IEnumerable(Of SMS_R_System)
 
         Dim searchProperties As New Dictionary(Of String, String)
 

@@ -51,7 +51,7 @@ Public Class SMS_ScheduleMethodsRepository
             ' The server class is chosen from each token's runtime type name, so token types
             ' must carry exactly the server class names.
             Dim instance As Management.ManagementClass = _ConnectionManager.GetClassObject(Token.GetType.Name)
-            ConvertObjectToWMIObject(Token, instance)
+            UtilityClass.ConvertObjectToWMIObject(Token, instance)
             tokenObjects.Add(instance)
         Next
 

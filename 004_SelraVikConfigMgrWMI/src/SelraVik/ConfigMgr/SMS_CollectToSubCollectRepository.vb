@@ -6,7 +6,7 @@ Namespace Global.SelraVik.ConfigMgr
     ''' Creates parent-to-subcollection links; both ends are plain collection ID strings.
     ''' </summary>
     Public Class SMS_CollectToSubCollectRepository
-        Inherits WMI.SMS_BaseRepository(Of WMI.SMS_CollectToSubCollect)
+        Inherits SMS_BaseRepository(Of WMI.SMS_CollectToSubCollect)
 
         Sub New(connectionManager As WMI.ConnectionManager)
             MyBase.New(connectionManager)
