@@ -1457,7 +1457,7 @@ Public Class Controller
             _Connection.Open()
             Trace.WriteLine("SynchronizeRoles: Synchronizing Roles")
 
-            Dim C As New SqlCommand("SyncrhronizeRoles", _Connection)
+            Dim C As New SqlCommand("SynchronizeRoles", _Connection)
             C.CommandType = CommandType.StoredProcedure
 
             Dim R = C.ExecuteScalar

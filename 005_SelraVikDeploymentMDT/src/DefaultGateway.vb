@@ -1,0 +1,9 @@
+Imports System
+
+Public Class DefaultGateway
+
+  Public Property LocationID As Integer
+
+  Public Property DefaultGateway As String
+
+End Class
