@@ -32,8 +32,10 @@ namespace SelraVik.Stubs.WebServer
         public override string GetFilePathTranslated() { return MapPath(path); }
         public override string MapPath(string virtualPath)
         {
-            string relative = virtualPath.Length > 1 ? virtualPath.Substring(1).Replace('/', Path.DirectorySeparatorChar) : "";
-            return Path.Combine(HttpRuntime.AppDomainAppPath, relative);
+            string relative = virtualPath.StartsWith("~") ? virtualPath.Substring(1) : virtualPath;
+            string app = HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/');
+            if (relative.StartsWith(app + "/")) relative = relative.Substring(app.Length);
+            return Path.Combine(HttpRuntime.AppDomainAppPath, relative.TrimStart('/').Replace('/', Path.DirectorySeparatorChar));
         }
         public override string GetQueryString() { string q = request.Url.Query; return q.Length > 0 ? q.Substring(1) : ""; }
         public override string GetRawUrl() { return request.RawUrl; }
