@@ -1,0 +1,3 @@
+Public Class MonitoringEvent
+    Public Property ID As Integer
+End Class
