@@ -1,0 +1,21 @@
+Imports System.Web.Mvc
+
+Namespace Areas.Admin
+    Public Class AdminAreaRegistration
+        Inherits AreaRegistration
+
+        Public Overrides ReadOnly Property AreaName() As String
+            Get
+                Return "Admin"
+            End Get
+        End Property
+
+        Public Overrides Sub RegisterArea(ByVal context As AreaRegistrationContext)
+            context.MapRoute( _
+                "Admin_default", _
+                "Admin/{controller}/{action}/{id}", _
+                New With {.action = "Index", .id = UrlParameter.Optional} _
+            )
+        End Sub
+    End Class
+End Namespace

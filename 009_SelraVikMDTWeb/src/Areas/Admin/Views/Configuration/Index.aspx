@@ -1,0 +1,15 @@
+<%@ Page Language="VB" MasterPageFile="~/Views/Shared/Site.Master" Inherits="System.Web.Mvc.ViewPage" %>
+<asp:Content ContentPlaceHolderID="TitleContent" runat="server">Configuration</asp:Content>
+<asp:Content ContentPlaceHolderID="MainContent" runat="server">
+    <h2>Configuration</h2>
+    <ul>
+        <li><%: Html.ActionLink("MDT database", "Index", "MDTConf")%></li>
+        <li><%: Html.ActionLink("Categories", "Index", "Category")%></li>
+        <li><%: Html.ActionLink("Groups", "Index", "Group")%></li>
+        <li><%: Html.ActionLink("Lists", "Index", "List")%></li>
+        <li><%: Html.ActionLink("Custom settings", "Index", "CustomSettings")%></li>
+        <li><%: Html.ActionLink("Applications", "Index", "Application")%></li>
+        <li><%: Html.ActionLink("Administrators", "Index", "Administrator")%></li>
+        <li><%: Html.ActionLink("AD sites", "Index", "ADSite")%></li>
+    </ul>
+</asp:Content>

@@ -1,0 +1,31 @@
+Imports System.Web.Mvc
+Imports System.Web.Routing
+
+Public Class MvcApplication
+    Inherits System.Web.HttpApplication
+
+    Shared Sub RegisterGlobalFilters(ByVal filters As GlobalFilterCollection)
+        filters.Add(New Helpers.HandleErrorElmahAttribute())
+    End Sub
+
+    Shared Sub RegisterRoutes(ByVal routes As RouteCollection)
+        routes.IgnoreRoute("{resource}.axd/{*pathInfo}")
+
+        ' The hubs (MDTHub, Chat) answer under ~/signalr
+        routes.MapHubs()
+
+        routes.MapRoute( _
+            "Default", _
+            "{controller}/{action}/{id}", _
+            New With {.controller = "Home", .action = "Index", .id = UrlParameter.Optional} _
+        )
+
+    End Sub
+
+    Sub Application_Start()
+        AreaRegistration.RegisterAllAreas()
+
+        RegisterGlobalFilters(GlobalFilters.Filters)
+        RegisterRoutes(RouteTable.Routes)
+    End Sub
+End Class

@@ -1,0 +1,25 @@
+#!/usr/bin/env bash
+# Starts the program: the stand-ins (SQL Server over PostgreSQL, slapd for Active Directory, the SCCM
+# site's WMI seed), then the web server stand-in serving the web root on 127.0.0.1. Settings:
+#   PORT     the web server's port (default: the Port setting in stubs/WebServer/App.config, 8080)
+#   WEBROOT  the web root, made from the build; its web.config keeps the saved settings
+#            (default 009_SelraVikMDTWeb/bin/webroot; delete its web.config to start afresh)
+# Ctrl-C stops the web server and the stand-ins.
+set -u
+cd "$(dirname "$0")"
+webroot=${WEBROOT:-$PWD/009_SelraVikMDTWeb/bin/webroot}
+export MONO_IOMAP=all PATH="$PWD/stubs:$PATH"
+
+for project in 009_SelraVikMDTWeb/src stubs/WebServer; do
+  dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
+done
+009_SelraVikMDTWeb/webroot.sh "$webroot" || exit 1
+
+trap '[ -x stubs/slapd.sh ] && stubs/slapd.sh stop; [ -x stubs/sqlserver.sh ] && stubs/sqlserver.sh stop' EXIT
+if [ -x stubs/sqlserver.sh ]; then stubs/sqlserver.sh start || exit 1; fi
+if [ -x stubs/slapd.sh ]; then stubs/slapd.sh start || exit 1; echo "slapd (Active Directory stand-in) on 127.0.0.1:${SLAPD_PORT:-3890}"; fi
+for seed in stubs/System.Management/*.json; do
+  [ -f "$seed" ] && export SELRAVIK_WMI_SEED=${SELRAVIK_WMI_SEED:-$PWD/$seed}
+done
+[ -n "${SELRAVIK_WMI_SEED:-}" ] && echo "SCCM site (WMI stand-in) from $SELRAVIK_WMI_SEED"
+mono "$webroot/bin/WebServer.exe" "$webroot" ${PORT:-}
