@@ -260,11 +260,15 @@ Public Class ConnectionManager
         End Try
 
         ' Reached only when no exception occurred. A failed connect that throws leaves
-        ' _Connected at its previous value.
+        ' _Connected at its previous value. Once connected, the site information, provider
+        ' version and site control file session are collected.
         _Connected = result
 
         If result Then
             _Logger.Debug("Successfully connected to ConfigMgr Namespace.")
+            CollectServerinformation()
+            GetProviderVersion()
+            CreateScfSessionHandle(_SiteCode)
         Else
             _Logger.Error("Unable to connect to ConfigMgr Namespace.")
         End If
@@ -473,7 +477,7 @@ Public Class ConnectionManager
 
             ' A nonzero ReturnValue also ends the method without an exception. Only thrown
             ' exceptions reach the handler.
-            If Not inParams Is Nothing AndAlso inParams("ReturnValue").IntegerValue = 0 Then
+            If Not inParams Is Nothing AndAlso inParams("ReturnValue") = 0 Then
                 Return
             End If
         Catch ex As Exception
@@ -739,12 +743,12 @@ Public Class ConnectionManager
                 Using objMCc1 As ManagementObjectCollection = ExecuteQuery("SELECT * FROM SMS_Identification")
 
                     For Each objMC As ManagementObject In objMCc1
-                        _NamedValueDictionary("ConnectedSiteCode") = objMC("ThisSiteCode").StringValue
-                        _NamedValueDictionary("ServerName") = objMC("SMSSiteServer").StringValue
-                        _NamedValueDictionary("SiteName") = objMC("ThisSiteName").StringValue
+                        _NamedValueDictionary("ConnectedSiteCode") = objMC("ThisSiteCode")
+                        _NamedValueDictionary("ServerName") = objMC("SMSSiteServer")
+                        _NamedValueDictionary("SiteName") = objMC("ThisSiteName")
 
-                        _Logger.Debug("Found site system '{0}'", objMC("SiteCode").StringValue)
-                        _Logger.Debug("__RELPATH: '{0}'", If(objMC("__RELPATH") IsNot Nothing, objMC("__RELPATH").StringValue, String.Empty))
+                        _Logger.Debug("Found site system '{0}'", objMC("SiteCode"))
+                        _Logger.Debug("__RELPATH: '{0}'", If(objMC("__RELPATH") IsNot Nothing, objMC("__RELPATH"), String.Empty))
 
                         _Logger.Debug(objMC.ToString)
 

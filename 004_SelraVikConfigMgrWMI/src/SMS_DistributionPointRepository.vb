@@ -123,7 +123,7 @@ Public Class SMS_DistributionPointRepository
 
                 ' The package lookup runs only when VerifyPackage is set; if it yields
                 ' Nothing, -1 is returned with no extended status and nothing is created.
-                Dim Package As Management.ManagementBaseObject = GetInstance(String.Format("SMS_Package='{0}'", PackageID), True)
+                Dim Package As Management.ManagementBaseObject = GetInstance("SMS_Package", String.Format("PackageID='{0}'", PackageID))
                 If IsNothing(Package) Then
                     _Logger.Error("Unable to get Package. Skipping further processing.")
                     Return Result

@@ -11,6 +11,7 @@ Public Class SMS_PackageRepository
         MyBase.New(ConnectionManager)
 
         _SearchProperties = "Description,Name,Manufacturer".Split(",")
+        _Identifier = "PackageID"
     End Sub
 
     ''' <summary>
@@ -68,6 +69,7 @@ Public Class SMS_PackageRepository
                 ' server-assigned PackageID is present before it replaces .SMS_Package.
                 instance.Get()
                 .SMS_Package = ConvertFromWMI(instance)
+                .ReturnValue = 0
             Catch ex As Management.ManagementException
                 ' Server-side errors are not thrown. Their ErrorInformation becomes
                 ' SMS_ExtendedStatus on the returned result, which keeps ReturnValue -1.

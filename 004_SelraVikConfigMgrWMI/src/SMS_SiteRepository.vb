@@ -124,7 +124,7 @@ Public Class SMS_SiteRepository
 
         ' The preset here is 0 rather than the -1 used elsewhere, so a caught
         ' ManagementException returns ReturnValue 0 together with the extended status.
-        Dim result As New SMS_BaseResult
+        Dim result As New SMS_BooleanResult
 
         result.ReturnValue = 0
 
@@ -141,7 +141,7 @@ Public Class SMS_SiteRepository
 
             Dim wmiResults As ManagementBaseObject
             wmiResults = ExecuteMethod("IsUsedCert", inputParameters)
-            result = UtilityClass.ConvertFromWMI(wmiResults, GetType(SMS_BaseResult))
+            result = UtilityClass.ConvertFromWMI(wmiResults, GetType(SMS_BooleanResult))
 
         Catch mex As ManagementException
             result.SMS_ExtendedStatus = UtilityClass.ConvertFromWMI(mex.ErrorInformation, GetType(SMS_ExtendedStatus))

@@ -48,7 +48,7 @@ Public Class SMS_TaskSequenceRepository
                                                                                                      "LoadFromXml",
                                                                                                      lParams,
                                                                                                      "")
-            lRC.SMS_TaskSequence = CType(UtilityClass.ConvertFromWMI(lResult, GetType(SMS_TaskSequence)), SMS_TaskSequence)
+            lRC.SMS_TaskSequence = CType(UtilityClass.ConvertFromWMI(lResult("TaskSequence"), GetType(SMS_TaskSequence)), SMS_TaskSequence)
             ' Success is set here by this code, not read from the WMI result. Any completed
             ' conversion counts as 0.
             lRC.ReturnValue = 0

@@ -52,8 +52,8 @@ Public NotInheritable Class UtilityClass
         Dim sValue As String
 
         For Each sourceProperty In SourceObject.GetType.GetProperties
-            ' Array properties are not copied.
-            If sourceProperty.PropertyType.IsArray Then
+            ' Array properties and read-only helper properties are not copied.
+            If sourceProperty.PropertyType.IsArray OrElse Not sourceProperty.CanWrite Then
                 ' Skip array properties
                 sValue = "Test"
             Else

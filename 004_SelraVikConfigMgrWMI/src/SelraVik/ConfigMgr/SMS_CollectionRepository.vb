@@ -28,6 +28,7 @@ Public Class SMS_CollectionRepository
         ' This is assigned after MyBase.New runs, so it replaces any value the base constructor
         ' set.
         _SearchProperties = "CollectionID,Name,Comment".Split(",")
+        _Identifier = "CollectionID"
     End Sub
 
 
