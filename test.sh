@@ -4,6 +4,7 @@ set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build SelraVik.slnx -nologo -v q -clp:ErrorsOnly || exit 1
+stubs/slapd.sh start || exit 1   # the Active Directory stand-in for 002/003
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 passed=0; failed=0
 for dll in */tests/bin/Debug/net48/*.Tests.dll; do
@@ -12,5 +13,6 @@ for dll in */tests/bin/Debug/net48/*.Tests.dll; do
   if [ -z "${total:-}" ]; then failed=$((failed + 1)); continue; fi
   passed=$((passed + total - fails - skipped)); failed=$((failed + fails + errors))
 done
+stubs/slapd.sh stop
 echo "tests: $passed passed, $failed failed"
 [ "$failed" -eq 0 ]

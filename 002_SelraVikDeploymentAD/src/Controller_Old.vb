@@ -873,7 +873,7 @@ Public Class Controller_Old
 
         ' Returns an empty string when the object does not exist.
         If Exists(objectDN) Then
-            Dim ent As DirectoryEntry = New DirectoryEntry(objectDN)
+            Dim ent As DirectoryEntry = New DirectoryEntry("LDAP://" + objectDN)
             retVal = ent.Guid.ToString
         End If
 
@@ -904,17 +904,15 @@ Public Class Controller_Old
     End Function
 
     ''' <summary>
-    ''' Return the LDAP Path from objectGUID
+    ''' Return the distinguished name from objectGUID
     ''' </summary>
     ''' <param name="GUID"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function ConvertGuidToDn(GUID As String) As String
 
-        Dim de As New DirectoryEntry
-        Dim dnGuid As Object = de.NativeGuid
-        Dim dirEnt As New DirectoryEntry("LDAP://<GUID=" + dnGuid + ">")
-        Return dirEnt.Path.Remove(0, 7)
+        Dim dirEnt As New DirectoryEntry("LDAP://<GUID=" + GUID + ">")
+        Return dirEnt.Properties("distinguishedName").Value
 
     End Function
 

@@ -123,7 +123,7 @@ namespace SelraVik.AD
                         _Searcher.Filter = "(&(objectClass=organizationalUnit)";
                         break;
                     case objectClass.All:
-                        _Searcher.Filter = "(";
+                        _Searcher.Filter = "(&";
                         break;
                 }
 
@@ -964,7 +964,7 @@ namespace SelraVik.AD
 
                         _Domain.Forest = _Dom.Forest.Name;
 
-                        _Domain.Parent = _Dom.Parent.Name;
+                        _Domain.Parent = _Dom.Parent?.Name;
 
 
                         try
@@ -1043,11 +1043,11 @@ namespace SelraVik.AD
 
                     _Result.Name = _CurrForest.Name;
 
-                    _Result.RootDomain = _CurrForest.Name;
+                    _Result.RootDomain = _CurrForest.RootDomain.Name;
 
-                    _Result.SchemaRoleOwner = _CurrForest.Name;
+                    _Result.SchemaRoleOwner = _CurrForest.SchemaRoleOwner.Name;
 
-                    _Result.NamingRoleOwner = _CurrForest.Name;
+                    _Result.NamingRoleOwner = _CurrForest.NamingRoleOwner.Name;
                     foreach (System.DirectoryServices.ActiveDirectory.Domain _Dom in _CurrForest.Domains)
                     {
                         _Result.Domains.Add(_Dom.Name);
@@ -1704,7 +1704,7 @@ namespace SelraVik.AD
                         if (DeleteAll)
                         {
                             logger.Debug("Deleting all values of attribute \"{0}\" for object \"{1}\"", attributeName, ObjectDN);
-                            foreach (var Val in _Object.Properties[attributeName])
+                            foreach (var Val in new ArrayList(_Object.Properties[attributeName]))
                             {
                                 string V = Conversions.ToString(Val);
                                 _Object.Properties[attributeName].Remove(V);
@@ -2725,7 +2725,7 @@ namespace SelraVik.AD
             var _ADObject = GetDirectoryEntry("LDAP://<GUID=" + _Dn + ">");
 
             logger.Trace("leaving method");
-            return StripLDAP(_ADObject.Path);
+            return _ADObject.Properties["distinguishedName"].Value.ToString();
         }
 
         public bool ContainsAttribute(string attributeName, string ObjectDN)
