@@ -1,12 +1,12 @@
 #!/usr/bin/env bash
 # Stands in for the Active Directory domain controller: starts or stops Debian's slapd with the
-# AD-like schema and seed of stubs/slapd/ on 127.0.0.1 (port SLAPD_PORT, default 3890), its
+# AD-like schema and seed of stubs/slapd/ on 127.0.0.1:3890, its
 # database in a temporary folder that each start makes anew.
 # Usage: stubs/slapd.sh start|stop
 set -u
 stub=$(cd "$(dirname "$0")/slapd" && pwd)
 dir=${SLAPD_DIR:-$(dirname "$(mktemp -u)")/selravik-slapd}
-port=${SLAPD_PORT:-3890}
+port=3890
 stop() { [ -f "$dir/slapd.pid" ] && kill "$(cat "$dir/slapd.pid")" 2>/dev/null; for _ in $(seq 50); do [ -f "$dir/slapd.pid" ] || break; sleep 0.1; done; rm -rf "$dir"; }
 case "${1:-}" in
   start)
