@@ -42,6 +42,8 @@ namespace SelraVik.AD.Tests
         {
             Assert.Equal(Pc001, ad.GetObjectDistinguishedName(objectClass.Computer, "PC001"));
             Assert.Equal(Jane, ad.GetObjectDistinguishedName(objectClass.User, "jdoe"));
+            Assert.Equal(Jane, ad.GetObjectDistinguishedName(objectClass.User, "jdoe", "dc1.selravik.test"));
+            Assert.Equal("Reception", ad.GetAttributeValue("description", Pc001, "dc1.selravik.test"));
             Assert.Equal(Workstations, ad.GetObjectDistinguishedName(objectClass.organizationalUnit, Workstations));
             Assert.Equal("", ad.GetObjectDistinguishedName(objectClass.Group, "No Such Group"));
 
