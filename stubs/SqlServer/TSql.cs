@@ -195,6 +195,7 @@ class Parser
             else if (x.Is("END")) { if (cases > 0) cases--; else if (depth == 0) break; }
             else if (depth == 0 && cases == 0 && x.Is("ELSE")) break;
             else if (x.Is("CURSOR")) cursor = true;
+            else if (depth == 0 && head == "INSERT" && x.Is("VALUES")) seenMain = true;
             else if (depth == 0 && cases == 0 && x.K == TK.Word && Starts.Contains(x.V) && !Continues(head, x, prev, ref seenMain, ref seenSet, cursor)) break;
             p++;
         }
@@ -320,6 +321,9 @@ class Translator
         string head = t.Count > 0 ? t[0].U ?? "" : "";
         bool ddl = (head == "CREATE" || head == "ALTER") && t.Count > 1 && t[1].Is("TABLE");
         Structural(t, ddl);
+        // INSERT [INTO] and DELETE [FROM]: PostgreSQL needs the keyword.
+        if (head == "INSERT" && t.Count > 1 && !t[1].Is("INTO")) t.Insert(1, W("INTO"));
+        if (head == "DELETE" && t.Count > 1 && !t[1].Is("FROM") && !t.Skip(2).Any(x => x.Is("FROM"))) t.Insert(1, W("FROM"));
         var sb = new StringBuilder();
         var castDepth = new Stack<int>(); int depth = 0;
         bool system = t.Where((x, k) => k + 1 < t.Count && t[k + 1].IsOp(".") && (x.V.Equals("sys", StringComparison.OrdinalIgnoreCase) || x.V.Equals("information_schema", StringComparison.OrdinalIgnoreCase))).Any();
