@@ -1,35 +1,32 @@
-// Part of the IIS stand-in: passes one HttpListener request (method, URL, headers, body) to ASP.NET
-// and its answer (status, headers, body) back to the client.
+// Part of the IIS stand-in: passes one request (method, URL, headers, body) to ASP.NET and its answer
+// (status, headers, body) back to the listener.
 using System;
-using System.Collections.Generic;
 using System.IO;
-using System.Net;
+using System.Linq;
+using System.Threading;
 using System.Web;
-using System.Web.Hosting;
 
 namespace SelraVik.Stubs.WebServer
 {
     public class ListenerWorkerRequest : HttpWorkerRequest
     {
-        readonly HttpListenerContext context;
-        readonly HttpListenerRequest request;
-        readonly HttpListenerResponse response;
-        readonly string path;
+        readonly RequestData request;
+        readonly ResponseSink response;
+        readonly ManualResetEvent done;
 
-        public ListenerWorkerRequest(HttpListenerContext context)
+        public ListenerWorkerRequest(RequestData request, ResponseSink response, ManualResetEvent done)
         {
-            this.context = context;
-            request = context.Request;
-            response = context.Response;
-            path = Uri.UnescapeDataString(request.Url.AbsolutePath);
+            this.request = request;
+            this.response = response;
+            this.done = done;
         }
 
         public override string GetAppPath() { return HttpRuntime.AppDomainAppVirtualPath; }
         public override string GetAppPathTranslated() { return HttpRuntime.AppDomainAppPath; }
-        public override string GetUriPath() { return path; }
-        public override string GetFilePath() { return path; }
+        public override string GetUriPath() { return request.Path; }
+        public override string GetFilePath() { return request.Path; }
         public override string GetPathInfo() { return ""; }
-        public override string GetFilePathTranslated() { return MapPath(path); }
+        public override string GetFilePathTranslated() { return MapPath(request.Path); }
         public override string MapPath(string virtualPath)
         {
             string relative = virtualPath.StartsWith("~") ? virtualPath.Substring(1) : virtualPath;
@@ -37,93 +34,60 @@ namespace SelraVik.Stubs.WebServer
             if (relative.StartsWith(app + "/")) relative = relative.Substring(app.Length);
             return Path.Combine(HttpRuntime.AppDomainAppPath, relative.TrimStart('/').Replace('/', Path.DirectorySeparatorChar));
         }
-        public override string GetQueryString() { string q = request.Url.Query; return q.Length > 0 ? q.Substring(1) : ""; }
+        public override string GetQueryString() { return request.Query; }
         public override string GetRawUrl() { return request.RawUrl; }
-        public override string GetHttpVerbName() { return request.HttpMethod; }
-        public override string GetHttpVersion() { return "HTTP/" + request.ProtocolVersion; }
-        public override string GetRemoteAddress() { return request.RemoteEndPoint.Address.ToString(); }
-        public override int GetRemotePort() { return request.RemoteEndPoint.Port; }
-        public override string GetLocalAddress() { return request.LocalEndPoint.Address.ToString(); }
-        public override int GetLocalPort() { return request.LocalEndPoint.Port; }
-        public override string GetServerName() { return request.Url.Host; }
+        public override string GetHttpVerbName() { return request.Method; }
+        public override string GetHttpVersion() { return request.Version; }
+        public override string GetRemoteAddress() { return request.RemoteAddress; }
+        public override int GetRemotePort() { return request.RemotePort; }
+        public override string GetLocalAddress() { return request.LocalAddress; }
+        public override int GetLocalPort() { return request.LocalPort; }
+        public override string GetServerName() { return request.Host; }
         public override string GetProtocol() { return "http"; }
         public override bool IsSecure() { return false; }
 
-        public override string GetKnownRequestHeader(int index) { return request.Headers[GetKnownRequestHeaderName(index)]; }
-        public override string GetUnknownRequestHeader(string name) { return request.Headers[name]; }
-        public override string[][] GetUnknownRequestHeaders()
+        public override string GetKnownRequestHeader(int index) { return GetUnknownRequestHeader(GetKnownRequestHeaderName(index)); }
+        public override string GetUnknownRequestHeader(string name)
         {
-            var list = new List<string[]>();
-            foreach (string name in request.Headers.AllKeys)
-                if (GetKnownRequestHeaderIndex(name) < 0) list.Add(new[] { name, request.Headers[name] });
-            return list.ToArray();
+            var header = request.Headers.FirstOrDefault(h => string.Equals(h[0], name, StringComparison.OrdinalIgnoreCase));
+            return header == null ? null : header[1];
         }
+        public override string[][] GetUnknownRequestHeaders() { return request.Headers.Where(h => GetKnownRequestHeaderIndex(h[0]) < 0).ToArray(); }
 
-        public override byte[] GetPreloadedEntityBody() { return null; }
-        public override bool IsEntireEntityBodyIsPreloaded() { return false; }
-        public override int GetTotalEntityBodyLength() { return (int)Math.Max(0, request.ContentLength64); }
-        public override int ReadEntityBody(byte[] buffer, int size) { return ReadEntityBody(buffer, 0, size); }
-        public override int ReadEntityBody(byte[] buffer, int offset, int size)
-        {
-            int read, total = 0;
-            while (total < size && (read = request.InputStream.Read(buffer, offset + total, size - total)) > 0) total += read;
-            return total;
-        }
+        public override byte[] GetPreloadedEntityBody() { return request.Body; }
+        public override bool IsEntireEntityBodyIsPreloaded() { return true; }
+        public override int GetTotalEntityBodyLength() { return request.Body.Length; }
+        public override int ReadEntityBody(byte[] buffer, int size) { return 0; }
 
-        public override void SendStatus(int statusCode, string statusDescription)
-        {
-            response.StatusCode = statusCode;
-            response.StatusDescription = statusDescription;
-        }
-
-        public override void SendKnownResponseHeader(int index, string value)
-        {
-            SendUnknownResponseHeader(GetKnownResponseHeaderName(index), value);
-        }
-
-        public override void SendUnknownResponseHeader(string name, string value)
-        {
-            switch (name.ToLowerInvariant())
-            {
-                case "content-length": response.ContentLength64 = long.Parse(value); break;
-                case "content-type": response.ContentType = value; break;
-                case "location": response.RedirectLocation = value; break;
-                case "transfer-encoding": case "connection": case "server": case "date": break;
-                case "keep-alive": response.KeepAlive = true; break;
-                default: response.AppendHeader(name, value); break;
-            }
-        }
+        public override void SendStatus(int statusCode, string statusDescription) { response.Status(statusCode, statusDescription); }
+        public override void SendKnownResponseHeader(int index, string value) { response.Header(GetKnownResponseHeaderName(index), value); }
+        public override void SendUnknownResponseHeader(string name, string value) { response.Header(name, value); }
 
         public override void SendResponseFromMemory(byte[] data, int length)
         {
-            if (length > 0) response.OutputStream.Write(data, 0, length);
+            if (length > 0) response.Write(length == data.Length ? data : data.Take(length).ToArray(), length);
         }
 
         public override void SendResponseFromFile(string filename, long offset, long length)
         {
-            using (var file = File.OpenRead(filename)) SendResponseFromFile(file, offset, length);
-        }
-
-        public override void SendResponseFromFile(IntPtr handle, long offset, long length)
-        {
-            throw new NotSupportedException();
-        }
-
-        void SendResponseFromFile(Stream file, long offset, long length)
-        {
-            if (length < 0) length = file.Length - offset;
-            file.Position = offset;
-            var buffer = new byte[64 * 1024];
-            int read;
-            while (length > 0 && (read = file.Read(buffer, 0, (int)Math.Min(buffer.Length, length))) > 0)
+            using (var file = File.OpenRead(filename))
             {
-                response.OutputStream.Write(buffer, 0, read);
-                length -= read;
+                if (length < 0) length = file.Length - offset;
+                file.Position = offset;
+                var buffer = new byte[64 * 1024];
+                int read;
+                while (length > 0 && (read = file.Read(buffer, 0, (int)Math.Min(buffer.Length, length))) > 0)
+                {
+                    response.Write(buffer, read);
+                    length -= read;
+                }
             }
         }
 
-        public override void FlushResponse(bool finalFlush) { response.OutputStream.Flush(); }
+        public override void SendResponseFromFile(IntPtr handle, long offset, long length) { throw new NotSupportedException(); }
 
-        public override void EndOfRequest() { response.Close(); }
+        public override void FlushResponse(bool finalFlush) { response.Flush(); }
+
+        public override void EndOfRequest() { done.Set(); }
     }
 }

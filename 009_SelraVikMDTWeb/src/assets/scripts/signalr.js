@@ -32,7 +32,8 @@ var signalR = (function () {
                 var hub = connection.hubs[message.Hub];
                 if (hub && typeof hub[message.Method] == "function") hub[message.Method].apply(hub, message.Args || []);
             });
-            if (status != 404) setTimeout(function () { connection.poll(); }, status == 200 ? 0 : 2000);
+            // 404: the application started afresh (its settings changed) and knows this connection no more.
+            if (status == 404) connection.start(); else setTimeout(function () { connection.poll(); }, status == 200 ? 0 : 2000);
         });
     };
 
