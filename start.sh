@@ -10,7 +10,7 @@ cd "$(dirname "$0")"
 webroot=${WEBROOT:-$PWD/009_SelraVikMDTWeb/bin/webroot}
 export MONO_IOMAP=all PATH="$PWD/stubs:$PATH"
 
-for project in 009_SelraVikMDTWeb/src stubs/WebServer; do
+for project in 009_SelraVikMDTWeb/src stubs/WebServer stubs/EntityResources; do
   dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
 done
 009_SelraVikMDTWeb/webroot.sh "$webroot" || exit 1
