@@ -64,6 +64,7 @@ partial class Session
         catch (Exception e) when (e is TSqlError or PostgresException or NpgsqlException or FormatException or InvalidCastException or OverflowException)
         {
             var (num, msg) = ErrorOf(e);
+            if (Trace) Console.WriteLine($"error {num}: {msg}");
             w.Message(true, num, 16, msg);
             w.Done((byte)(rpc ? 0xFE : 0xFD), 0x02, 0, 0);
         }

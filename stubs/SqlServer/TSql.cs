@@ -308,10 +308,10 @@ class Translator
     /// <summary>Structural rewrites on the raw text (forms that are easier matched whole).</summary>
     public static string Pre(string sql)
     {
-        // A row's columns as name/value pairs: FOR XML RAW + nodes('row/@*') -> jsonb_each_text (NULL columns left out, as FOR XML does).
+        // A row's columns as name/value pairs: FOR XML RAW + nodes('row/@*') -> json_each_text (NULL columns left out, as FOR XML does).
         return Regex.Replace(sql,
             @"SELECT\s+(\w+)\.(\w+)\.value\('local-name\(\.\)',\s*'[^']*'\)\s+as\s+(\[?\w+\]?)\s*,\s*\1\.\2\.value\('\.',\s*'[^']*'\)\s+as\s+(\[?\w+\]?)\s+FROM\s+\(SELECT\s+\(SELECT\s+(\w+)\.\*\s+FOR\s+XML\s+RAW,\s*TYPE\)\s+as\s+(\w+)\s+(FROM.*?)\)\s*(\w+)\s+CROSS\s+APPLY\s+\8\.\6\.nodes\('row/@\*'\)\s+AS\s+\1\(\2\)",
-            "SELECT xml_attr.xml_attr_name AS $3, xml_attr.xml_attr_value AS $4 FROM (SELECT to_jsonb($5) AS $6 $7) $8 CROSS APPLY jsonb_each_text($8.$6) AS xml_attr(xml_attr_name, xml_attr_value) WHERE xml_attr.xml_attr_value IS NOT NULL",
+            "SELECT xml_attr.xml_attr_name AS $3, xml_attr.xml_attr_value AS $4 FROM (SELECT to_json($5) AS $6 $7) $8 CROSS APPLY json_each_text($8.$6) AS xml_attr(xml_attr_name, xml_attr_value) WHERE xml_attr.xml_attr_value IS NOT NULL",
             RegexOptions.IgnoreCase | RegexOptions.Singleline);
     }
 
@@ -323,6 +323,7 @@ class Translator
         Structural(t, ddl);
         // INSERT [INTO] and DELETE [FROM]: PostgreSQL needs the keyword.
         if (head == "INSERT" && t.Count > 1 && !t[1].Is("INTO")) t.Insert(1, W("INTO"));
+        if (head == "WITH" && !t[1].Is("RECURSIVE")) t.Insert(1, Op("RECURSIVE"));
         if (head == "DELETE" && t.Count > 1 && !t[1].Is("FROM") && !t.Skip(2).Any(x => x.Is("FROM"))) t.Insert(1, W("FROM"));
         var sb = new StringBuilder();
         var castDepth = new Stack<int>(); int depth = 0;
@@ -366,7 +367,7 @@ class Translator
     }
 
     static bool TableBefore(Tok prev) =>
-        prev != null && prev.K == TK.Word && prev.U is "INTO" or "INSERT" or "TABLE" or "REFERENCES" or "JOIN" or "FROM" or "UPDATE" or "VIEW" or "ON" or "AS" or "WITH" or "LATERAL" or "EXISTS";
+        prev != null && prev.K == TK.Op && prev.V is "RECURSIVE" or "LATERAL" || prev != null && prev.K == TK.Word && prev.U is "INTO" or "INSERT" or "TABLE" or "REFERENCES" or "JOIN" or "FROM" or "UPDATE" or "VIEW" or "ON" or "AS" or "WITH" or "LATERAL" or "EXISTS";
 
     bool IsTypePosition(List<Tok> t, int i, bool ddl, bool inCastAs)
     {
