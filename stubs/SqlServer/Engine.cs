@@ -297,7 +297,7 @@ partial class Session
             if (p.Count > 2 && p[0].K == TK.Var && p[1].IsOp("=")) { a.Name = p[0].V[1..].ToLowerInvariant(); p.RemoveRange(0, 2); }
             if (p.Count == 1 && p[0].K == TK.Var && ctx.Vars.TryGetValue(p[0].V[1..].ToLowerInvariant(), out var v))
             { a.Type = v.Type; a.Value = v.Value; a.Target = p[0].V[1..].ToLowerInvariant(); }
-            else if (p.Count == 1 && p[0].Is("DEFAULT")) continue;
+            else if (p.Count == 1 && p[0].Is("DEFAULT")) a.Default = true;
             else { a.Value = Eval(p, ctx); a.Type = TypeOfValue(a.Value); }
             args.Add(a);
         }

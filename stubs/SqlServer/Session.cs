@@ -18,7 +18,7 @@ class Ctx
 class ReturnSignal : Exception { public int Value; public ReturnSignal(int v) { Value = v; } }
 class BreakSignal : Exception { public bool Continue; }
 
-class Arg { public string Name; public string Type; public object Value; public bool Output; public string Target; }
+class Arg { public string Name, Sent; public string Type; public object Value; public bool Output, Default; public string Target; }
 
 partial class Session
 {
@@ -51,7 +51,7 @@ partial class Session
                     case 0x06: w.Done(0xFD, 0x20, 0, 0); break;
                     default: w.Message(true, 50000, 16, $"The stand-in does not serve TDS message type 0x{type:X2}."); w.Done(0xFD, 0x02, 0, 0); break;
                 }
-                if (w.Empty) w.Done(0xFD, 0, 0, 0);
+                if (!w.HasDone) w.Done(0xFD, 0, 0, 0);
                 io.Write(0x04, w.ToArray());
             }
         }
@@ -157,7 +157,7 @@ partial class Session
             UNION ALL SELECT k.conname::text, 0 FROM pg_constraint k JOIN pg_namespace n ON n.oid = k.connamespace WHERE n.nspname = 'dbo'
             UNION ALL SELECT nspname::text, 1 FROM pg_namespace
             UNION ALL SELECT a.attname::text, 2 FROM pg_attribute a JOIN pg_class c ON c.oid = a.attrelid JOIN pg_namespace n ON n.oid = c.relnamespace
-              WHERE n.nspname IN ('sys', 'information_schema') AND a.attnum > 0
+              WHERE (n.nspname IN ('sys', 'information_schema') OR c.relname IN ('sysobjects', 'syscolumns', 'sysdatabases')) AND a.attnum > 0
             ORDER BY 2", pg, tx);
         using var r = cmd.ExecuteReader();
         while (r.Read())
@@ -235,12 +235,12 @@ partial class Session
             {
                 string pname = r.BVarChar(); byte status = r.U8();
                 var (type, value) = TdsParams.Read(r);
-                args.Add(new Arg { Name = pname.Length > 0 ? pname[1..].ToLowerInvariant() : null, Type = type, Value = value, Output = (status & 1) != 0 });
+                args.Add(new Arg { Name = pname.Length > 0 ? pname[1..].ToLowerInvariant() : null, Sent = pname, Type = type, Value = value, Output = (status & 1) != 0 });
             }
             int status2 = CallProc(name, args, new Ctx(), w, true);
             w.ReturnStatus(status2);
             for (int i = 0; i < args.Count; i++)
-                if (args[i].Output) w.ReturnValue(i, "@" + args[i].Name, new TdsColumn(args[i].Name, KindOf(args[i].Type), 4), args[i].Value);
+                if (args[i].Output) w.ReturnValue(i, args[i].Sent, new TdsColumn(args[i].Name, KindOf(args[i].Type), 4), args[i].Value);
             w.Done(0xFE, 0, 0, 0);
             if (r.More) r.U8();
         }
@@ -288,6 +288,7 @@ partial class Session
         {
             var p = a.Name != null ? pars.FirstOrDefault(x => x.Name == a.Name) : pos < pars.Count ? pars[pos] : null;
             pos++;
+            if (a.Default) continue;
             if (p == null) throw new TSqlError($"@{a.Name} is not a parameter for procedure {name}.", 8145);
             ctx.Vars[p.Name] = new Var(p.Type, a.Value);
         }

@@ -327,7 +327,9 @@ class Translator
         if (head == "DELETE" && t.Count > 1 && !t[1].Is("FROM") && !t.Skip(2).Any(x => x.Is("FROM"))) t.Insert(1, W("FROM"));
         var sb = new StringBuilder();
         var castDepth = new Stack<int>(); int depth = 0;
-        bool system = t.Where((x, k) => k + 1 < t.Count && t[k + 1].IsOp(".") && (x.V.Equals("sys", StringComparison.OrdinalIgnoreCase) || x.V.Equals("information_schema", StringComparison.OrdinalIgnoreCase))).Any();
+        // Statements on the system views name their columns in lower case.
+        bool system = t.Where((x, k) => k + 1 < t.Count && t[k + 1].IsOp(".") && (x.V.Equals("sys", StringComparison.OrdinalIgnoreCase) || x.V.Equals("information_schema", StringComparison.OrdinalIgnoreCase))).Any()
+            || t.Any(x => x.K is TK.Word or TK.Ident && x.V.ToLowerInvariant() is "sysobjects" or "syscolumns" or "sysdatabases");
         for (int i = 0; i < t.Count; i++)
         {
             var x = t[i]; Tok prev = i > 0 ? t[i - 1] : null, next = i + 1 < t.Count ? t[i + 1] : null;
@@ -352,7 +354,7 @@ class Translator
                             break;
                         }
                         if (x.K == TK.Word && x.V.StartsWith("#")) { o = Quote(x.V); break; }
-                        if (x.K == TK.Word && Keywords.Contains(x.V)) { o = x.Is("LIKE") ? "ILIKE" : x.U; break; }
+                        if (x.K == TK.Word && Keywords.Contains(x.V) && !(prev != null && prev.IsOp("."))) { o = x.Is("LIKE") ? "ILIKE" : x.U; break; }
                         if (x.K == TK.Word && x.V.Equals("SYSTEM_USER", StringComparison.OrdinalIgnoreCase)) { o = "suser_sname()"; break; }
                         bool qualified = prev != null && prev.IsOp(".");
                         string schemaName = qualified && i >= 2 ? t[i - 2].V.ToLowerInvariant() : null;

@@ -88,7 +88,7 @@ class TdsWriter
         if (lastDoneStatus >= 0) { var b = ms.GetBuffer(); b[lastDoneStatus] &= 0xFE; }
         return ms.ToArray();
     }
-    public bool Empty => ms.Length == 0;
+    public bool HasDone => lastDoneStatus >= 0;
     public void U8(int v) => ms.WriteByte((byte)v);
     public void U16(int v) { U8(v); U8(v >> 8); }
     public void I32(int v) => ms.Write(BitConverter.GetBytes(v));
