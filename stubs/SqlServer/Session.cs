@@ -140,7 +140,7 @@ partial class Session
     void Connect(string name)
     {
         if (tx != null) throw new TSqlError("USE is not allowed inside a transaction.", 226);
-        var c = new NpgsqlConnection($"{PgBase};Database={name};Search Path=dbo,public;Timezone=UTC");
+        var c = new NpgsqlConnection($"{PgBase};Database={name};Search Path=dbo,public;Timezone=UTC;Include Error Detail=true");
         c.Open();
         pg?.Dispose(); pg = c; db = name;
     }
@@ -234,7 +234,9 @@ partial class Session
             while (r.More && r.B[r.P] != 0x80 && r.B[r.P] != 0xFF)
             {
                 string pname = r.BVarChar(); byte status = r.U8();
-                var (type, value) = TdsParams.Read(r);
+                (string type, object value) = (null, null);
+                try { (type, value) = TdsParams.Read(r); }
+                catch (ArgumentException) { if (Trace) Console.WriteLine($"unread RPC {name}: {Convert.ToHexString(data)}"); throw; }
                 args.Add(new Arg { Name = pname.Length > 0 ? pname[1..].ToLowerInvariant() : null, Sent = pname, Type = type, Value = value, Output = (status & 1) != 0 });
             }
             int status2 = CallProc(name, args, new Ctx(), w, true);

@@ -307,9 +307,9 @@ static class TdsParams
             case 0x63: case 0x23: case 0x22:
                 {
                     r.I32(); if (t != 0x22) r.Bytes(5);
-                    // An RPC parameter carries no text pointer: a 4-byte length (-1: NULL), then the data.
                     string name = t == 0x63 ? "ntext" : t == 0x23 ? "text" : "image";
-                    int len = r.I32(); if (len == -1) return (name, DBNull.Value);
+                    int len = r.I32();
+                    if (len < 0) return (name, DBNull.Value);
                     var data = r.Bytes(len);
                     if (t == 0x22) return (name, data);
                     return (name, t == 0x63 ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data));
