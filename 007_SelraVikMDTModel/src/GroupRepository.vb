@@ -81,7 +81,7 @@ Public Class GroupRepository
         Return returnGroup
     End Function
 
-    Public Sub Delete(ByVal GroupID)
+    Public Sub Delete(ByVal GroupID As Integer)
         Dim Group = From g In Me.context.Groups
             Where g.ID = GroupID
 

@@ -43,11 +43,11 @@ Public Class Settings_PackageRepository
 
     Public Function [Get](ByVal IdentityType As Char, ByVal IdentityID As Integer) As IQueryable(Of Settings_Package)
         ' Type is compared as text, so the Char is turned into a string first.
-        Return context.Settings_Packages.Where(Function(s) s.Type = IdentityType.ToString() And s.ID = IdentityID)
+        Return context.Settings_Packages.Where(Function(s) s.Type = CStr(IdentityType) And s.ID = IdentityID)
     End Function
 
     Public Function [Get](ByVal IdentityType As Char, ByVal IdentityID As Integer, ByVal Sequence As Integer) As Settings_Package
-        Return context.Settings_Packages.Where(Function(s) s.Type = IdentityType.ToString() And s.ID = IdentityID And s.Sequence = Sequence).FirstOrDefault()
+        Return context.Settings_Packages.Where(Function(s) s.Type = CStr(IdentityType) And s.ID = IdentityID And s.Sequence = Sequence).FirstOrDefault()
     End Function
 
     Public Function Add(ByVal Settings_PackageToAdd As Settings_Package) As Settings_Package
