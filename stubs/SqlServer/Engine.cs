@@ -62,7 +62,8 @@ partial class Session
                     if (op != "=") { expr.Insert(0, new Tok(TK.Op, op[..1], 0, 0)); expr.Insert(0, t[1]); }
                     v.Value = Eval(expr, ctx);
                 }
-                return; // SET options (NOCOUNT, ANSI_NULLS, IDENTITY_INSERT, ...) change nothing here
+                if (At(1).Is("NOCOUNT") && At(2) != null) noCount = At(2).Is("ON");
+                return; // other SET options (ANSI_NULLS, IDENTITY_INSERT, ...) change nothing here
             case "DECLARE": Declare(t, ctx); return;
             case "PRINT": w.Message(false, 0, 0, Convert.ToString(Eval(t.GetRange(1, t.Count - 1), ctx))); return;
             case "RETURN": throw new ReturnSignal(t.Count > 1 ? Convert.ToInt32(Eval(t.GetRange(1, t.Count - 1), ctx)) : 0);
@@ -160,12 +161,14 @@ partial class Session
                 {
                     var found = FindDatabase(name) ?? throw new TSqlError($"Cannot drop the database '{name}', because it does not exist or you do not have permission.", 3701);
                     new NpgsqlCommand($"DROP DATABASE {Translator.Quote(found)} WITH (FORCE)", c).ExecuteNonQuery();
+                    NpgsqlConnection.ClearAllPools();
                 }
                 else
                 {
                     if (FindDatabase(name) != null) throw new TSqlError($"Database '{name}' already exists. Choose a different database name.", 1801);
                     new NpgsqlCommand($"CREATE DATABASE {Translator.Quote(name)}", c).ExecuteNonQuery();
                 }
+                Catalogs.Clear();
             }
             w.Done(ctx.InProc ? (byte)0xFF : (byte)0xFD, 0, 0, 0);
             return true;
@@ -429,7 +432,7 @@ partial class Session
         } while (r.NextResult());
         if (r.FieldCount == 0 || curCmd != 0xC1) count = Math.Max(0, r.RecordsAffected);
         rowCount = count;
-        w.Done(ctx.InProc ? (byte)0xFF : (byte)0xFD, 0x10, curCmd, count);
+        w.Done(ctx.InProc ? (byte)0xFF : (byte)0xFD, noCount ? 0 : 0x10, curCmd, count);
     }
 
     static List<TdsColumn> Columns(NpgsqlDataReader r, HashSet<(uint, int)> tiny)

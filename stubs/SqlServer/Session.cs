@@ -27,7 +27,7 @@ partial class Session
 
     readonly TdsStream io;
     NpgsqlConnection pg; NpgsqlTransaction tx;
-    string db, loginDb; int tranCount; long txId; long rowCount;
+    string db, loginDb; int tranCount; long txId; long rowCount; bool noCount;
 
     public Session(Stream s) { io = new TdsStream(s); }
 
@@ -88,6 +88,7 @@ partial class Session
     void Reset()
     {
         if (tx != null) { tx.Rollback(); tx.Dispose(); tx = null; tranCount = 0; }
+        noCount = false;
         if (db != loginDb) Connect(loginDb);
     }
 
@@ -299,9 +300,10 @@ partial class Session
             if (p.Default == null) throw new TSqlError($"Procedure or function '{name}' expects parameter '@{p.Name}', which was not supplied.", 201);
             ctx.Vars[p.Name] = new Var(p.Type, Eval(p.Default, new Ctx()));
         }
-        int result = 0;
+        int result = 0; bool outerNoCount = noCount;
         try { Exec(new Parser(def, body).ParseAll(), ctx, w); }
         catch (ReturnSignal s) { result = s.Value; }
+        finally { noCount = outerNoCount; }
         foreach (var a in args.Where(a => a.Output))
         {
             var p = a.Name != null ? pars.First(x => x.Name == a.Name) : pars[args.IndexOf(a)];
@@ -368,9 +370,10 @@ partial class Session
             var a = args.Skip(2).FirstOrDefault(x => x.Name == n) ?? (2 + k < args.Count && args[2 + k].Name == null ? args[2 + k] : null);
             ctx.Vars[n] = new Var(a != null && a.Type != "nvarchar" && a.Type != "varchar" ? a.Type : type, a?.Value ?? DBNull.Value);
         }
-        int result = 0;
+        int result = 0; bool outerNoCount = noCount;
         try { RunBatch(stmt, ctx, w); }
         catch (ReturnSignal s) { result = s.Value; }
+        finally { noCount = outerNoCount; }
         foreach (var a in args.Skip(2).Where(a => a.Output && a.Name != null && ctx.Vars.ContainsKey(a.Name)))
         {
             a.Value = ctx.Vars[a.Name].Value;
