@@ -23,7 +23,8 @@ namespace SelraVik.Stubs.WebServer
         public static int Main(string[] args)
         {
             if (args.Length < 1) { Console.Error.WriteLine("usage: WebServer.exe WEBROOT [PORT]"); return 2; }
-            root = Path.GetFullPath(args[0]);
+            // With a closing separator, as under IIS: the application's BaseDirectory is this path.
+            root = Path.GetFullPath(args[0]).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
             int port = int.Parse(args.Length > 1 ? args[1] : ConfigurationManager.AppSettings["Port"] ?? "8080");
             var listener = new HttpListener();
             listener.Prefixes.Add("http://127.0.0.1:" + port + "/");

@@ -14,7 +14,7 @@
         <div class="editor-field"><%: Html.TextBoxFor(Function(m) m.MDTDBName, New With {.list = "MDTDatabases"}) %> <%: Html.ValidationMessageFor(Function(m) m.MDTDBName) %>
             <datalist id="MDTDatabases">
             <% If Model.MDTDatabases IsNot Nothing Then
-                   For Each database In Model.MDTDatabases %>
+                   For Each database As String In Model.MDTDatabases %>
                 <option value="<%: database %>"><%: database %></option>
             <%     Next
                End If %>
