@@ -29,7 +29,14 @@ partial class Session
     NpgsqlConnection pg; NpgsqlTransaction tx;
     string db, loginDb; int tranCount; long txId; long rowCount; bool noCount;
 
-    public Session(Stream s) { io = new TdsStream(s); }
+    readonly Stream net; bool mars;
+    public Session(Stream s) { net = s; io = new TdsStream(s); }
+    /// <summary>A further MARS session: no login of its own, the first session's database.</summary>
+    public Session(Stream s, Session login) : this(s)
+    {
+        io.PacketSize = login.io.PacketSize; loginDb = login.loginDb;
+        Connect(login.db);
+    }
 
     public void Run()
     {
@@ -43,7 +50,10 @@ partial class Session
                 var w = new TdsWriter();
                 switch (type)
                 {
-                    case 0x12: io.Write(0x04, PreLogin()); continue;
+                    case 0x12:
+                        mars = WantsMars(data);
+                        io.Write(0x04, PreLogin(mars));
+                        continue;
                     case 0x10: Login(data, w); break;
                     case 0x01: Request(w, () => { var r = new TdsReader(data); r.SkipAllHeaders(); RunBatch(r.Chars((data.Length - r.P) / 2), new Ctx(), w); }, false); break;
                     case 0x03: Request(w, () => Rpc(data, w), true); break;
@@ -53,6 +63,8 @@ partial class Session
                 }
                 if (!w.HasDone) w.Done(0xFD, 0, 0, 0);
                 io.Write(0x04, w.ToArray());
+                // With MARS the client multiplexes its sessions once logged in.
+                if (type == 0x10 && mars && loginDb != null) { new Mux(net, this).Run(); return; }
             }
         }
         finally { tx?.Dispose(); pg?.Dispose(); }
@@ -94,10 +106,17 @@ partial class Session
 
     // ---- login ----
 
-    static byte[] PreLogin()
+    static bool WantsMars(byte[] data)
     {
-        // VERSION, ENCRYPTION = not supported, INSTOPT, THREADID, MARS = off.
-        var opts = new (byte tok, byte[] val)[] { (0, new byte[] { 10, 50, 0x17, 0x70, 0, 0 }), (1, new byte[] { 2 }), (2, new byte[] { 0 }), (3, new byte[0]), (4, new byte[] { 0 }) };
+        for (int i = 0; i + 4 < data.Length && data[i] != 0xFF; i += 5)
+            if (data[i] == 4) { int off = (data[i + 1] << 8) | data[i + 2]; return off < data.Length && data[off] == 1; }
+        return false;
+    }
+
+    static byte[] PreLogin(bool mars)
+    {
+        // VERSION, ENCRYPTION = not supported, INSTOPT, THREADID, MARS as the client asked.
+        var opts = new (byte tok, byte[] val)[] { (0, new byte[] { 10, 50, 0x17, 0x70, 0, 0 }), (1, new byte[] { 2 }), (2, new byte[] { 0 }), (3, new byte[0]), (4, new byte[] { (byte)(mars ? 1 : 0) }) };
         var ms = new MemoryStream(); int off = opts.Length * 5 + 1;
         foreach (var (tok, val) in opts) { ms.WriteByte(tok); ms.WriteByte((byte)(off >> 8)); ms.WriteByte((byte)off); ms.WriteByte(0); ms.WriteByte((byte)val.Length); off += val.Length; }
         ms.WriteByte(0xFF);

@@ -187,7 +187,8 @@ namespace SqlServerStandIn.Tests
                 new SqlCommand("CREATE TABLE [dbo].[Computer]([ID] [int] IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] [nvarchar](50) NULL, " +
                     "[LocationID] [int] NOT NULL REFERENCES [dbo].[Location]([ID]), [Active] [bit] NOT NULL, [Created] [datetime] NULL)", c).ExecuteNonQuery();
             }
-            var cs = "metadata=res://*/Model.csdl|res://*/Model.ssdl|res://*/Model.msl;provider=System.Data.SqlClient;provider connection string=\"" + db.ConnectionString + "\"";
+            // As the program connects: MultipleActiveResultSets, so related rows load while a query is read.
+            var cs = "metadata=res://*/Model.csdl|res://*/Model.ssdl|res://*/Model.msl;provider=System.Data.SqlClient;provider connection string=\"" + db.ConnectionString + ";MultipleActiveResultSets=True\"";
             using (var ctx = new TestEntities(cs))
             {
                 var l = new Location { Name = "Berlin", Computers = new List<Computer>() };
@@ -204,6 +205,7 @@ namespace SqlServerStandIn.Tests
                 Assert.Equal(5, ctx.Locations.Include("Computers").Single(x => x.Name.StartsWith("Ber")).Computers.Count);
                 Assert.Equal(3, ctx.Computers.Count(x => x.Active));
                 Assert.Equal("PC0", ctx.Locations.Select(x => new { First = x.Computers.OrderBy(p => p.ID).FirstOrDefault() }).First().First.Name);
+                foreach (var l in ctx.Locations) { ctx.LoadProperty(l, x => x.Computers); Assert.Equal(5, l.Computers.Count); }
                 pc3.Name = "PC3x";
                 ctx.DeleteObject(ctx.Computers.First(x => x.Name == "PC4"));
                 Assert.Equal(2, ctx.SaveChanges());
