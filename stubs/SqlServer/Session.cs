@@ -26,17 +26,22 @@ partial class Session
     static readonly ConcurrentDictionary<string, Catalog> Catalogs = new();
 
     readonly TdsStream io;
-    NpgsqlConnection pg; NpgsqlTransaction tx;
-    string db, loginDb; int tranCount; long txId; long rowCount; bool noCount;
+    /// <summary>What the sessions of one client connection share (all of MARS's sessions): the PostgreSQL
+    /// connection, its database and transaction. Their requests run one at a time.</summary>
+    class Shared { public NpgsqlConnection Pg; public NpgsqlTransaction Tx; public string Db, LoginDb; public int TranCount; public long TxId; }
+    readonly Shared c = new(); readonly bool owner = true;
+    NpgsqlConnection pg { get => c.Pg; set => c.Pg = value; }
+    NpgsqlTransaction tx { get => c.Tx; set => c.Tx = value; }
+    string db { get => c.Db; set => c.Db = value; }
+    string loginDb { get => c.LoginDb; set => c.LoginDb = value; }
+    int tranCount { get => c.TranCount; set => c.TranCount = value; }
+    long txId { get => c.TxId; set => c.TxId = value; }
+    long rowCount; bool noCount;
 
     readonly Stream net; bool mars;
     public Session(Stream s) { net = s; io = new TdsStream(s); }
-    /// <summary>A further MARS session: no login of its own, the first session's database.</summary>
-    public Session(Stream s, Session login) : this(s)
-    {
-        io.PacketSize = login.io.PacketSize; loginDb = login.loginDb;
-        Connect(login.db);
-    }
+    /// <summary>A MARS session: no login of its own, the connection of the session that logged in.</summary>
+    public Session(Stream s, Session login) : this(s) { io.PacketSize = login.io.PacketSize; c = login.c; owner = false; }
 
     public void Run()
     {
@@ -46,7 +51,7 @@ partial class Session
             {
                 var (type, data) = io.Read();
                 if (data == null) return;
-                if (io.ResetConnection) Reset();
+                if (io.ResetConnection) lock (c) Reset();
                 var w = new TdsWriter();
                 switch (type)
                 {
@@ -67,12 +72,12 @@ partial class Session
                 if (type == 0x10 && mars && loginDb != null) { new Mux(net, this).Run(); return; }
             }
         }
-        finally { tx?.Dispose(); pg?.Dispose(); }
+        finally { if (owner) { tx?.Dispose(); pg?.Dispose(); } }
     }
 
     void Request(TdsWriter w, Action body, bool rpc)
     {
-        try { body(); }
+        try { lock (c) body(); }
         catch (Exception e) when (e is TSqlError or PostgresException or NpgsqlException or FormatException or InvalidCastException or OverflowException)
         {
             var (num, msg) = ErrorOf(e);
