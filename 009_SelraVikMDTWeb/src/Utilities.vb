@@ -229,8 +229,8 @@ Public Module Utilities
             End If
 
             ' SetAppSetting traces its own errors, so Success reflects only whether this Save
-            ' succeeded.
-            Config.Save()
+            ' succeeded. Full: Mono's Modified save leaves out every setting it did not change.
+            Config.Save(ConfigurationSaveMode.Full)
 
             ' Give the system some time
             Threading.Thread.Sleep(100)
@@ -317,7 +317,7 @@ Public Module Utilities
             ' Raising the warning also turns enhanced security off in the same save.
             SetAppSetting(Config, "EnhancedSecurity", "False")
 
-            Config.Save()
+            Config.Save(ConfigurationSaveMode.Full)
         Catch ex As Exception
             Trace.WriteLine(ex.Message, "SetDatabaseWarning")
             Trace.WriteLine(ex.InnerException, "SetDatabaseWarning")
@@ -347,7 +347,7 @@ Public Module Utilities
             Else
                 FrontEndSettings.Settings.Item("CheckDatabaseConsistency").Value = ""
             End If
-            Config.Save()
+            Config.Save(ConfigurationSaveMode.Full)
 
         Catch ex As Exception
             Trace.WriteLine(ex.Message, "SetDatabaseWarning")
