@@ -251,7 +251,8 @@ partial class Session
                 if (notNull) rest.RemoveRange(rest.Count - 2, 2); else if (isNull) rest.RemoveAt(rest.Count - 1);
                 rest.Insert(0, new Tok(TK.Var, "@x", 0, 0));
                 var type = tr.Translate(rest)[3..];
-                RunSql($"ALTER TABLE {table} ALTER COLUMN {col} TYPE {type} USING {col}::{type}" +
+                var collate = type.StartsWith("varchar") || type.StartsWith("char") || type == "text" ? " COLLATE tsql_ci" : "";
+                RunSql($"ALTER TABLE {table} ALTER COLUMN {col} TYPE {type}{collate} USING {col}::{type}" +
                     (notNull ? $", ALTER COLUMN {col} SET NOT NULL" : isNull ? $", ALTER COLUMN {col} DROP NOT NULL" : ""), ctx, w, 0);
                 CatalogChanged();
                 return true;

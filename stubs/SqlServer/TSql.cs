@@ -323,10 +323,11 @@ class Translator
         Structural(t, ddl);
         // INSERT [INTO] and DELETE [FROM]: PostgreSQL needs the keyword.
         if (head == "INSERT" && t.Count > 1 && !t[1].Is("INTO")) t.Insert(1, W("INTO"));
+        if (head == "CREATE" && ddl && t.Count > 2 && t[2].V.StartsWith("#")) t.Insert(1, Op("TEMP"));
         if (head == "WITH" && !t[1].Is("RECURSIVE")) t.Insert(1, Op("RECURSIVE"));
         if (head == "DELETE" && t.Count > 1 && !t[1].Is("FROM") && !t.Skip(2).Any(x => x.Is("FROM"))) t.Insert(1, W("FROM"));
         var sb = new StringBuilder();
-        var castDepth = new Stack<int>(); int depth = 0;
+        var castDepth = new Stack<int>(); int depth = 0, likeDepth = -1;
         // Statements on the system views name their columns in lower case.
         bool system = t.Where((x, k) => k + 1 < t.Count && t[k + 1].IsOp(".") && (x.V.Equals("sys", StringComparison.OrdinalIgnoreCase) || x.V.Equals("information_schema", StringComparison.OrdinalIgnoreCase))).Any()
             || t.Any(x => x.K is TK.Word or TK.Ident && x.V.ToLowerInvariant() is "sysobjects" or "syscolumns" or "sysdatabases");
@@ -346,7 +347,13 @@ class Translator
                 default:
                     {
                         bool typePos = Types.Contains(x.V) && IsTypePosition(t, i, ddl, castDepth.Count > 0 && castDepth.Peek() == depth);
-                        if (typePos) { o = TypeAt(t, ref i); break; }
+                        if (typePos)
+                        {
+                            bool column = ddl && !(prev != null && prev.Is("AS"));
+                            o = TypeAt(t, ref i);
+                            if (column && (o.StartsWith("varchar") || o.StartsWith("char") || o == "text")) o += " COLLATE tsql_ci";
+                            break;
+                        }
                         if (x.K == TK.Word && next != null && next.IsOp("(") && !TableBefore(prev) && !(prev != null && prev.IsOp(".")))
                         {
                             if (x.Is("CAST")) castDepth.Push(depth + 1);
@@ -354,7 +361,12 @@ class Translator
                             break;
                         }
                         if (x.K == TK.Word && x.V.StartsWith("#")) { o = Quote(x.V); break; }
-                        if (x.K == TK.Word && Keywords.Contains(x.V) && !(prev != null && prev.IsOp("."))) { o = x.Is("LIKE") ? "ILIKE" : x.U; break; }
+                        if (x.K == TK.Word && Keywords.Contains(x.V) && !(prev != null && prev.IsOp(".")))
+                        {
+                            // LIKE ignores case; the pattern's explicit collation lets it run on columns of tsql_ci.
+                            if (x.Is("LIKE")) { o = "ILIKE"; likeDepth = depth; } else o = x.U;
+                            break;
+                        }
                         if (x.K == TK.Word && x.V.Equals("SYSTEM_USER", StringComparison.OrdinalIgnoreCase)) { o = "suser_sname()"; break; }
                         bool qualified = prev != null && prev.IsOp(".");
                         string schemaName = qualified && i >= 2 ? t[i - 2].V.ToLowerInvariant() : null;
@@ -364,6 +376,9 @@ class Translator
             }
             if (sb.Length > 0) sb.Append(' ');
             sb.Append(o);
+            if (likeDepth >= 0 && !x.Is("LIKE") && depth == likeDepth && (next == null || next.IsOp(",") || next.IsOp(")") || next.IsOp(";") || (next.K == TK.Op && char.IsLetter(next.V[0]))
+                || (next.K == TK.Word && Keywords.Contains(next.V) && !(i + 2 < t.Count && t[i + 2].IsOp("(")))))
+            { sb.Append(" COLLATE \"C\""); likeDepth = -1; }
         }
         return sb.ToString();
     }
@@ -438,6 +453,7 @@ class Translator
                 else if ((t[i + 2].K is TK.Word or TK.Ident) && i + 4 < t.Count && t[i + 3].IsOp(".") && (t[i + 4].K is TK.Word or TK.Ident)) { t.RemoveRange(i, 2); x = t[i]; }
             }
             if (x.Is("COLLATE") && i + 1 < t.Count) { t.RemoveRange(i, 2); i--; continue; }
+            if (x.Is("ORDER") && i + 1 < t.Count && t[i + 1].Is("BY")) { NullsAsSqlServer(t, i + 2); continue; }
             if (x.Is("TOP") && i > 0)
             {
                 int j = i + 1; List<Tok> n;
@@ -487,6 +503,8 @@ class Translator
             }
             if ((x.Is("DATEADD") || x.Is("DATEDIFF") || x.Is("DATEPART") || x.Is("DATENAME")) && i + 2 < t.Count && t[i + 1].IsOp("(") && t[i + 2].K == TK.Word)
             { t[i + 2] = new Tok(TK.Str, t[i + 2].V.ToLowerInvariant(), 0, 0); continue; }
+            if (x.Is("REPLACE") && i + 1 < t.Count && t[i + 1].IsOp("(") && (i == 0 || !t[i - 1].IsOp(".")))
+            { t.Insert(Arg1End(t, i + 1), Op(") COLLATE \"C\"")); t.Insert(i + 2, Op("( ")); continue; }
             if (x.Is("COUNT") && i + 1 < t.Count && t[i + 1].IsOp("(") && (i == 0 || !t[i - 1].IsOp(".")))
             {
                 int m = Match(t, i + 1);
@@ -515,6 +533,35 @@ class Translator
                 for (int k = m - 1; k > i + 1; k--) if (t[k].Is("ASC") || t[k].Is("DESC")) t.RemoveAt(k);
             }
         }
+    }
+
+    /// <summary>SQL Server sorts NULL below every value: NULLS FIRST ascending, NULLS LAST descending.</summary>
+    static void NullsAsSqlServer(List<Tok> t, int k)
+    {
+        int d = 0;
+        for (; k <= t.Count; k++)
+        {
+            var x = k < t.Count ? t[k] : null;
+            bool end = x == null || (d == 0 && (x.IsOp(")") || x.IsOp(";") || x.IsOp("LIMIT") || x.Is("OFFSET") || x.Is("FOR") || x.Is("UNION") || x.Is("EXCEPT") || x.Is("INTERSECT") || x.Is("OPTION")));
+            if (end || (d == 0 && x.IsOp(",")))
+            {
+                t.Insert(k, Op(t[k - 1].Is("DESC") ? "NULLS LAST" : "NULLS FIRST")); k++;
+                if (end) return;
+                continue;
+            }
+            if (x.IsOp("(")) d++; else if (x.IsOp(")")) d--;
+        }
+    }
+
+    static int Arg1End(List<Tok> t, int open)
+    {
+        int d = 0;
+        for (int j = open; j < t.Count; j++)
+        {
+            if (t[j].IsOp("(")) d++; else if (t[j].IsOp(")")) { d--; if (d == 0) return j; }
+            else if (d == 1 && t[j].IsOp(",")) return j;
+        }
+        return t.Count;
     }
 
     public static List<List<Tok>> SplitArgs(List<Tok> t, int open, int close)

@@ -15,6 +15,8 @@ CREATE OPERATOR public.= (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tsql
 CREATE OPERATOR public.<> (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tsql_bool_ne, COMMUTATOR = <>);
 CREATE OPERATOR public.= (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql_int_eq, COMMUTATOR = =);
 CREATE OPERATOR public.<> (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql_int_ne, COMMUTATOR = <>);
+-- Text columns compare as SQL Server's default collation does: without regard to case.
+CREATE COLLATION public.tsql_ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
 -- Stored procedures and views are kept as their T-SQL text.
 CREATE TABLE public.tsql_procedures (id serial PRIMARY KEY, name text NOT NULL UNIQUE, definition text NOT NULL);
 CREATE TABLE public.tsql_views (name text PRIMARY KEY, definition text NOT NULL);
@@ -27,7 +29,7 @@ CREATE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE sql VOLATILE AS
 CREATE FUNCTION public.len(text) RETURNS int LANGUAGE sql IMMUTABLE AS $$SELECT length(rtrim($1, ' '))$$;
 CREATE FUNCTION public.datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1) * 2';
 CREATE FUNCTION public.charindex(text, text, int DEFAULT 1) RETURNS int LANGUAGE sql IMMUTABLE AS
-  'SELECT CASE WHEN strpos(lower(substr($2, greatest($3, 1))), lower($1)) = 0 THEN 0 ELSE strpos(lower(substr($2, greatest($3, 1))), lower($1)) + greatest($3, 1) - 1 END';
+  $$SELECT CASE WHEN strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) = 0 THEN 0 ELSE strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) + greatest($3, 1) - 1 END$$;
 CREATE FUNCTION public.dateadd(text, double precision, timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS
   $$SELECT $3 + $2 * ('1 ' || CASE $1 WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month'
     WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute'
