@@ -82,6 +82,7 @@ namespace SqlServerStandIn.Tests
                 Assert.Equal(2, Exec(c, "UPDATE dbo.Counted SET Name = Name + '!' WHERE ID > 1"));
                 Assert.Equal(0, Exec(c, "DELETE dbo.Counted WHERE ID = 99"));
                 Assert.Equal(2, new SqlCommand("UPDATE dbo.Counted SET Name = 'x' WHERE ID < 3 SELECT @@ROWCOUNT", c).ExecuteScalar());
+                Assert.Equal(3, new SqlCommand("SELECT ID FROM dbo.Counted WHERE Name = N'C!'", c).ExecuteScalar());
                 var missing = Assert.Throws<SqlException>(() => Exec(c, "SELECT * FROM dbo.NoSuchTable"));
                 Assert.Equal(208, missing.Number);
                 Assert.Contains("NoSuchTable", missing.Message);
