@@ -5,7 +5,7 @@ Imports Telerik.Web.Mvc
 Imports Telerik.Web.Mvc.UI
 
 Public Class ADController
-    Inherits Controller
+    Inherits System.Web.Mvc.Controller
 
     Dim Context As ADService
 

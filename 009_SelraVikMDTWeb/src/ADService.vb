@@ -6,11 +6,11 @@ Public Class ADService
     Private logger As NLog.Logger = NLog.LogManager.GetCurrentClassLogger
 
     Public Sub New()
-        Dim Configuration As Global.SelraVik.MDT.Web.SelraVik.MDT.Web.Configuration
+        Dim Configuration As SelraVik.MDT.Web.Configuration
 
         Configuration = Utilities.GetConfiguration
 
-        ADContext = New AD.Controller
+        ADContext = New AD.Controller(Configuration.ADDomain, Configuration.ADUsername, Configuration.ADPassword)
     End Sub
 
     Public Sub New(ADDomain As String, ADUsername As String, ADPassword As String)

@@ -4,6 +4,32 @@ Imports System.Web.Mvc
 Imports SelraVik.Web
 
 ''' <summary>
+''' An application in an identity's list of applications, incl. its sequence.
+''' </summary>
+Public Class Settings_ApplicationModel
+    Implements ISettings_Element
+
+    Public Property ID As Integer Implements ISettings_Element.ID
+    Public Property Sequence As Integer Implements ISettings_Element.Sequence
+    Public Property [Type] As String Implements ISettings_Element.Type
+    Public Property Value As String
+
+    Public ReadOnly Property ElementType As String Implements ISettings_Element.ElementType
+        Get
+            Return "Settings_Application"
+        End Get
+    End Property
+End Class
+
+''' <summary>
+''' An application found in the application catalog or in a site's database.
+''' </summary>
+Public Class ApplicationListModel
+    Public Property ApplicationID As String
+    Public Property ApplicationName As String
+End Class
+
+''' <summary>
 ''' Identity fields and the application list that belongs to that identity.
 ''' </summary>
 Public Class Settings_ApplicationListModel

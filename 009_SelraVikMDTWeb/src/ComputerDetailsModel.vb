@@ -3,6 +3,13 @@ Imports System.Web.Mvc
 Imports SelraVik.Web
 
 ''' <summary>
+''' Model class to display the list of computers.
+''' </summary>
+Public Class ComputerDetailsListModel
+    Public Property AccessLevelSet As AccessLevelSet
+End Class
+
+''' <summary>
 ''' Model class to display/edit Database computer details.
 ''' </summary>
 ''' <remarks></remarks>

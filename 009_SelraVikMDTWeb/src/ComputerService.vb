@@ -15,6 +15,19 @@ Public Class ComputerService
         _ComputerRepository = ComputerRepository
     End Sub
 
+    ''' <summary>
+    ''' An empty search string returns every computer; otherwise a computer matches when its
+    ''' description, asset tag, UUID, serial number or MAC address contains the text.
+    ''' </summary>
+    Public Function GetComputers(Optional SearchString As String = "") As IQueryable(Of ComputerDetailsModel)
+        Dim computers = _ComputerRepository.Get()
+        If Not String.IsNullOrEmpty(SearchString) Then
+            computers = computers.Where(Function(c) c.Description.Contains(SearchString) Or c.AssetTag.Contains(SearchString) Or c.UUID.Contains(SearchString) Or c.SerialNumber.Contains(SearchString) Or c.MacAddress.Contains(SearchString))
+        End If
+        Return From c In computers
+               Select New ComputerDetailsModel With {.ID = c.ID, .Description = c.Description, .AssetTag = c.AssetTag, .UUID = c.UUID, .SerialNumber = c.SerialNumber, .MacAddress = c.MacAddress}
+    End Function
+
     Public Function GetComputer(ID As Integer) As ComputerDetailsModel
         Dim _Computer As MDTModel.ComputerIdentity
         Dim _ComputerModel As ComputerDetailsModel

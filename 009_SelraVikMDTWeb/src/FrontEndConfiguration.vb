@@ -2,7 +2,7 @@ Imports System.Configuration
 Imports System.Runtime.CompilerServices
 Imports System.Web.Configuration
 Public Class FrontEndConfiguration
-    Private _config As Configuration
+    Private _config As System.Configuration.Configuration
     Private _AppSettings As AppSettingsSection
 
 
@@ -46,7 +46,7 @@ Public Class FrontEndConfiguration
     Public Sub UpdateAppSettings()
         Dim val As AppSettingsSection
         ' Update the AppSettings
-        Dim oConfig As Configuration = WebConfigurationManager.OpenWebConfiguration("/configTarget")
+        Dim oConfig As System.Configuration.Configuration = WebConfigurationManager.OpenWebConfiguration("/configTarget")
         val = oConfig.GetSection("FrontEndSettings")
 
         ' The new key is numbered by the current count: with 3 settings it adds key_3 = value_3.

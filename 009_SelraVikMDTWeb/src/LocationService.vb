@@ -15,6 +15,18 @@ Public Class LocationService
         _LocationRepository = LocationRepository
     End Sub
 
+    ''' <summary>
+    ''' An empty search string returns every location; otherwise those whose name contains the text.
+    ''' </summary>
+    Public Function GetLocations(Optional SearchString As String = "") As IQueryable(Of LocationDetailsModel)
+        Dim locations = _LocationRepository.Get()
+        If Not String.IsNullOrEmpty(SearchString) Then
+            locations = locations.Where(Function(l) l.Location.Contains(SearchString))
+        End If
+        Return From l In locations
+               Select New LocationDetailsModel With {.ID = l.ID, .Location = l.Location}
+    End Function
+
     Public Function GetLocation(ID As Integer) As LocationDetailsModel
         Dim _Location As MDTModel.LocationIdentity
         Dim _LocationModel As LocationDetailsModel

@@ -155,7 +155,7 @@ Public Class MDTHub
 
                     SCCMSiteDetails.Default = True
 
-                    Caller.SetStatus("Storing information")
+                    Caller.setStatus("Storing information")
                     SCCMSiteSvc.UpdateSCCMSite(SCCMSiteDetails)
 
                     ' Site Info updated
@@ -240,7 +240,7 @@ Public Class MDTHub
 
                                         SCCMSite.Default = False
 
-                                        Caller.SetStatus("Storing information")
+                                        Caller.setStatus("Storing information")
                                         SCCMSiteSvc.UpdateSCCMSite(SCCMSite)
                                     End If
                                 Else

@@ -15,6 +15,19 @@ Public Class MakeModelService
         _MakeModelRepository = MakeModelRepository
     End Sub
 
+    ''' <summary>
+    ''' An empty search string returns every make/model; otherwise those whose make or model contains
+    ''' the text.
+    ''' </summary>
+    Public Function GetMakeModels(Optional SearchString As String = "") As IQueryable(Of MakeModelDetailsModel)
+        Dim makeModels = _MakeModelRepository.Get()
+        If Not String.IsNullOrEmpty(SearchString) Then
+            makeModels = makeModels.Where(Function(m) m.Make.Contains(SearchString) Or m.Model.Contains(SearchString))
+        End If
+        Return From m In makeModels
+               Select New MakeModelDetailsModel With {.ID = m.ID, .Make = m.Make, .Model = m.Model}
+    End Function
+
     Public Function GetMakeModel(ID As Integer) As MakeModelDetailsModel
         Dim _MakeModel As MDTModel.MakeModelIdentity
         Dim _MakeModelModel As MakeModelDetailsModel

@@ -3,6 +3,24 @@ Imports SelraVik.MDT.Model
 Imports System.Web.Mvc
 Imports SelraVik.Web
 
+''' <summary>
+''' A package in an identity's list of packages, incl. its sequence.
+''' </summary>
+Public Class Settings_PackageModel
+    Implements ISettings_Element
+
+    Public Property ID As Integer Implements ISettings_Element.ID
+    Public Property Sequence As Integer Implements ISettings_Element.Sequence
+    Public Property [Type] As String Implements ISettings_Element.Type
+    Public Property Value As String
+
+    Public ReadOnly Property ElementType As String Implements ISettings_Element.ElementType
+        Get
+            Return "Settings_Package"
+        End Get
+    End Property
+End Class
+
 Public Class Settings_PackageListModel
 
     Public Property IdentityType As String

@@ -24,7 +24,7 @@ Public Class PackageService
         Dim SCCMConnectionString As String = Utilities.CreateConnectionString(Servername, Databasename, IntegratedSecurity, Username, Password, Utilities.ConnectionStringType.SQLConnection)
         _SCCM2007Repository = New SCCM2007Repository(SCCMConnectionString)
 
-        Dim packages = _SCCM2007Repository.Search(SearchString)
+        Dim packages = _SCCM2007Repository.Search(SearchString, "", "")
 
         ' Name, manufacturer, version and language come from the linked v_Package row. The result
         ' stays an IQueryable, so the mapping runs when the caller enumerates it.

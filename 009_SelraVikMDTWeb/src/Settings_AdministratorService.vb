@@ -20,6 +20,15 @@ Public Class Settings_AdministratorService
         _Settings_AdministratorRepository = Settings_AdministratorRepository
     End Sub
 
+    ''' <summary>
+    ''' The identity's administrators in sequence order.
+    ''' </summary>
+    Public Function GetList(ByVal IdentityType As String, ByVal IdentityID As Integer) As IQueryable(Of Settings_AdministratorModel)
+        Return From a In _Settings_AdministratorRepository.Get(Left(IdentityType, 1), IdentityID)
+               Order By a.Sequence
+               Select New Settings_AdministratorModel With {.ID = a.ID, .Sequence = a.Sequence, .Type = IdentityType, .Value = a.Administrators}
+    End Function
+
     Public Function [Get](ByVal IdentityType As String, ByVal IdentityID As Integer, ByVal Sequence As Integer) As Settings_AdministratorModel
         Dim Settings_Administrator As Settings_Administrator = _Settings_AdministratorRepository.Get(Left(IdentityType, 1), IdentityID, Sequence)
         Dim Settings_AdministratorView As New Settings_AdministratorModel

@@ -32,6 +32,15 @@ Public Class Settings_ApplicationService
     ''' Expects a matching entry. With none, Settings_Application is Nothing and the lookup below
     ''' throws.
     ''' </summary>
+    ''' <summary>
+    ''' The identity's applications in sequence order.
+    ''' </summary>
+    Public Function GetList(ByVal IdentityType As String, ByVal IdentityID As Integer) As IQueryable(Of Settings_ApplicationModel)
+        Return From a In _Settings_ApplicationRepository.Get(Left(IdentityType, 1), IdentityID)
+               Order By a.Sequence
+               Select New Settings_ApplicationModel With {.ID = a.ID, .Sequence = a.Sequence, .Type = IdentityType, .Value = a.Applications}
+    End Function
+
     Public Function [Get](ByVal IdentityType As String, ByVal IdentityID As Integer, ByVal Sequence As Integer) As Settings_ApplicationFormModel
         Dim Settings_Application As Settings_Application = _Settings_ApplicationRepository.Get(Left(IdentityType, 1), IdentityID, Sequence)
         Dim Application As SelraVik.MDT.Model.Application

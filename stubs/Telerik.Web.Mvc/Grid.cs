@@ -54,7 +54,8 @@ namespace Telerik.Web.Mvc
             if (data == null || model is string) return;
 
             var request = filterContext.HttpContext.Request;
-            var rows = data.Cast<object>().ToList();
+            var rows = new List<object>();
+            foreach (var row in data) rows.Add(row);
             int total = grid != null && grid.Total >= 0 ? grid.Total : rows.Count;
             if (grid == null || grid.Total < 0)
             {

@@ -231,7 +231,7 @@ Namespace Areas.Admin
                     ' Entities must not be Nothing.
                     For Each User_ID In Users
                         If Entities.Count > 0 Then
-                            For Each Entity In Entities
+                            For Each Entity As String In Entities
                                 Dim Assignment As New AccessRoleMember
                                 Assignment.AccessRoleID = AccessRole.ID
                                 ' User and entity IDs arrive as strings. Convert.ToInt32 throws

@@ -124,7 +124,7 @@ Namespace Areas.Admin.Controllers
         Function _List(ByVal Administrator As String) As ActionResult
             Dim model = Context.GetAdministratorReferences(Administrator)
 
-            Return View(New GridModel(Of Settings_AdministratorModel)(model))
+            Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
 
         End Function
 

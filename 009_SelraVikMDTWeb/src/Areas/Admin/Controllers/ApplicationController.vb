@@ -146,7 +146,7 @@ Namespace Areas.Admin.Controllers
         <GridAction()> _
         Function _List(ByVal Application As String) As ActionResult
             Dim model = Context.GetApplicationReferences(Application)
-            Return View(New GridModel(Of Settings_ApplicationModel)(model))
+            Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
         End Function
 
         Function Upload() As ActionResult
