@@ -48,7 +48,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
 
@@ -95,7 +95,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function HelloWorld(ByVal logmethod As Action(Of String)) As Boolean
