@@ -266,7 +266,7 @@ class Translator
         "float","real","image","varbinary","binary","sysname","xml","sql_variant","timestamp","rowversion" };
 
     static readonly Dictionary<string, string> Functions = new(StringComparer.OrdinalIgnoreCase) {
-        ["ISNULL"] = "COALESCE", ["LEN"] = "len", ["GETDATE"] = "getdate", ["NEWID"] = "newid", ["SUBSTRING"] = "substr",
+        ["ISNULL"] = "COALESCE", ["SUM"] = "tsql_sum", ["LEN"] = "len", ["GETDATE"] = "getdate", ["NEWID"] = "newid", ["SUBSTRING"] = "substr",
         ["CEILING"] = "ceil", ["USER_NAME"] = "suser_sname", ["SUSER_NAME"] = "suser_sname", ["SYSTEM_USER"] = "suser_sname" };
 
     /// <summary>T-SQL type name (lower case, no size) to PostgreSQL; size and "(max)" are handled by the caller.</summary>

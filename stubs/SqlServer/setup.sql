@@ -17,6 +17,15 @@ CREATE OPERATOR public.= (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql
 CREATE OPERATOR public.<> (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql_int_ne, COMMUTATOR = <>);
 -- Text columns compare as SQL Server's default collation does: without regard to case.
 CREATE COLLATION public.tsql_ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+-- SUM keeps its argument's type as in T-SQL (SUM of int is int), where PostgreSQL widens it.
+CREATE AGGREGATE public.tsql_sum(integer) (SFUNC = int4pl, STYPE = integer);
+CREATE AGGREGATE public.tsql_sum(bigint) (SFUNC = int8pl, STYPE = bigint);
+CREATE FUNCTION public.tsql_sum_int2(integer, smallint) RETURNS integer LANGUAGE sql IMMUTABLE AS
+  'SELECT CASE WHEN $2 IS NULL THEN $1 ELSE coalesce($1, 0) + $2 END';
+CREATE AGGREGATE public.tsql_sum(smallint) (SFUNC = tsql_sum_int2, STYPE = integer);
+CREATE AGGREGATE public.tsql_sum(numeric) (SFUNC = numeric_add, STYPE = numeric);
+CREATE AGGREGATE public.tsql_sum(double precision) (SFUNC = float8pl, STYPE = double precision);
+CREATE AGGREGATE public.tsql_sum(real) (SFUNC = float4pl, STYPE = real);
 -- Stored procedures and views are kept as their T-SQL text.
 CREATE TABLE public.tsql_procedures (id serial PRIMARY KEY, name text NOT NULL UNIQUE, definition text NOT NULL);
 CREATE TABLE public.tsql_views (name text PRIMARY KEY, definition text NOT NULL);
