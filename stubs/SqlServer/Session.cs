@@ -60,7 +60,13 @@ partial class Session
                         io.Write(0x04, PreLogin(mars));
                         continue;
                     case 0x10: Login(data, w); break;
-                    case 0x01: Request(w, () => { var r = new TdsReader(data); r.SkipAllHeaders(); RunBatch(r.Chars((data.Length - r.P) / 2), new Ctx(), w); }, false); break;
+                    case 0x01:
+                        Request(w, () =>
+                        {
+                            var r = new TdsReader(data); r.SkipAllHeaders();
+                            try { RunBatch(r.Chars((data.Length - r.P) / 2), new Ctx(), w); } catch (ReturnSignal) { }
+                        }, false);
+                        break;
                     case 0x03: Request(w, () => Rpc(data, w), true); break;
                     case 0x0E: Request(w, () => TransactionRequest(data, w), false); break;
                     case 0x06: w.Done(0xFD, 0x20, 0, 0); break;
@@ -78,7 +84,7 @@ partial class Session
     void Request(TdsWriter w, Action body, bool rpc)
     {
         try { lock (c) body(); }
-        catch (Exception e) when (e is TSqlError or PostgresException or NpgsqlException or FormatException or InvalidCastException or OverflowException)
+        catch (Exception e) when (e is not IOException)
         {
             var (num, msg) = ErrorOf(e);
             if (Trace) Console.WriteLine($"error {num}: {msg}");
@@ -90,6 +96,7 @@ partial class Session
     static (int, string) ErrorOf(Exception e)
     {
         if (e is TSqlError t) return (t.Number, t.Message);
+        if (e is BreakSignal) return (135, "Cannot use a BREAK statement outside the scope of a WHILE statement.");
         if (e is PostgresException p)
         {
             int num = p.SqlState switch
