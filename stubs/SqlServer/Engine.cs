@@ -420,13 +420,14 @@ partial class Session
     /// <summary>Runs one rewritten statement and sends its rows (if any) and a DONE with the true count.</summary>
     void RunSql(string sql, Ctx ctx, TdsWriter w, int curCmd, Translator tr = null)
     {
+        var tiny = Cat().TinyInts; // before the reader holds the connection
         using var cmd = Command(sql, ctx, tr);
         using var r = cmd.ExecuteReader();
         long count = 0;
         do
         {
             if (r.FieldCount == 0) continue;
-            var cols = Columns(r, Cat().TinyInts);
+            var cols = Columns(r, tiny);
             w.ColMetadata(cols);
             var vals = new object[r.FieldCount];
             while (r.Read()) { r.GetValues(vals); w.Row(cols, vals); count++; }
