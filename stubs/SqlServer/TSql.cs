@@ -416,7 +416,7 @@ class Translator
         switch (v.ToUpperInvariant())
         {
             case "@@ROWCOUNT": return RowCount.ToString();
-            case "@@IDENTITY": return "lastval()";
+            case "@@IDENTITY": return "scope_identity()";
             case "@@ERROR": return "0";
             case "@@TRANCOUNT": return TranCount.ToString();
             case "@@SPID": return "pg_backend_pid()";

@@ -34,7 +34,8 @@ CREATE FUNCTION public.getdate() RETURNS timestamp LANGUAGE sql VOLATILE AS 'SEL
 CREATE FUNCTION public.getutcdate() RETURNS timestamp LANGUAGE sql VOLATILE AS $$SELECT now() AT TIME ZONE 'UTC'$$;
 CREATE FUNCTION public.sysdatetime() RETURNS timestamp LANGUAGE sql VOLATILE AS 'SELECT localtimestamp';
 CREATE FUNCTION public.newid() RETURNS uuid LANGUAGE sql VOLATILE AS 'SELECT gen_random_uuid()';
-CREATE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE sql VOLATILE AS 'SELECT lastval()::numeric';
+CREATE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE plpgsql VOLATILE AS
+  $$BEGIN RETURN lastval(); EXCEPTION WHEN object_not_in_prerequisite_state THEN RETURN NULL; END$$;
 CREATE FUNCTION public.len(text) RETURNS int LANGUAGE sql IMMUTABLE AS $$SELECT length(rtrim($1, ' '))$$;
 CREATE FUNCTION public.datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1) * 2';
 CREATE FUNCTION public.charindex(text, text, int DEFAULT 1) RETURNS int LANGUAGE sql IMMUTABLE AS
