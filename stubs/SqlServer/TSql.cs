@@ -370,7 +370,9 @@ class Translator
                         if (x.K == TK.Word && x.V.Equals("SYSTEM_USER", StringComparison.OrdinalIgnoreCase)) { o = "suser_sname()"; break; }
                         bool qualified = prev != null && prev.IsOp(".");
                         string schemaName = qualified && i >= 2 ? t[i - 2].V.ToLowerInvariant() : null;
-                        o = Quote(schemaName is "information_schema" or "sys" || (system && Catalog.SystemNames.Contains(x.V.ToLowerInvariant())) ? x.V.ToLowerInvariant() : Catalog.Case(x.V));
+                        // An alias (after AS) is named as written, as the result columns SQL Server returns.
+                        o = Quote(schemaName is "information_schema" or "sys" || (system && Catalog.SystemNames.Contains(x.V.ToLowerInvariant())) ? x.V.ToLowerInvariant()
+                            : prev != null && prev.Is("AS") ? x.V : Catalog.Case(x.V));
                         break;
                     }
             }

@@ -17,6 +17,11 @@ CREATE OPERATOR public.= (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql
 CREATE OPERATOR public.<> (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = tsql_int_ne, COMMUTATOR = <>);
 -- Text columns compare as SQL Server's default collation does: without regard to case.
 CREATE COLLATION public.tsql_ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+-- datetime plus or minus a number of days.
+CREATE FUNCTION public.tsql_add_days(timestamp, double precision) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$SELECT $1 + $2 * interval '1 day'$$;
+CREATE FUNCTION public.tsql_sub_days(timestamp, double precision) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$SELECT $1 - $2 * interval '1 day'$$;
+CREATE OPERATOR public.+ (LEFTARG = timestamp, RIGHTARG = double precision, FUNCTION = tsql_add_days);
+CREATE OPERATOR public.- (LEFTARG = timestamp, RIGHTARG = double precision, FUNCTION = tsql_sub_days);
 -- SUM keeps its argument's type as in T-SQL (SUM of int is int), where PostgreSQL widens it.
 CREATE AGGREGATE public.tsql_sum(integer) (SFUNC = int4pl, STYPE = integer);
 CREATE AGGREGATE public.tsql_sum(bigint) (SFUNC = int8pl, STYPE = bigint);
