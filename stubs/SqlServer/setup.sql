@@ -94,7 +94,8 @@ CREATE VIEW sys.columns AS
 CREATE VIEW sys.schemas AS SELECT 1 AS schema_id, 'dbo'::text AS name;
 CREATE VIEW dbo.syscolumns AS SELECT object_id AS id, name, column_id AS colid FROM sys.columns;
 CREATE VIEW dbo.sysdatabases AS
-  SELECT d.datname::text AS name, (d.oid::bigint % 32768)::smallint AS dbid, localtimestamp(3) AS crdate
+  SELECT d.datname::text AS name, (d.oid::bigint % 32768)::smallint AS dbid,
+    (pg_stat_file('base/' || d.oid || '/PG_VERSION')).modification::timestamp(3) AS crdate
     FROM pg_database d WHERE NOT d.datistemplate AND d.datname <> 'postgres';
 CREATE VIEW sys.databases AS SELECT name, dbid::int AS database_id, crdate AS create_date FROM dbo.sysdatabases;
 CREATE FUNCTION public.objectproperty(int, text) RETURNS int LANGUAGE sql STABLE AS $$
