@@ -26,7 +26,7 @@ Public Class SMS_R_SystemRepository
         End If
 
         If Not String.IsNullOrEmpty(UUID) Then
-            searchProperties.Add("SMSBIOSGUID", UUID)
+            searchProperties.Add("SMBIOSGUID", UUID)
         End If
 
         ' At least one argument must be non-empty. Otherwise an ArgumentNullException without
