@@ -92,12 +92,12 @@ namespace System.Management
                     members.AddRange(q.Run(ns).Select(b => b.Get("ResourceID")).Where(v => v != null).Select(v => Convert.ToUInt32(v)));
                 }
             }
-            SetMembers(ns, coll, id, members.Distinct().ToList(), Rules(coll).Count > 0);
+            SetMembers(ns, coll, id, members.Distinct().ToList());
         }
-        static void SetMembers(WmiNamespace ns, WmiBag coll, string id, List<uint> members, bool replace)
+        static void SetMembers(WmiNamespace ns, WmiBag coll, string id, List<uint> members)
         {
             var old = ns.Instances("SMS_FullCollectionMembership").Where(m => Wql.Compare(m.Get("CollectionID"), id) == 0).ToList();
-            if (replace) foreach (var m in old.Where(m => !members.Contains(Convert.ToUInt32(m.Get("ResourceID"))))) ns.Remove(m);
+            foreach (var m in old.Where(m => !members.Contains(Convert.ToUInt32(m.Get("ResourceID"))))) ns.Remove(m);
             var direct = Rules(coll).Where(r => WmiRepository.IsA(r.Bag.ClassName, "SMS_CollectionRuleDirect")).Select(r => Convert.ToUInt32(r.Bag.Get("ResourceID"))).ToList();
             foreach (var rid in members.Where(r => !old.Any(m => Convert.ToUInt32(m.Get("ResourceID")) == r)))
             {
@@ -412,7 +412,7 @@ namespace System.Management
             Def("SMS_Collection", "DeleteAllMembers", "", c =>
             {
                 c.Target.Set("CollectionRules", Rules(c.Target).Where(r => !WmiRepository.IsA(r.Bag.ClassName, "SMS_CollectionRuleDirect")).ToArray());
-                SetMembers(c.Ns, c.Target, S(c.Target.Get("CollectionID")), new List<uint>(), true);
+                Evaluate(c.Ns, c.Target);
             });
             Def("SMS_Collection", "RequestRefresh", "includesubcollections", c =>
             {
