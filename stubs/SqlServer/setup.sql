@@ -44,7 +44,7 @@ CREATE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE plpgsql VOLATIL
 CREATE FUNCTION public.len(text) RETURNS int LANGUAGE sql IMMUTABLE AS $$SELECT length(rtrim($1, ' '))$$;
 CREATE FUNCTION public.datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1) * 2';
 CREATE FUNCTION public.charindex(text, text, int DEFAULT 1) RETURNS int LANGUAGE sql IMMUTABLE AS
-  $$SELECT CASE WHEN strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) = 0 THEN 0 ELSE strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) + greatest($3, 1) - 1 END$$;
+  $$SELECT CASE WHEN $1 = '' THEN 0 WHEN strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) = 0 THEN 0 ELSE strpos(lower(substr($2, greatest($3, 1))) COLLATE "C", lower($1)) + greatest($3, 1) - 1 END$$;
 CREATE FUNCTION public.dateadd(text, double precision, timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS
   $$SELECT $3 + $2 * ('1 ' || CASE $1 WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month'
     WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute'
