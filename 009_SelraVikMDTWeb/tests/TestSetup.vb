@@ -6,8 +6,8 @@ Imports SelraVik.MDT.Model
 
 ''' <summary>
 ''' Runs a Shared function inside a web application of its own (a new application domain hosted by
-''' ASP.NET) whose web.config holds the given application settings, the way the web program reads
-''' them.
+''' ASP.NET, with the program's assets/sql scripts) whose web.config holds the given application
+''' settings, the way the web program reads them.
 ''' </summary>
 Public Class SettingsDomain
     Implements IDisposable
@@ -26,7 +26,11 @@ Public Class SettingsDomain
         For Each assembly In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
             File.Copy(assembly, Path.Combine(_Root, "bin", Path.GetFileName(assembly)))
         Next
-        _Runner = CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Runner), "/", _Root), Runner)
+        For Each sqlFile In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "assets", "sql"))
+            Directory.CreateDirectory(Path.Combine(_Root, "assets", "sql"))
+            File.Copy(sqlFile, Path.Combine(_Root, "assets", "sql", Path.GetFileName(sqlFile)))
+        Next
+        _Runner = CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Runner), "/", _Root & Path.DirectorySeparatorChar), Runner)
     End Sub
 
     Public Function Run(Of T)(Code As Func(Of T)) As T
@@ -69,7 +73,7 @@ Public Class MDTDatabase
         Using connection As New SqlConnection(Utilities.CreateConnectionString(Server, Name, False, "sa", "sa", Utilities.ConnectionStringType.SQLConnection))
             connection.Open()
             For Each sqlScript In {"BDDAdminDB.sql", "UpgradeMDTDB6.sql"}
-                Using reader As New StreamReader(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sqlScript))
+                Using reader As New StreamReader(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "assets", "sql", sqlScript))
                     For Each batch In New SQLBatchReader(reader).ReadAll
                         Call New SqlCommand(batch, connection).ExecuteNonQuery()
                     Next
