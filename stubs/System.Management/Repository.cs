@@ -579,7 +579,7 @@ namespace System.Management
                 var c = pattern[i];
                 if (c == '%') sb.Append(".*");
                 else if (c == '_') sb.Append('.');
-                else if (c == '[') { var e = pattern.IndexOf(']', i); if (e < 0) { sb.Append(@"\["); continue; } var set = pattern.Substring(i + 1, e - i - 1); sb.Append('[').Append(set.StartsWith("^") ? "^" + Regex.Escape(set.Substring(1)) : Regex.Escape(set)).Append(']'); i = e; }
+                else if (c == '[') { var e = pattern.IndexOf(']', i); if (e < 0) { sb.Append(@"\["); continue; } var set = pattern.Substring(i + 1, e - i - 1); sb.Append('[').Append(set.StartsWith("^") ? "^" + set.Substring(1).Replace("\\", "\\\\") : set.Replace("\\", "\\\\")).Append(']'); i = e; }
                 else sb.Append(Regex.Escape(c.ToString()));
             }
             return new Regex(sb.Append('$').ToString(), RegexOptions.IgnoreCase | RegexOptions.Singleline);
