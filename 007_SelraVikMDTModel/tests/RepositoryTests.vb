@@ -105,6 +105,8 @@ Public Class RepositoryTests
         values = New Settings_Repository(Context).Get("C"c, computer.ID).ToList
         Assert.Equal("O'Value", values.Single(Function(s) s.Name = "CustomSetting1").Value)
         Assert.Equal("NO", values.Single(Function(s) s.Name = "OSInstall").Value)
+        ' The settings views were refreshed, so they show the new column.
+        Assert.Equal("O'Value", Context.ExecuteStoreQuery(Of String)("SELECT [CustomSetting1] FROM [dbo].[ComputerSettings] WHERE [ID] = " & computer.ID).Single)
     End Sub
 
     <Fact>
