@@ -14,6 +14,11 @@ Public Class MvcApplication
         ' The hubs (MDTHub, Chat) answer under ~/signalr
         routes.MapHubs()
 
+        ' The lists of an identity, which their controllers redirect to by these names
+        For Each name In {"Applications", "Administrators", "Gateways", "ADSites"}
+            routes.MapRoute(name, name & "/{IdentityType}/{IdentityID}", New With {.controller = name, .action = "Index"})
+        Next
+
         routes.MapRoute( _
             "Default", _
             "{controller}/{action}/{id}", _

@@ -1,0 +1,13 @@
+<%@ Page Language="VB" MasterPageFile="~/Views/Shared/Site.Master" Inherits="System.Web.Mvc.ViewPage(Of SelraVik.MDT.Web.ComputerDetailsModel)" %>
+<%@ Import Namespace="SelraVik.MDT.Web" %>
+<asp:Content ContentPlaceHolderID="TitleContent" runat="server"><%: Model.Name %></asp:Content>
+<asp:Content ContentPlaceHolderID="MainContent" runat="server">
+    <h2><%: Model.Type %> <%: Model.Name %></h2>
+    <% Using Html.BeginForm("Update", "Computer")%>
+        <%: Html.ValidationSummary(True) %>
+        <%: Html.HiddenFor(Function(m) m.ID) %>
+        <%: Html.EditorForModel() %>
+        <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Save %>" />
+        <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Cancel %>" />
+    <% End Using%>
+</asp:Content>
