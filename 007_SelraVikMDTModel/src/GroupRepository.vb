@@ -142,6 +142,26 @@ Public Class GroupRepository
         End If
     End Sub
 
+    ''' <summary>
+    ''' Links a category to the group after its other categories; an existing link is returned as
+    ''' it is.
+    ''' </summary>
+    Public Function AddCategory(ByVal GroupID As Integer, ByVal CategoryID As Integer) As Categories_Groups
+        Dim Link = (From cg In Me.context.Categories_Groups
+            Where cg.GroupID = GroupID And cg.CategoryID = CategoryID).FirstOrDefault()
+
+        If Link Is Nothing Then
+            Link = New Categories_Groups()
+            Link.GroupID = GroupID
+            Link.CategoryID = CategoryID
+            Link.Sequence = (From cg In Me.context.Categories_Groups Where cg.GroupID = GroupID).Count() + 1
+            Me.context.AddToCategories_Groups(Link)
+            Me.context.SaveChanges()
+        End If
+
+        Return Link
+    End Function
+
     Public Sub UpdateSequence(ByVal GroupID As Integer, ByVal CategoryID As Integer, ByVal Sequence As Integer)
         ' Zero or negative values are ignored silently.
         If GroupID > 0 AndAlso CategoryID > 0 AndAlso Sequence > 0 Then

@@ -164,9 +164,8 @@ Public Class RepositoryTests
         Assert.Equal("List", setting.Type)
 
         Dim group = New GroupRepository(Context).Add("Helpdesk", "")
-        Dim ctx = Context()
-        ctx.AddToCategories_Groups(New Categories_Groups With {.GroupID = group.ID, .CategoryID = category.ID, .Sequence = 1})
-        ctx.SaveChanges()
+        Assert.Equal(1, New GroupRepository(Context).AddCategory(group.ID, category.ID).Sequence)
+        Assert.Equal(1, New GroupRepository(Context).AddCategory(group.ID, category.ID).Sequence)
         Dim stored = New GroupRepository(Context).Get(group.ID)
         Dim linked = stored.Categories_Groups.Single.Category.Settings_Categories.Single
         Assert.Equal(list.ID, linked.ListID)
