@@ -49,21 +49,28 @@ namespace System.DirectoryServices
             var key = target + "\n" + user + "\n" + password;
             lock (Connections)
             {
-                try
+                for (var attempt = 0; ; attempt++)
                 {
-                    if (!Connections.TryGetValue(key, out var conn) || !conn.Connected)
+                    try
                     {
-                        conn = new LdapConnection();
-                        var colon = target.LastIndexOf(':');
-                        conn.Connect(target.Substring(0, colon), int.Parse(target.Substring(colon + 1)));
-                        conn.Bind(3, user ?? "", password ?? "");
-                        Connections[key] = conn;
+                        if (!Connections.TryGetValue(key, out var conn) || !conn.Connected)
+                        {
+                            conn = new LdapConnection();
+                            var colon = target.LastIndexOf(':');
+                            conn.Connect(target.Substring(0, colon), int.Parse(target.Substring(colon + 1)));
+                            conn.Bind(3, user ?? "", password ?? "");
+                            Connections[key] = conn;
+                        }
+                        return op(conn);
                     }
-                    return op(conn);
-                }
-                catch (LdapException ex)
-                {
-                    throw new DirectoryServicesCOMException(ex.ResultCode == LdapException.NO_SUCH_OBJECT ? "There is no such object on the server." : ex.LdapErrorMessage ?? ex.Message, ex.ResultCode);
+                    catch (LdapException ex) when (attempt == 0 && (ex.ResultCode == LdapException.SERVER_DOWN || ex.ResultCode == LdapException.CONNECT_ERROR) && Connections.Remove(key))
+                    {
+                        // a kept connection the server has dropped: connect anew once
+                    }
+                    catch (LdapException ex)
+                    {
+                        throw new DirectoryServicesCOMException(ex.ResultCode == LdapException.NO_SUCH_OBJECT ? "There is no such object on the server." : ex.LdapErrorMessage ?? ex.Message, ex.ResultCode);
+                    }
                 }
             }
         }
