@@ -9,7 +9,7 @@ Public Class IP
         Return ((CLng(Parts(0)) * 256 + CLng(Parts(1))) * 256 + CLng(Parts(2))) * 256 + CLng(Parts(3))
     End Function
 
-    Public Shared Function DecimalToIP(Value As Long) As String
+    Private Shared Function DecimalToIP(Value As Long) As String
         Return String.Format("{0}.{1}.{2}.{3}", (Value >> 24) And 255, (Value >> 16) And 255, (Value >> 8) And 255, Value And 255)
     End Function
 
