@@ -179,3 +179,9 @@ CREATE TABLE [dbo].[Applications] (
     [hide] [bit] NULL
 )
 GO
+
+IF OBJECT_ID(N'[dbo].[MonitoringEvents]') IS NULL
+CREATE TABLE [dbo].[MonitoringEvents] (
+    [ID] [int] IDENTITY(1,1) NOT NULL PRIMARY KEY
+)
+GO

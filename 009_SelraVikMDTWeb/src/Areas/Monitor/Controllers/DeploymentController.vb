@@ -9,7 +9,7 @@ Namespace Areas.Monitor.Controllers
         ' GET: /Monitor/Deployment/
 
         Function Index() As ActionResult
-            Return View()
+            Return View(New SelraVik.MDT.Monitoring.Model.MonitoringEventRepository(GetMDTDBConnectionString(ConnectionStringType.SQLConnection)).Get().ToList)
         End Function
 
     End Class

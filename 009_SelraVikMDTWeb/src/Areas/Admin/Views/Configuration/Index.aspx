@@ -11,5 +11,6 @@
         <li><%: Html.ActionLink("Applications", "Index", "Application")%></li>
         <li><%: Html.ActionLink("Administrators", "Index", "Administrator")%></li>
         <li><%: Html.ActionLink("AD sites", "Index", "ADSite")%></li>
+        <li><%: Html.ActionLink("SCCM sites", "Index", "SCCMSite")%></li>
     </ul>
 </asp:Content>

@@ -1,0 +1,12 @@
+<%@ Page Language="VB" MasterPageFile="~/Views/Shared/Site.Master" Inherits="System.Web.Mvc.ViewPage(Of SelraVik.MDT.Model.Group)" %>
+<asp:Content ContentPlaceHolderID="TitleContent" runat="server">New group</asp:Content>
+<asp:Content ContentPlaceHolderID="MainContent" runat="server">
+    <h2>New group</h2>
+    <% Using Html.BeginForm("Create", "Group") %>
+        <%: Html.ValidationSummary() %>
+        <p><label for="Name"><%: MyRes.MDTResources.Name %></label> <%: Html.TextBoxFor(Function(m) m.Name) %></p>
+        <p><label for="Description"><%: MyRes.MDTResources.Description %></label> <%: Html.TextBoxFor(Function(m) m.Description) %></p>
+        <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Save %>" />
+        <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Cancel %>" />
+    <% End Using %>
+</asp:Content>
