@@ -9,6 +9,7 @@ set -u
 cd "$(dirname "$0")"
 webroot=${WEBROOT:-$PWD/009_SelraVikMDTWeb/bin/webroot}
 export MONO_IOMAP=all PATH="$PWD/stubs:$PATH"
+export LdapServer=${LdapServer:-127.0.0.1:3890}   # the directory stand-in (slapd.sh) for the AD calls, e.g. the OU picker
 
 for project in 009_SelraVikMDTWeb/src stubs/WebServer stubs/EntityResources; do
   dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
