@@ -87,7 +87,7 @@ Namespace Areas.Admin.Controllers
                 Return View(New GridModel(Of ADSiteDetailsModel)(sites))
             Else
                 _logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
             End If
         End Function
 
@@ -121,7 +121,7 @@ Namespace Areas.Admin.Controllers
                 Return View(New GridModel(Of ADSiteDetailsModel)(sites))
             Else
                 _logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
             End If
         End Function
 
@@ -142,7 +142,7 @@ Namespace Areas.Admin.Controllers
                 Return View(New GridModel(Of ADSiteDetailsModel)(sites))
             Else
                 _logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
             End If
 
         End Function

@@ -78,7 +78,7 @@ Namespace Areas.Admin.Controllers
                     Context.DeleteApplicationReference(IdentityType, IdentityID, Sequence)
                 End If
 
-                Return RedirectToAction("List", New With {.Application = Application})
+                Return RedirectToAction("List", New With {.ID = Application})
             Else
                 _logger.Warn("User has no permission to execute requested action")
                 Return RedirectToAction("NoAccess", "Home", New With {.area = ""})

@@ -27,7 +27,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -43,7 +43,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function DeleteSetting(ByVal ID As Integer, ByVal Name As String) As ActionResult
@@ -58,7 +58,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -68,7 +68,7 @@ Namespace Areas.Admin.Controllers
             If (access.UserIsAdmin(User)) Then
             Else
                 logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+                Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
             End If
         End Function
 
@@ -81,7 +81,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function Create(ByVal Category As Category, ByVal SaveChanges As String) As ActionResult
@@ -130,7 +130,7 @@ Namespace Areas.Admin.Controllers
             Else
 
                 logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+                Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
             End If
         End Function
@@ -148,7 +148,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -184,7 +184,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function List(ByVal Category As String) As ActionResult
@@ -201,7 +201,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <GridAction()>

@@ -25,7 +25,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
         End Function
         <AcceptVerbs(HttpVerbs.Post)> _
@@ -56,7 +56,7 @@ Namespace Areas.Admin.Controllers
                 End If
 
                 logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+                Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
             Catch
                 ModelState.AddModelError("Error", String.Format("Error happened while creating the custom setting {0} !", CustomSetting))

@@ -30,7 +30,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
         
         <GridAction()>
@@ -42,7 +42,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home")
+            Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
         End Function 
 
         Function List(Optional ByVal SearchString As String = "") As ActionResult
@@ -53,7 +53,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home")
+            Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
         End Function
 
         <HttpPost()>
@@ -69,7 +69,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function RemoveCategory(ByVal ID As Integer, ByVal CategoryID As Integer) As ActionResult
@@ -84,7 +84,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function [New]() As ActionResult
@@ -96,7 +96,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function Create(ByVal [Group] As Group, ByVal SaveChanges As String) As ActionResult
@@ -144,7 +144,7 @@ Namespace Areas.Admin.Controllers
             Else
 
                 logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+                Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
             End If
         End Function
@@ -162,7 +162,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -198,7 +198,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
     End Class
 

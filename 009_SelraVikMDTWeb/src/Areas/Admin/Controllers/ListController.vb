@@ -26,7 +26,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -41,7 +41,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function DeleteEntry(ByVal ID As Integer, ByVal ListEntryID As Integer) As ActionResult
@@ -56,7 +56,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function [New]() As ActionResult
@@ -68,7 +68,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         Function Create(ByVal List As List, ByVal SaveChanges As String) As ActionResult
@@ -115,7 +115,7 @@ Namespace Areas.Admin.Controllers
             Else
 
                 logger.Warn("User has no permission to execute requested action")
-                Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+                Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
             End If
         End Function
@@ -133,7 +133,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
         <HttpPost()>
@@ -169,7 +169,7 @@ Namespace Areas.Admin.Controllers
             End If
 
             logger.Warn("User has no permission to execute requested action")
-            Return RedirectToAction("NoAccess", "Home", New With {.returnUrl = ""})
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
     End Class
 
