@@ -421,23 +421,37 @@ partial class Session
     void RunSql(string sql, Ctx ctx, TdsWriter w, int curCmd, Translator tr = null)
     {
         var tiny = Cat().TinyInts; // before the reader holds the connection
-        using var cmd = Command(sql, ctx, tr);
-        using var r = cmd.ExecuteReader();
-        long count = 0;
-        do
+        var results = new List<(List<TdsColumn> Cols, List<int> Derived, List<object[]> Rows)>();
+        int fields, affected;
+        using (var cmd = Command(sql, ctx, tr))
+        using (var r = cmd.ExecuteReader())
         {
-            if (r.FieldCount == 0) continue;
-            var cols = Columns(r, tiny);
-            w.ColMetadata(cols);
-            var vals = new object[r.FieldCount];
-            while (r.Read()) { r.GetValues(vals); w.Row(cols, vals); count++; }
-        } while (r.NextResult());
-        if (r.FieldCount == 0 || curCmd != 0xC1) count = Math.Max(0, r.RecordsAffected);
+            do
+            {
+                if (r.FieldCount == 0) continue;
+                var derived = new List<int>(); var rows = new List<object[]>();
+                results.Add((Columns(r, tiny, derived), derived, rows));
+                while (r.Read()) { var vals = new object[r.FieldCount]; r.GetValues(vals); rows.Add(vals); }
+            } while (r.NextResult());
+            fields = r.FieldCount; affected = r.RecordsAffected;
+        }
+        // A smallint no table column gives (of a UNION, CAST, subquery) may be a tinyint: PostgreSQL keeps
+        // its declared type though its wire names the base type, so the query's own types are asked for.
+        if (results.Count == 1 && results[0].Derived.Count > 0 && sql.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase))
+        {
+            var (cols, derived, _) = results[0];
+            var types = Query($"SELECT {string.Join(", ", derived.Select(i => $"pg_typeof(p.c{i})::text"))} FROM (SELECT) o LEFT JOIN (SELECT * FROM ({sql}) q LIMIT 0) "
+                + $"p({string.Join(", ", cols.Select((_, i) => "c" + i))}) ON true", ctx, tr, out _);
+            for (int k = 0; k < derived.Count; k++) if ((string)types[k] == "tsql_tinyint") cols[derived[k]].Kind = Kind.Int1;
+        }
+        long count = 0;
+        foreach (var (cols, _, rows) in results) { w.ColMetadata(cols); foreach (var vals in rows) w.Row(cols, vals); count += rows.Count; }
+        if (fields == 0 || curCmd != 0xC1) count = Math.Max(0, affected);
         rowCount = count;
         w.Done(ctx.InProc ? (byte)0xFF : (byte)0xFD, noCount ? 0 : 0x10, curCmd, count);
     }
 
-    static List<TdsColumn> Columns(NpgsqlDataReader r, HashSet<(uint, int)> tiny)
+    static List<TdsColumn> Columns(NpgsqlDataReader r, HashSet<(uint, int)> tiny, List<int> derived)
     {
         var cols = new List<TdsColumn>();
         System.Collections.ObjectModel.ReadOnlyCollection<Npgsql.Schema.NpgsqlDbColumn> schema = null;
@@ -449,6 +463,7 @@ partial class Session
             byte scale = 0;
             if (type == "numeric") scale = (byte)Math.Min(schema[i].NumericScale ?? 10, 28);
             if (type == "smallint" && schema[i].TableOID != 0 && tiny.Contains((schema[i].TableOID, schema[i].ColumnAttributeNumber ?? 0))) type = "tsql_tinyint";
+            else if (type == "smallint" && schema[i].TableOID == 0) derived.Add(i);
             var kind = type switch
             {
                 "integer" => Kind.Int4, "bigint" => Kind.Int8, "smallint" => Kind.Int2, "tsql_tinyint" => Kind.Int1, "boolean" => Kind.Bit,

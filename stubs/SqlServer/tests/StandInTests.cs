@@ -73,6 +73,23 @@ namespace SqlServerStandIn.Tests
         }
 
         [Fact]
+        public void TinyintKeepsItsTypeThroughUnionCastAndSubquery()
+        {
+            using (var c = db.Open())
+            {
+                Exec(c, "CREATE TABLE [dbo].[Masks]([ID] [int] NOT NULL, [Mask] [tinyint] NULL, [Small] [smallint] NULL)");
+                Exec(c, "INSERT INTO dbo.Masks VALUES (1, 7, 2)");
+                using (var r = new SqlCommand("SELECT u.Mask, u.Small, CAST(u.ID AS tinyint) AS T FROM (SELECT Mask, Small, ID FROM dbo.Masks " +
+                    "UNION ALL SELECT CAST(NULL AS tinyint), Small, ID FROM dbo.Masks) AS u ORDER BY u.Mask", c).ExecuteReader())
+                {
+                    Assert.Equal(new[] { typeof(byte), typeof(short), typeof(byte) }, new[] { r.GetFieldType(0), r.GetFieldType(1), r.GetFieldType(2) });
+                    Assert.True(r.Read() && r.IsDBNull(0) && r.Read());
+                    Assert.Equal((byte)7, r.GetByte(0)); Assert.Equal((short)2, r.GetInt16(1)); Assert.Equal((byte)1, r.GetByte(2));
+                }
+            }
+        }
+
+        [Fact]
         public void RowCountsAreTrueAndErrorsBecomeSqlExceptions()
         {
             using (var c = db.Open())
