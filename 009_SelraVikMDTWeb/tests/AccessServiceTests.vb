@@ -66,7 +66,7 @@ Public Class AccessServiceTests
                 Describe(access.GetAccessLevelSet(New GenericPrincipal(New GenericIdentity(""), Nothing), "Computer", 1))}
     End Function
 
-    <Fact(Skip:="The SQL Server stand-in hands the tinyint columns of a UNION (AccessRoleRepository.Get) back as smallint, which EF4 refuses")>
+    <Fact>
     Public Sub EnhancedSecurityOn_RolesCombineAndDenyMasks()
         Using domain As New SettingsDomain(db.Settings(True))
             Assert.Equal({True, False, False, True, True}, domain.Run(AddressOf Decide))
