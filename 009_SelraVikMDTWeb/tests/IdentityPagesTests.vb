@@ -333,7 +333,7 @@ Public Class IdentityPagesTests
     End Function
 
     ''' <summary>A user whose role reads computers sees them but is sent to NoAccess to change them.</summary>
-    <Fact(Skip:="The SQL Server stand-in hands the tinyint columns of a UNION (AccessRoleRepository.Get) back as smallint, which EF4 refuses")>
+    <Fact>
     Public Sub EnhancedSecurity_ReadOnlyUserSeesButCannotChange()
         Using domain As New SettingsDomain(db.Settings(True))
             Assert.Equal({"view", "Home/NoAccess", "Home/NoAccess", "Home/NoAccess", " (read only)", "Home/NoAccess"}, domain.Run(AddressOf Reader))
