@@ -12,7 +12,7 @@ export MONO_IOMAP=all PATH="$PWD/stubs:$PATH"
 export LdapServer=${LdapServer:-127.0.0.1:3890}   # the directory stand-in (slapd.sh) for the AD calls, e.g. the OU picker
 
 for project in 009_SelraVikMDTWeb/src stubs/WebServer stubs/EntityResources; do
-  dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
+  out=$(dotnet build "$project" -nologo -v q -clp:ErrorsOnly 2>&1) || { echo "$out"; exit 1; }
 done
 009_SelraVikMDTWeb/webroot.sh "$webroot" || exit 1
 
