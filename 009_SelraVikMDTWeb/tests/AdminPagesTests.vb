@@ -1,0 +1,286 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Security.Principal
+Imports System.Web
+Imports System.Web.Mvc
+Imports System.Web.Routing
+Imports SelraVik.MDT.Model
+Imports SelraVik.MDT.Web
+Imports SelraVik.MDT.Web.Areas.Admin
+Imports SelraVik.MDT.Web.Areas.Admin.Controllers
+Imports SignalR.Hubs
+Imports Telerik.Web.Mvc
+Imports Xunit
+
+''' <summary>
+''' The Admin and Monitor pages (W11-W15) through their controllers and MDTHub, as a signed-in
+''' user's requests reach them, against an MDT database of their own on the SQL Server stand-in.
+''' </summary>
+Public Class AdminPagesTests
+    Implements IClassFixture(Of AdminPagesTests.Database)
+
+    ''' <summary>The MDT database with a user and an access role, two monitoring events and an SCCM site database.</summary>
+    Public Class Database
+        Inherits MDTDatabase
+        Public ReadOnly SiteDB As String = Name & "_SMS"
+
+        Sub New()
+            Dim context As New MDTEntities(EntityConnectionString)
+            Call New UserRepository(context).Add(New User With {.Username = "LAB\dave", .IsAdmin = False})
+            Call New AccessRoleRepository(context).Add(New AccessRole With {.Name = "Computer readers", .Type = "C", .Details = 1})
+            Create(SiteDB)
+            Using connection As New SqlConnection(Utilities.CreateConnectionString(Server, Name, False, "sa", "sa", Utilities.ConnectionStringType.SQLConnection))
+                connection.Open()
+                Call New SqlCommand("INSERT INTO [dbo].[MonitoringEvents] DEFAULT VALUES", connection).ExecuteNonQuery()
+                Call New SqlCommand("INSERT INTO [dbo].[MonitoringEvents] DEFAULT VALUES", connection).ExecuteNonQuery()
+                connection.ChangeDatabase(SiteDB)
+                Using reader As New StreamReader(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "assets", "sql", "SCCMSiteDB.sql"))
+                    For Each batch In New SQLBatchReader(reader).ReadAll
+                        Call New SqlCommand(batch, connection).ExecuteNonQuery()
+                    Next
+                End Using
+            End Using
+        End Sub
+
+        Public Function Settings(EnhancedSecurity As Boolean) As String()
+            Return MyBase.Settings(EnhancedSecurity).Concat({"SiteDB", SiteDB, "LdapServer", If(Environment.GetEnvironmentVariable("LdapServer"), "127.0.0.1:3890"),
+                                                             "WmiSeedFile", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sccm-site.json")}).ToArray
+        End Function
+    End Class
+
+    Private ReadOnly db As Database
+
+    Sub New(db As Database)
+        Me.db = db
+    End Sub
+
+    Private Class Posted
+        Inherits HttpPostedFileBase
+        Public Name As String, Data As Byte()
+        Public Overrides ReadOnly Property FileName As String
+            Get
+                Return Name
+            End Get
+        End Property
+        Public Overrides ReadOnly Property ContentLength As Integer
+            Get
+                Return Data.Length
+            End Get
+        End Property
+        Public Overrides ReadOnly Property InputStream As Stream
+            Get
+                Return New MemoryStream(Data)
+            End Get
+        End Property
+    End Class
+
+    Private Class Files
+        Inherits HttpFileCollectionBase
+        Public ReadOnly Posted As New Dictionary(Of String, HttpPostedFileBase)
+        Public Overrides Function GetEnumerator() As IEnumerator
+            Return Posted.Keys.GetEnumerator
+        End Function
+        Default Public Overrides ReadOnly Property Item(name As String) As HttpPostedFileBase
+            Get
+                Return Posted(name)
+            End Get
+        End Property
+    End Class
+
+    Private Class Sent
+        Inherits HttpRequestBase
+        Public Overrides ReadOnly Property Files As HttpFileCollectionBase = New Files
+        Public Overrides ReadOnly Property ApplicationPath As String = "/"
+        Public Overrides ReadOnly Property PathInfo As String = ""
+        Public Overrides ReadOnly Property AppRelativeCurrentExecutionFilePath As String = "~/"
+        Public Overrides ReadOnly Property ServerVariables As Specialized.NameValueCollection = New Specialized.NameValueCollection
+    End Class
+
+    Private Class Answer
+        Inherits HttpResponseBase
+        Public Overrides Function ApplyAppPathModifier(virtualPath As String) As String
+            Return virtualPath
+        End Function
+    End Class
+
+    Private Class SignedIn
+        Inherits HttpContextBase
+        Public Overrides Property User As IPrincipal
+        Public Overrides ReadOnly Property Request As HttpRequestBase = New Sent
+        Public Overrides ReadOnly Property Response As HttpResponseBase = New Answer
+    End Class
+
+    ''' <summary>The controller as the user's request reaches it, its URLs made from the program's routes.</summary>
+    Private Shared Function Request(Of T As Controller)(Controller As T, Optional Name As String = "LAB\alice") As T
+        Dim routes As New RouteCollection
+        Call New AdminAreaRegistration().RegisterArea(New AreaRegistrationContext("Admin", routes))
+        MvcApplication.RegisterRoutes(routes)
+        Dim http As New SignedIn With {.User = New GenericPrincipal(New GenericIdentity(Name), Nothing)}
+        Controller.ControllerContext = New ControllerContext(http, New RouteData, Controller)
+        Controller.Url = New UrlHelper(Controller.ControllerContext.RequestContext, routes)
+        Return Controller
+    End Function
+
+    ''' <summary>Where a result leads ("area/controller/action/id") or the view's name and the fields in error.</summary>
+    Private Shared Function Said(Result As ActionResult) As String
+        Dim redirect = TryCast(Result, RedirectToRouteResult)
+        If redirect IsNot Nothing Then
+            Return String.Join("/", {"area", "controller", "action", "id"}.Where(Function(k) redirect.RouteValues.ContainsKey(k)).Select(Function(k) redirect.RouteValues(k)))
+        End If
+        Dim view = CType(Result, ViewResultBase)
+        Return "view " & view.ViewName & String.Concat(view.ViewData.ModelState.Where(Function(s) s.Value.Errors.Count > 0).Select(Function(s) " " & s.Key))
+    End Function
+
+    Private Shared Function Rows(Of M)(Result As ActionResult, Text As Func(Of M, String)) As String
+        Return String.Join(",", CType(CType(Result, ViewResult).Model, GridModel(Of M)).Data.Select(Text))
+    End Function
+
+    Private Shared Function Model(Of M)(Result As ActionResult) As M
+        Return CType(CType(Result, ViewResult).Model, M)
+    End Function
+
+    ''' <summary>W11: a custom setting column, a list with entries, a category with two settings (one of the list), a group with it.</summary>
+    <Fact>
+    Public Sub Settings_CategoryGroupListAndCustomSetting()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"BranchCode", "view Index Name", "German,English", "Text:BranchCode,List:KeyboardLocale", "True", "Index,Index", "Regional"}, domain.Run(AddressOf SettingsPages))
+        End Using
+    End Sub
+
+    Private Shared Function SettingsPages() As String()
+        Dim created = Request(New CustomSettingsController).Create("BranchCode", "Save")
+        Dim refused = Request(New CustomSettingsController).Create("", "Save")
+        Dim list = CInt(CType(Request(New ListController).Create(New SelraVik.MDT.Model.List With {.Name = "Keyboards"}, "Save"), RedirectToRouteResult).RouteValues("id"))
+        Request(New ListController).Update(list, "Keyboards", "", False, New FormCollection, "Save", New ListEntry With {.Text = "German", .Value = "0407:00000407"})
+        Dim first = Model(Of SelraVik.MDT.Model.List)(Request(New ListController).Edit(list)).ListEntries.Single.ID
+        Request(New ListController).Update(list, "Keyboards", "", False, New FormCollection From {{"Entries_1", first.ToString}}, "Save", New ListEntry With {.Text = "English", .Value = "0409:00000409"})
+        Dim category = CInt(CType(Request(New CategoryController).Create(New Category With {.Name = "Regional"}, "Save"), RedirectToRouteResult).RouteValues("id"))
+        Request(New CategoryController).Update(category, "Regional", "", New FormCollection, "Save", New Settings_Category With {.Column_Name = "BranchCode", .Type = "-2"})
+        Request(New CategoryController).Update(category, "Regional", "", New FormCollection From {{"Setting_1", "BranchCode"}}, "Save", New Settings_Category With {.Column_Name = "KeyboardLocale", .Type = list.ToString})
+        Dim again = CInt(CType(Request(New CategoryController).Create(New Category With {.Name = "Regional"}, "Save"), RedirectToRouteResult).RouteValues("id"))
+        Dim group = CInt(CType(Request(New GroupController).Create(New Group With {.Name = "Branch"}, "Save"), RedirectToRouteResult).RouteValues("id"))
+        Request(New GroupController).Update(group, "Branch", "", New FormCollection, "Save", category)
+        Return {CStr(CType(created, ViewResult).ViewData("SettingCreated")), Said(refused),
+                String.Join(",", Model(Of SelraVik.MDT.Model.List)(Request(New ListController).Edit(list)).ListEntries.OrderBy(Function(e) e.Sequence).Select(Function(e) e.Text)),
+                String.Join(",", Model(Of CategoryFormModel)(Request(New CategoryController).Edit(category)).Category.Settings_Categories.OrderBy(Function(s) s.Sequence).Select(Function(s) s.Type & ":" & s.Column_Name)),
+                (again = category).ToString,
+                Said(Request(New CategoryController).Create(New Category With {.Name = "Cancelled"}, MyRes.MDTResources.Cancel)) & "," & Said(Request(New CategoryController).Edit(0)),
+                String.Join(",", Model(Of GroupFormModel)(Request(New GroupController).Edit(group)).Group.Categories_Groups.Select(Function(c) c.Category.Name))}
+    End Function
+
+    ''' <summary>W12: a user assigned to an access role for one computer, listed by role and by user, removed; strangers are sent out of the Admin area.</summary>
+    <Fact>
+    Public Sub AccessRoles_AssignListRemove_AndEnhancedSecurity()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"/Admin/AccessRoleMember/Index/1", "LAB\dave:7", "Computer readers", ""}, domain.Run(AddressOf AccessRolePages))
+        End Using
+        Using domain As New SettingsDomain(db.Settings(True))
+            Assert.Equal("/Home/NoAccess", domain.Run(AddressOf StrangerOnAdminPage))
+        End Using
+    End Sub
+
+    Private Shared Function AccessRolePages() As String()
+        Dim user = New UserService().GetUsers("LAB\dave").Single.ID
+        Dim assigned = CType(Request(New AccessRoleMemberController).AssignUsers(1, {user.ToString}, {"7"}), JsonResult).Data
+        Dim member = Request(New AccessRoleMemberController)._Index(1)
+        Return {CStr(CallByName(assigned, "redirect", CallType.Get)),
+                Rows(Of AccessRoleMemberDetailsModel)(member, Function(m) m.UserName & ":" & m.Instance),
+                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._IndexUser(user), Function(m) m.AccessRoleName),
+                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Delete(Model(Of GridModel(Of AccessRoleMemberDetailsModel))(member).Data.Single.ID, AccessRoleID:=1), Function(m) m.UserName)}
+    End Function
+
+    Private Shared Function StrangerOnAdminPage() As String
+        Return Said(Request(New CategoryController, "LAB\nobody").Index())
+    End Function
+
+    ''' <summary>W13: an Applications.xml with two applications uploaded (an empty file adds none); an application's references renamed, listed, deleted.</summary>
+    <Fact>
+    Public Sub Applications_UploadRenameDelete()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"", "Admin/Application/Index", "7-Zip,Adobe Reader X", "Index", "HQ-W13:{A2}", "Index"}, domain.Run(AddressOf ApplicationPages))
+        End Using
+    End Sub
+
+    Private Shared Function ApplicationPages() As String()
+        Dim apps = Function() String.Join(",", New Areas.Admin.ApplicationService().GetApplications().Select(Function(a) a.ApplicationName))
+        Dim upload = Function(Data As String)
+                         Dim controller = Request(New ApplicationController)
+                         CType(controller.Request.Files, Files).Posted("file") = New Posted With {.Name = "Applications.xml", .Data = Text.Encoding.UTF8.GetBytes(Data)}
+                         Return Said(controller.Upload("Upload", "Synchronize"))
+                     End Function
+        upload("")
+        Dim empty = apps()
+        Dim uploaded = upload("<applications><application guid=""{A}"" enable=""True""><Name>7-Zip</Name><Version>9.20</Version></application>" &
+                              "<application guid=""{B}"" hide=""True""><FullName>Adobe Reader X</FullName><Name>Reader</Name></application></applications>")
+        Dim names = apps()
+        Dim location = New LocationService().AddLocation(New LocationDetailsModel With {.Location = "HQ-W13"}).ID
+        Call New Settings_ApplicationService().Add("Location", location, "{A}")
+        Dim renamed = Said(Request(New ApplicationController).Update("{A}", "{A2}", "Save"))
+        Dim references = String.Join(",", Model(Of List(Of Settings_ElementReferenceModel))(Request(New ApplicationController).List("{A2}")).Select(Function(r) r.IdentityName & ":" & r.ElementValue))
+        Request(New ApplicationController).Delete("{A2}")
+        Return {empty, uploaded, names, renamed, references, Said(Request(New ApplicationController).List("{A2}"))}
+    End Function
+
+    ''' <summary>W13: AD sites discovered from the directory (MDTHub.getSites), SCCM sites from the site server over WMI (MDTHub.discoverEnvironment).</summary>
+    <Fact>
+    Public Sub Discovery_ADSitesAndSCCMSites()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Branch:Hamburg,Default-First-Site-Name:Berlin", "refreshGrid", "PS1:SMS_PS1:True,PS2:SMS_PS2:False", "refreshGrid", "Please enter a servername."}, domain.Run(AddressOf Discovery))
+        End Using
+    End Sub
+
+    Private Class Recorder
+        Implements SignalR.IConnection
+        Public ReadOnly Calls As New List(Of String)
+        Public Function Send(signal As String, value As Object) As Threading.Tasks.Task Implements SignalR.IConnection.Send
+            Dim invocation = CType(value, ClientHubInvocation)
+            Calls.Add(invocation.Method & String.Concat(invocation.Args.Select(Function(a) " " & a.ToString)))
+            Return Threading.Tasks.Task.FromResult(0)
+        End Function
+    End Class
+
+    Private Shared Function Discovery() As String()
+        Dim connection As New Recorder
+        Dim hub As New MDTHub With {.Context = New HubCallerContext("c1", Nothing), .Caller = New StatefulSignalProxy(connection, "c1", "MDTHub", Nothing), .Clients = New ClientProxy(connection, "MDTHub")}
+        hub.getSites("selravik.test", "CN=Administrator,CN=Users,DC=selravik,DC=test", "Passw0rd!")
+        Dim sites = Rows(Of ADSiteDetailsModel)(Request(New ADSiteController)._Index(), Function(s) s.SiteName & ":" & s.Location)
+        Dim afterSites = connection.Calls.Last
+        hub.discoverEnvironment("sccm01")
+        Dim sccm = Rows(Of SCCMSiteDetailsModel)(Request(New SCCMSiteController)._Index(), Function(s) s.SiteCode & ":" & s.DBName & ":" & s.Default)
+        Dim afterSCCM = connection.Calls.Last
+        hub.discoverEnvironment("")
+        Return {sites, afterSites, sccm, afterSCCM, connection.Calls.Last.Replace("setStatus ", "")}
+    End Function
+
+    ''' <summary>W14: the applications of an SCCM site read from its site database (SCCM2012 repository) once the site's database is set on the SCCM site page.</summary>
+    <Fact>
+    Public Sub SCCMSiteDatabase_ApplicationsOfTheSite()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Adobe Reader X,Microsoft Office 2010", "Microsoft Office 2010", ""}, domain.Run(AddressOf SiteApplications))
+        End Using
+    End Sub
+
+    Private Shared Function SiteApplications() As String()
+        Dim settings = System.Web.Configuration.WebConfigurationManager.AppSettings
+        Call New SCCMSiteService().AddSCCMSite(New SCCMSiteDetailsModel With {.SiteCode = "P14", .ServerName = "sccm14"})
+        Request(New SCCMSiteController)._Update(New SCCMSiteDetailsModel With {.SiteCode = "P14", .ServerName = "sccm14", .DBServer = settings("MDTDBServer"), .DBName = settings("SiteDB"),
+                                                                             .DBUsername = "sa", .DBPassword = "sa", .ApplicationCollectionID = "PS100010"})
+        Dim search = Function(Code As String, Text As String)
+                         Dim result = Request(New ApplicationsController)._Search(Code, Text)
+                         Return If(result Is Nothing, "", Rows(Of ApplicationListModel)(result, Function(a) a.ApplicationName))
+                     End Function
+        Return {String.Join(",", search("P14", "").Split(","c).OrderBy(Function(a) a)), search("P14", "Office"), search("NONE", "")}
+    End Function
+
+    ''' <summary>W15: the deployments page shows the monitoring events of the MDT database (008).</summary>
+    <Fact>
+    Public Sub Deployments_ShowTheMonitoringEvents()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal("1,2", domain.Run(AddressOf Events))
+        End Using
+    End Sub
+
+    Private Shared Function Events() As String
+        Return String.Join(",", Model(Of List(Of SelraVik.MDT.Monitoring.Model.MonitoringEvent))(New Areas.Monitor.Controllers.DeploymentController().Index()).Select(Function(e) e.ID).OrderBy(Function(i) i))
+    End Function
+End Class
