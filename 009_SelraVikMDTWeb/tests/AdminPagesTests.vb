@@ -168,29 +168,38 @@ Public Class AdminPagesTests
                 String.Join(",", Model(Of GroupFormModel)(Request(New GroupController).Edit(group)).Group.Categories_Groups.Select(Function(c) c.Category.Name))}
     End Function
 
-    ''' <summary>W12: a user assigned to an access role for one computer, listed by role and by user, removed; strangers are sent out of the Admin area.</summary>
+    ''' <summary>
+    ''' W12: a user assigned to an access role for two computers, listed by role and by user, one removed;
+    ''' with enhanced security the user may read the computer left, no other, and strangers leave the Admin area.
+    ''' </summary>
     <Fact>
     Public Sub AccessRoles_AssignListRemove_AndEnhancedSecurity()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"/Admin/AccessRoleMember/Index/1", "LAB\dave:7", "Computer readers", ""}, domain.Run(AddressOf AccessRolePages))
+            Assert.Equal({"/Admin/AccessRoleMember/Index/1", "LAB\dave:7,LAB\dave:9", "Computer readers,Computer readers", "LAB\dave:7"}, domain.Run(AddressOf AccessRolePages))
         End Using
         Using domain As New SettingsDomain(db.Settings(True))
-            Assert.Equal("/Home/NoAccess", domain.Run(AddressOf StrangerOnAdminPage))
+            Assert.Equal({"/Home/NoAccess", "True", "False", "False"}, domain.Run(AddressOf EnhancedSecurity))
         End Using
     End Sub
 
     Private Shared Function AccessRolePages() As String()
         Dim user = New UserService().GetUsers("LAB\dave").Single.ID
-        Dim assigned = CType(Request(New AccessRoleMemberController).AssignUsers(1, {user.ToString}, {"7"}), JsonResult).Data
+        Dim assigned = CType(Request(New AccessRoleMemberController).AssignUsers(1, {user.ToString}, {"7", "9"}), JsonResult).Data
         Dim member = Request(New AccessRoleMemberController)._Index(1)
+        Dim ninth = Model(Of GridModel(Of AccessRoleMemberDetailsModel))(member).Data.Single(Function(m) m.Instance = 9).ID
         Return {CStr(CallByName(assigned, "redirect", CallType.Get)),
                 Rows(Of AccessRoleMemberDetailsModel)(member, Function(m) m.UserName & ":" & m.Instance),
                 Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._IndexUser(user), Function(m) m.AccessRoleName),
-                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Delete(Model(Of GridModel(Of AccessRoleMemberDetailsModel))(member).Data.Single.ID, AccessRoleID:=1), Function(m) m.UserName)}
+                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Delete(ninth, AccessRoleID:=1), Function(m) m.UserName & ":" & m.Instance)}
     End Function
 
-    Private Shared Function StrangerOnAdminPage() As String
-        Return Said(Request(New CategoryController, "LAB\nobody").Index())
+    Private Shared Function EnhancedSecurity() As String()
+        Dim dave As New GenericPrincipal(New GenericIdentity("LAB\dave"), Nothing)
+        Dim access As New AccessService
+        Return {Said(Request(New CategoryController, "LAB\nobody").Index()),
+                access.HasAccess(dave, "Computer", 7, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Read).ToString,
+                access.HasAccess(dave, "Computer", 9, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Read).ToString,
+                access.HasAccess(dave, "Computer", 7, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Write).ToString}
     End Function
 
     ''' <summary>W13: an Applications.xml with two applications uploaded (an empty file adds none); an application's references renamed, listed, deleted.</summary>
