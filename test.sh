@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds every part (SelraVik.sln) and runs every test project (*/tests) under Mono.
+# Builds every part (SelraVik.slnx) and runs every test project (*/tests) under Mono.
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
