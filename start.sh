@@ -16,11 +16,10 @@ for project in 009_SelraVikMDTWeb/src stubs/WebServer stubs/EntityResources; do
 done
 009_SelraVikMDTWeb/webroot.sh "$webroot" || exit 1
 
-trap '[ -x stubs/slapd.sh ] && stubs/slapd.sh stop; [ -x stubs/sqlserver.sh ] && stubs/sqlserver.sh stop' EXIT
-if [ -x stubs/sqlserver.sh ]; then stubs/sqlserver.sh start || exit 1; fi
-if [ -x stubs/slapd.sh ]; then stubs/slapd.sh start || exit 1; echo "slapd (Active Directory stand-in) on 127.0.0.1:${SLAPD_PORT:-3890}"; fi
-for seed in stubs/System.Management/*.json; do
-  [ -f "$seed" ] && export SELRAVIK_WMI_SEED=${SELRAVIK_WMI_SEED:-$PWD/$seed}
-done
-[ -n "${SELRAVIK_WMI_SEED:-}" ] && echo "SCCM site (WMI stand-in) from $SELRAVIK_WMI_SEED"
+trap 'stubs/slapd.sh stop; stubs/sqlserver.sh stop' EXIT
+stubs/sqlserver.sh start || exit 1
+stubs/slapd.sh start || exit 1
+echo "slapd (Active Directory stand-in) on 127.0.0.1:3890"
+export SELRAVIK_WMI_SEED=${SELRAVIK_WMI_SEED:-$PWD/stubs/System.Management/sccm-site.json}
+echo "SCCM site (WMI stand-in) from $SELRAVIK_WMI_SEED"
 mono "$webroot/bin/WebServer.exe" "$webroot" ${PORT:-}
