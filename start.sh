@@ -20,6 +20,14 @@ trap 'stubs/slapd.sh stop; stubs/sqlserver.sh stop' EXIT
 stubs/sqlserver.sh start || exit 1
 stubs/slapd.sh start || exit 1
 echo "slapd (Active Directory stand-in) on 127.0.0.1:3890"
+# The SCCM sites' databases, made from 009's seed script batch by batch (SQLBatchReader) as the tests make them
+for db in SMS_PS1 SMS_PS2; do
+  csharp -r:System.Data -r:"$webroot/bin/SelraVikMDTModel.dll" -e "using (var c = new System.Data.SqlClient.SqlConnection(\"Data Source=127.0.0.1,${SQLSERVER_PORT:-14330};Initial Catalog=master;User id=sa;password=sa\")) {
+    c.Open(); new System.Data.SqlClient.SqlCommand(\"CREATE DATABASE [$db]\", c).ExecuteNonQuery(); c.ChangeDatabase(\"$db\");
+    foreach (var batch in new SelraVik.MDT.Model.SQLBatchReader(new System.IO.StreamReader(\"$webroot/assets/sql/SCCMSiteDB.sql\")).ReadAll()) new System.Data.SqlClient.SqlCommand(batch, c).ExecuteNonQuery(); }" || exit 1
+done
+echo "SCCM site databases SMS_PS1 (site PS1, 4.x: packages) and SMS_PS2 (site PS2, 5.x: applications) on 127.0.0.1,${SQLSERVER_PORT:-14330}:"
+echo "  after Discover on Admin/SCCMSite, Edit each site: database server 127.0.0.1,${SQLSERVER_PORT:-14330}, its database, user sa, any password"
 export SELRAVIK_WMI_SEED=${SELRAVIK_WMI_SEED:-$PWD/stubs/System.Management/sccm-site.json}
 echo "SCCM site (WMI stand-in) from $SELRAVIK_WMI_SEED"
 mono "$webroot/bin/WebServer.exe" "$webroot" ${PORT:-}

@@ -20,6 +20,7 @@ Module Program
 
         Dim computer = ad.FindComputer(arg(1, "PC001"))
         Console.WriteLine("computer: {0}", If(computer Is Nothing, "not found", computer.Path))
+        If computer Is Nothing Then Return 1
         Console.WriteLine("moved: {0}", ad.MoveComputerToOU(arg(1, "PC001"), arg(2, "OU=Hamburg,OU=Workstations," & domain), arg(0, "10.1.2.7")))
         Console.WriteLine("computer: {0}", ad.FindComputer(arg(1, "PC001")).Path)
         Return 0
