@@ -14,9 +14,21 @@ Public Class IdentityController
     ''' <summary>Returns the overview for a given Identity.</summary>
     Function Overview(ByVal IdentityType As String, ByVal IdentityID As Integer) As ActionResult
 
-        ViewData("IdentityType") = "Computer"
+        Dim Identity As IIdentity = Nothing
+        Select Case IdentityType
+            Case "Computer"
+                Identity = New ComputerService().GetComputer(IdentityID)
+            Case "Location"
+                Identity = New LocationService().GetLocation(IdentityID)
+            Case "MakeModel"
+                Identity = New MakeModelService().GetMakeModel(IdentityID)
+            Case "Role"
+                Identity = New RoleService().GetRole(IdentityID)
+        End Select
+
+        ViewData("IdentityType") = IdentityType
         ViewData("IdentityID") = IdentityID
-        ViewData("IdentityName") = "Test"
+        ViewData("IdentityName") = Identity.Name
 
         Return View()
     End Function

@@ -15,6 +15,18 @@ Public Class RoleService
         _RoleRepository = RoleRepository
     End Sub
 
+    ''' <summary>
+    ''' An empty search string returns every role; otherwise those whose name contains the text.
+    ''' </summary>
+    Public Function GetRoles(Optional SearchString As String = "") As IQueryable(Of RoleDetailsModel)
+        Dim roles = _RoleRepository.Get()
+        If Not String.IsNullOrEmpty(SearchString) Then
+            roles = roles.Where(Function(r) r.Role.Contains(SearchString))
+        End If
+        Return From r In roles
+               Select New RoleDetailsModel With {.ID = r.ID, .Role = r.Role}
+    End Function
+
     Public Function GetRoleHierarchy() As List(Of RoleHierarchyModel)
         Return _RoleRepository.GetRoleHierarchy
     End Function

@@ -160,6 +160,52 @@ Public Class IdentityPagesTests
                 Rows(Of MakeModelDetailsModel)(Request(New MakeModelController)._Index("W6"), Function(m) m.Name)}
     End Function
 
+    <Fact>
+    Public Sub Roles_CreateSearchEditOverviewDelete()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Dim seen = domain.Run(AddressOf RolePages)
+            Dim id = seen(0).Split("/"c).Last
+            Assert.Equal({"Overview/" & id, "view Role", "Admins-W14", "view Details", "Show/" & id, "Admins-W14b", "Role: Role Admins-W14b", "Index", ""}, seen)
+        End Using
+    End Sub
+
+    Private Shared Function RolePages() As String()
+        Dim created = Request(New RoleController, "ID=0&Role=Admins-W14").Create("Save")
+        Dim id = CInt(CType(created, RedirectToRouteResult).RouteValues("id"))
+        Dim overview = Function() CType(CType(Request(New RoleController).Overview(id), ViewResult).Model, OverviewModel)
+        Return {Said(created),
+                Said(Request(New RoleController, "ID=0&Role=").Create("Save")),
+                Rows(Of RoleDetailsModel)(Request(New RoleController)._Index("W14"), Function(r) r.Role),
+                Said(Request(New RoleController).Show(id)),
+                Said(Request(New RoleController, "ID=" & id & "&Role=Admins-W14b").Update("Save")),
+                Rows(Of RoleDetailsModel)(Request(New RoleController)._Index("W14"), Function(r) r.Role),
+                overview().Controller & ": " & overview().Identity.Type & " " & overview().Identity.Name,
+                Said(Request(New RoleController).Delete(id)),
+                Rows(Of RoleDetailsModel)(Request(New RoleController)._Index("W14"), Function(r) r.Role)}
+    End Function
+
+    ''' <summary>The hierarchy shows each role with the roles it holds (Settings_Roles rows of Type R).</summary>
+    <Fact>
+    Public Sub RoleHierarchy_EachRoleWithTheRolesItHolds()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal("All-H14(Clients-H14(Office-H14)),Servers-H14", domain.Run(AddressOf RoleHierarchy))
+        End Using
+    End Sub
+
+    Private Shared Function RoleHierarchy() As String
+        Dim add = Function(Name As String) New RoleService().AddRole(New RoleDetailsModel With {.Role = Name}).ID
+        Dim all = add("All-H14"), clients = add("Clients-H14")
+        add("Office-H14")
+        add("Servers-H14")
+        Dim assigned As New Settings_RoleRepository(Utilities.GetMDTDBConnectionString(Utilities.ConnectionStringType.EFConnection))
+        assigned.Add("R"c, all, "Clients-H14")
+        assigned.Add("R"c, clients, "Office-H14")
+        Dim tree As Func(Of List(Of RoleHierarchyModel), String) = Nothing
+        tree = Function(Roles) String.Join(",", Roles.OrderBy(Function(r) r.RoleName).Select(Function(r) r.RoleName & If(r.Roles.Count > 0, "(" & tree(r.Roles) & ")", "")))
+        Dim model = CType(CType(Request(New RoleController).Hierarchy(), ViewResult).Model, RoleHierarchyOverviewModel)
+        Return tree(model.Roles.Where(Function(r) r.RoleName.EndsWith("-H14")).ToList)
+    End Function
+
     ''' <summary>A form the models refuse comes back to its view with the field in error, and nothing is saved.</summary>
     <Fact>
     Public Sub Validation_RefusedFormsComeBackUnsaved()
@@ -183,7 +229,7 @@ Public Class IdentityPagesTests
     <Fact>
     Public Sub IdentityOverviews_ShowTheIdentityAndItsRights()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"Computer: Computer PC-W7 15", "Location: Location HQ-W7 15", "MakeModel: Make and model Contoso W7 15", "Computer Test"}, domain.Run(AddressOf Overviews))
+            Assert.Equal({"Computer: Computer PC-W7 15", "Location: Location HQ-W7 15", "MakeModel: Make and model Contoso W7 15", "Location HQ-W7"}, domain.Run(AddressOf Overviews))
         End Using
     End Sub
 
@@ -195,7 +241,7 @@ Public Class IdentityPagesTests
                            Dim model = CType(CType(result, ViewResult).Model, OverviewModel)
                            Return model.Controller & ": " & model.Identity.Type & " " & model.Identity.Name & " " & CInt(model.AccessLevelSet.Details)
                        End Function
-        Dim identity = CType(Request(New IdentityController).Overview("Computer", computer.ID), ViewResult)
+        Dim identity = CType(Request(New IdentityController).Overview("Location", location.ID), ViewResult)
         Return {overview(Request(New ComputerController).Overview(computer.ID)),
                 overview(Request(New LocationController).Overview(location.ID)),
                 overview(Request(New MakeModelController).Overview(makeModel.ID)),

@@ -7,7 +7,7 @@
         <li><%: Html.ActionLink("Computers", "Index", "Computer")%></li>
         <li><%: Html.ActionLink("Locations", "Index", "Location")%></li>
         <li><%: Html.ActionLink("Make and models", "Index", "MakeModel")%></li>
-        <li><%: Html.ActionLink("Roles", "Index", "Identity")%></li>
+        <li><%: Html.ActionLink("Roles", "Index", "Role")%></li>
         <li><%: Html.ActionLink("MDT database configuration", "Index", "MDTConf", New With {.area = "Admin"}, Nothing)%></li>
     </ul>
 </asp:Content>

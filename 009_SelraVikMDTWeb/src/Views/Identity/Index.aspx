@@ -6,5 +6,6 @@
         <li><%: Html.ActionLink(MyRes.MDTResources.Computer, "Index", "Computer") %></li>
         <li><%: Html.ActionLink(MyRes.MDTResources.Location, "Index", "Location") %></li>
         <li><%: Html.ActionLink(MyRes.MDTResources.MakeModel, "Index", "MakeModel") %></li>
+        <li><%: Html.ActionLink(MyRes.MDTResources.Role, "Index", "Role") %></li>
     </ul>
 </asp:Content>

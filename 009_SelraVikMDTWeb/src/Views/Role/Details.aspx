@@ -1,0 +1,11 @@
+<%@ Page Language="VB" MasterPageFile="~/Views/Shared/Site.Master" Inherits="System.Web.Mvc.ViewPage(Of SelraVik.MDT.Web.RoleDetailsModel)" %>
+<%@ Import Namespace="SelraVik.MDT.Web" %>
+<asp:Content ContentPlaceHolderID="TitleContent" runat="server"><%: Model.Name %></asp:Content>
+<asp:Content ContentPlaceHolderID="MainContent" runat="server">
+    <h2><%: Model.Type %> <%: Model.Name %></h2>
+    <%: Html.DisplayForModel() %>
+    <p><%: Html.ActionLink("Overview", "Overview", New With {.id = Model.ID}) %>
+    <% If Model.AccessLevelSet.Details And AccessService.AccessLevel.Write Then %> | <%: Html.ActionLink("Edit", "Edit", New With {.id = Model.ID}) %><% End If %>
+    <% If Model.AccessLevelSet.Details And AccessService.AccessLevel.Delete Then %> | <%: Html.ActionLink("Delete", "Delete", New With {.id = Model.ID}, New With {.onclick = "return confirm('Delete?');"}) %><% End If %>
+    | <%: Html.ActionLink("List", "Index") %></p>
+</asp:Content>
