@@ -15,7 +15,7 @@ Public Class MvcApplication
         routes.MapHubs()
 
         ' The lists of an identity, which their controllers redirect to by these names
-        For Each name In {"Applications", "Administrators", "Gateways", "ADSites"}
+        For Each name In {"Applications", "Administrators", "Gateways", "ADSites", "Settings", "Roles", "Packages"}
             routes.MapRoute(name, name & "/{IdentityType}/{IdentityID}", New With {.controller = name, .action = "Index"})
         Next
 

@@ -5,6 +5,24 @@ Imports SelraVik.Web
 
 
 ''' <summary>
+''' A role in an identity's list of roles, incl. its sequence.
+''' </summary>
+Public Class Settings_RoleModel
+    Implements ISettings_Element
+
+    Public Property ID As Integer Implements ISettings_Element.ID
+    Public Property Sequence As Integer Implements ISettings_Element.Sequence
+    Public Property [Type] As String Implements ISettings_Element.Type
+    Public Property Value As String
+
+    Public ReadOnly Property ElementType As String Implements ISettings_Element.ElementType
+        Get
+            Return "Settings_Role"
+        End Get
+    End Property
+End Class
+
+''' <summary>
 ''' Same shape as the element list, plus the roles offered for selection.
 ''' </summary>
 Public Class Settings_RoleListModel

@@ -1,6 +1,7 @@
-<%@ Control Language="VB" Inherits="System.Web.Mvc.ViewUserControl(Of SelraVik.MDT.Web.Settings_ElementListModel)" %>
+<%@ Control Language="VB" Inherits="System.Web.Mvc.ViewUserControl" %>
 <%@ Import Namespace="SelraVik.MDT.Web" %>
-<%-- The ordered entries of an identity (applications or administrators): edit, delete, move and save the order, add. --%>
+<%-- The ordered entries of an identity (applications, administrators, roles or packages; a Settings_ElementListModel or
+     Settings_RoleListModel): edit, delete, move and save the order, add (a role from the available ones). --%>
 <form method="post" action="<%: Url.Action("UpdateSequence", New With {.IdentityType = Model.IdentityType, .IdentityID = Model.IdentityID}) %>">
 <table>
 <% Dim i As Integer = 0
@@ -19,7 +20,7 @@
 </table>
 <% If Model.Modify Then %><input type="submit" name="EditSequence" value="<%: MyRes.MDTResources.Save %>" /><% End If %>
 <% If Model.Add Then %>
-    <p><input type="text" name="New<%= Model.ElementType.TrimEnd("s"c) %>" /> <input type="submit" value="Add" />
-    <% If Model.ElementType = "Applications" Then %><%: Html.ActionLink("Search", "Search", New With {.IdentityType = Model.IdentityType, .IdentityID = Model.IdentityID}) %><% End If %></p>
+    <p><% If Model.ElementType = "Roles" Then %><%: Html.DropDownList("NewRole", CType(Model.AvailableRoles, SelectList), "") %><% Else %><input type="text" name="New<%= Model.ElementType.TrimEnd("s"c) %>" /><% End If %> <input type="submit" value="Add" />
+    <% If Model.ElementType = "Applications" OrElse Model.ElementType = "Packages" Then %><%: Html.ActionLink("Search", "Search", New With {.IdentityType = Model.IdentityType, .IdentityID = Model.IdentityID}) %><% End If %></p>
 <% End If %>
 </form>

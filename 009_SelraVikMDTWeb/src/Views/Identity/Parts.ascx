@@ -5,7 +5,12 @@
 <% Dim route As Object = New With {.IdentityType = ViewData("IdentityType"), .IdentityID = ViewData("IdentityID")} %>
 <h2><%: ViewData("IdentityName") %></h2>
 <p><%: Html.ActionLink(MyRes.MDTResources.Details, "Show", CStr(ViewData("IdentityType")), New With {.id = ViewData("IdentityID")}, Nothing) %></p>
-<% Html.RenderPartial("~/Views/Identity/Settings.ascx") %>
+<h3><%: MyRes.MDTResources.Settings %></h3>
+<div class="part" data-url="<%: Url.Action("Index", "Settings", route) %>"></div>
+<h3><%: MyRes.MDTResources.Roles %></h3>
+<div class="part" data-url="<%: Url.Action("Index", "Roles", route) %>"></div>
+<h3><%: MyRes.MDTResources.Packages %></h3>
+<div class="part" data-url="<%: Url.Action("Index", "Packages", route) %>"></div>
 <h3><%: MyRes.MDTResources.Applications %></h3>
 <div class="part" data-url="<%: Url.Action("Index", "Applications", route) %>"></div>
 <h3><%: MyRes.MDTResources.Administrators %></h3>
@@ -48,6 +53,7 @@
     }
     function appSearch(button) {
         var box = button.closest("div.search"), body = box.querySelector("tbody");
+        var id = box.getAttribute("data-id") || "ApplicationID", name = box.getAttribute("data-name") || "ApplicationName";
         var query = new URLSearchParams({ SiteCode: box.querySelector("select").value, searchstring: box.querySelector("input").value });
         partPost(box.getAttribute("data-url"), query, function (answer) {
             body.innerHTML = "";
@@ -55,8 +61,8 @@
                 var cell = body.insertRow().insertCell();
                 if (box.hasAttribute("data-add")) {
                     cell.innerHTML = '<label><input type="checkbox" /> </label>';
-                    cell.querySelector("input").value = app.ApplicationID;
-                    cell.querySelector("label").appendChild(document.createTextNode(app.ApplicationName));
+                    cell.querySelector("input").value = app[id];
+                    cell.querySelector("label").appendChild(document.createTextNode(app[name] + (box.hasAttribute("data-id") ? " (" + app[id] + ")" : "")));
                 } else {
                     var a = cell.appendChild(document.createElement("a"));
                     a.href = box.getAttribute("data-select") + "&" + new URLSearchParams({ ID: app.ApplicationID, ApplicationName: app.ApplicationName });
@@ -67,7 +73,7 @@
     }
     function appAdd(button) {
         var box = button.closest("div.search"), query = new URLSearchParams();
-        box.querySelectorAll("input:checked").forEach(function (c) { query.append("checkedApplications", c.value); });
+        box.querySelectorAll("input:checked").forEach(function (c) { query.append(box.getAttribute("data-field") || "checkedApplications", c.value); });
         partPost(box.getAttribute("data-add"), query, function (answer) { partLoad(box.closest("div.part"), answer.redirect); });
     }
     function siteList(input, url) {
