@@ -281,6 +281,37 @@ Public Class AdminPagesTests
         Return {String.Join(",", search("P14", "").Split(","c).OrderBy(Function(a) a)), search("P14", "Office"), search("NONE", "")}
     End Function
 
+    ''' <summary>
+    ''' W16: a computer's packages, one typed and one found in the site database of an SCCM 2007 site (the search
+    ''' offers the sites of ProviderVersion 4.x, finds the programs a task sequence may install), reordered, one removed.
+    ''' </summary>
+    <Fact>
+    Public Sub SCCMSiteDatabase_PackagesOfAComputer()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"P07", "Office 2007 PS100001:Office Install", "Packages", "/Packages/Computer/16", "PS100009:Setup,PS100001:Office Install",
+                          "Packages", "PS100001:Office Install,PS100009:Setup", "Packages", "PS100009:Setup"}, domain.Run(AddressOf SitePackages))
+        End Using
+    End Sub
+
+    Private Shared Function SitePackages() As String()
+        Dim settings = System.Web.Configuration.WebConfigurationManager.AppSettings
+        For Each site In {"P07:4.00.6487.2000", "P12:5.00.7804.1000"}
+            Call New SCCMSiteService().AddSCCMSite(New SCCMSiteDetailsModel With {.SiteCode = site.Split(":"c)(0), .ServerName = "sccm", .ProviderVersion = site.Split(":"c)(1),
+                                                                                 .DBServer = settings("MDTDBServer"), .DBName = settings("SiteDB"), .DBUsername = "sa", .DBPassword = "sa"})
+        Next
+        Dim packages = Function() String.Join(",", CType(CType(Request(New PackagesController).Index("Computer", 16), PartialViewResult).Model, Settings_ElementListModel).Elements.Select(Function(p) CType(p, Settings_PackageModel).Value))
+        Dim sites = CType(CType(Request(New PackagesController).Search("Computer", 16), PartialViewResult).ViewData("SCCMSites"), IEnumerable(Of SCCMSiteDetailsModel))
+        Dim list = Function(Result As ActionResult) CType(Result, RedirectToRouteResult).RouteName
+        Dim typed = list(Request(New PackagesController).UpdateSequence("Computer", 16, New FormCollection, "", "PS100009:Setup"))
+        Dim found = Model(Of GridModel(Of PackageListModel))(Request(New PackagesController)._Search("P07", "Office")).Data.Single
+        Dim added = CType(Request(New PackagesController)._SelectPackages(16, "Computer", New List(Of String) From {found.PackageProgramName}), JsonResult).Data
+        Dim reorder As New FormCollection From {{"Elements[0]", "PS100001:Office Install"}, {"Elements[1]", "PS100009:Setup"}}
+        Return {String.Join(",", sites.Select(Function(s) s.SiteCode).Intersect({"P07", "P12"})), found.PackageName & " " & found.PackageProgramName, typed,
+                CStr(CallByName(added, "redirect", CallType.Get)), packages(),
+                list(Request(New PackagesController).UpdateSequence("Computer", 16, reorder, MyRes.MDTResources.Save, "")), packages(),
+                list(Request(New PackagesController).Delete("Computer", 16, 1)), packages()}
+    End Function
+
     ''' <summary>W15: the deployments page shows the monitoring events of the MDT database (008).</summary>
     <Fact>
     Public Sub Deployments_ShowTheMonitoringEvents()

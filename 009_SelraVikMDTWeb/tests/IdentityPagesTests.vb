@@ -27,7 +27,7 @@ Public Class IdentityPagesTests
             context.ADSites.AddObject(New ADSite With {.SiteName = "Branch"})
             context.SaveChanges()
             Dim reader = New UserRepository(context).Add(New User With {.Username = "LAB\carol", .IsAdmin = False})
-            Dim role = New AccessRoleRepository(context).Add(New AccessRole With {.Name = "Computer readers", .Type = "C", .Details = 1, .Applications = 1})
+            Dim role = New AccessRoleRepository(context).Add(New AccessRole With {.Name = "Computer readers", .Type = "C", .Details = 1, .Applications = 1, .Settings = 1, .GroupID = 1, .Roles = 1, .Packages = 1})
             Dim members As New AccessRoleMemberRepository(context)
             members.AddAccessRoleMember(role.ID, reader.ID, 0)
             members.SaveChanges()
@@ -80,8 +80,8 @@ Public Class IdentityPagesTests
     End Function
 
     Private Shared Function Elements(Result As ActionResult) As String
-        Dim list = CType(CType(Result, PartialViewResult).Model, Settings_ElementListModel)
-        Return String.Join(",", list.Elements.Select(Function(e) CallByName(e, "Value", CallType.Get))) & If(list.Add AndAlso list.Modify AndAlso list.Delete, "", " (read only)")
+        Dim list As Object = CType(Result, PartialViewResult).Model
+        Return String.Join(",", CType(list, ISettings_ElementList).Elements.Select(Function(e) CallByName(e, "Value", CallType.Get))) & If(list.Add AndAlso list.Modify AndAlso list.Delete, "", " (read only)")
     End Function
 
     <Fact>
@@ -247,6 +247,63 @@ Public Class IdentityPagesTests
                 list()}
     End Function
 
+    ''' <summary>A group's three settings (a text, a password, a list entry) saved and shown again; a setting of no category of the group stays unsaved.</summary>
+    <Fact>
+    Public Sub Settings_AGroupsSettingsSavedAndShownAgain()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Deploy W16: OSDComputerName,AdminPassword,KeyboardLocale", "Settings", "PC-W16|secret|0409:00000409|"}, domain.Run(AddressOf SettingsPages))
+        End Using
+    End Sub
+
+    Private Shared Function SettingsPages() As String()
+        Dim context As New MDTEntities(Utilities.GetMDTDBConnectionString(Utilities.ConnectionStringType.EFConnection))
+        Dim list = New ListRepository(context).Add(New List With {.Name = "Keyboards W16"})
+        For Each entry In {"0407:00000407", "0409:00000409"}
+            Call New ListRepository(context).AddListEntry(New ListEntry With {.ListID = list.ID, .Text = entry, .Value = entry})
+        Next
+        Dim category = New CategoryRepository(context).Add("Names W16", "")
+        For Each setting In {({"OSDComputerName", "-2"}), ({"AdminPassword", "-1"}), ({"KeyboardLocale", list.ID.ToString})}
+            Call New Settings_CategoryRepository(context).Add(New Settings_Category With {.CategoryID = category.ID, .Column_Name = setting(0), .Name = setting(0), .Type = setting(1)})
+        Next
+        Dim group = New GroupRepository(context).Add("Deploy W16", "")
+        Call New GroupRepository(context).AddCategory(group.ID, category.ID)
+        Dim shown = Function() CType(CType(Request(New SettingsController).Index("Computer", 16, group.ID), PartialViewResult).Model, SettingsModel)
+        Dim model = shown()
+        Dim values As New FormCollection From {{"OSDComputerName", "PC-W16"}, {"AdminPassword", "secret"}, {"KeyboardLocale", ""}, {"KeyboardLocale", "0409:00000409"}, {"JoinDomain", "W16"}}
+        Dim saved = Said(Request(New SettingsController).Update("Computer", 16, group.ID, values, "Save"))
+        Dim again = shown().Settings
+        Return {model.Group.Name & ": " & String.Join(",", model.Group.Categories_Groups.Single.Category.Settings_Categories.OrderBy(Function(c) c.Sequence).Select(Function(c) c.Column_Name)),
+                saved, String.Join("|", {again("OSDComputerName"), again("AdminPassword"), again("keyboardlocale"), again("JoinDomain")})}
+    End Function
+
+    <Fact>
+    Public Sub Roles_AddFromTheAvailableReorderChangeRemove()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"File W16,SQL W16,Web W16", "Roles", "Roles", "Web W16,SQL W16", "File W16", "Roles", "SQL W16,Web W16", "Web W16", "Roles", "SQL W16,File W16", "Roles", "File W16"}, domain.Run(AddressOf RolePages))
+        End Using
+    End Sub
+
+    Private Shared Function RolePages() As String()
+        For Each name In {"Web W16", "SQL W16", "File W16"}
+            Call New RoleService().AddRole(New RoleDetailsModel With {.Role = name})
+        Next
+        Dim list = Function() Elements(Request(New RolesController).Index("Computer", 16))
+        Dim available = Function() String.Join(",", CType(CType(Request(New RolesController).Index("Computer", 16), PartialViewResult).Model, Settings_RoleListModel).AvailableRoles.Select(Function(r) r.Text).Where(Function(r) r.EndsWith("W16")))
+        Dim reorder As New FormCollection From {{"Elements[0]", "SQL W16"}, {"Elements[1]", "Web W16"}}
+        Return {available(),
+                Said(Request(New RolesController).UpdateSequence("Computer", 16, New FormCollection, "", "Web W16")),
+                Said(Request(New RolesController).Create("Computer", 16, "SQL W16")),
+                list(),
+                available(),
+                Said(Request(New RolesController).UpdateSequence("Computer", 16, reorder, MyRes.MDTResources.Save, "")),
+                list(),
+                CType(CType(Request(New RolesController).Edit("Computer", 16, 2), PartialViewResult).Model, Settings_RoleFormModel).OldRole,
+                Said(Request(New RolesController).Update("Computer", 16, 2, "File W16", "Save")),
+                list(),
+                Said(Request(New RolesController).Delete("Computer", 16, 1)),
+                list()}
+    End Function
+
     <Fact>
     Public Sub ADSitesOfALocation_AndTheOUPicker()
         Using domain As New SettingsDomain(db.Settings(False, "LdapServer", If(Environment.GetEnvironmentVariable("LdapServer"), "127.0.0.1:3890")))
@@ -305,7 +362,7 @@ Public Class IdentityPagesTests
         Dim routes As New RouteCollection
         MvcApplication.RegisterRoutes(routes)
         Dim http As New Addressed
-        For Each list In {"Applications", "Administrators", "Gateways", "ADSites"}
+        For Each list In {"Applications", "Administrators", "Gateways", "ADSites", "Settings", "Roles", "Packages"}
             Dim from As New RouteData
             from.Values("controller") = list
             from.Values("action") = "UpdateSequence"
@@ -336,7 +393,8 @@ Public Class IdentityPagesTests
     <Fact>
     Public Sub EnhancedSecurity_ReadOnlyUserSeesButCannotChange()
         Using domain As New SettingsDomain(db.Settings(True))
-            Assert.Equal({"view", "Home/NoAccess", "Home/NoAccess", "Home/NoAccess", " (read only)", "Home/NoAccess"}, domain.Run(AddressOf Reader))
+            Assert.Equal({"view", "Home/NoAccess", "Home/NoAccess", "Home/NoAccess", " (read only)", "Home/NoAccess",
+                          "view", "Home/NoAccess", " (read only)", "Home/NoAccess", " (read only)", "Home/NoAccess"}, domain.Run(AddressOf Reader))
         End Using
     End Sub
 
@@ -346,7 +404,13 @@ Public Class IdentityPagesTests
                 Said(Request(New ComputerController, Name:="LAB\carol").Edit(1)),
                 Said(Request(New ComputerController, Name:="LAB\carol").Delete(1)),
                 Elements(Request(New ApplicationsController, Name:="LAB\carol").Index("Computer", 1)),
-                Said(Request(New ApplicationsController, Name:="LAB\carol").Create("Computer", 1, "{Office}"))}
+                Said(Request(New ApplicationsController, Name:="LAB\carol").Create("Computer", 1, "{Office}")),
+                Said(Request(New SettingsController, Name:="LAB\carol").Index("Computer", 1)),
+                Said(Request(New SettingsController, Name:="LAB\carol").Update("Computer", 1, 1, New FormCollection From {{"OSDComputerName", "PC-carol"}}, "Save")),
+                Elements(Request(New RolesController, Name:="LAB\carol").Index("Computer", 1)),
+                Said(Request(New RolesController, Name:="LAB\carol").UpdateSequence("Computer", 1, New FormCollection, "", "Any role")),
+                Elements(Request(New PackagesController, Name:="LAB\carol").Index("Computer", 1)),
+                Said(Request(New PackagesController, Name:="LAB\carol").UpdateSequence("Computer", 1, New FormCollection From {{"Elements[0]", "PS100001:Office Install"}}, MyRes.MDTResources.Save, ""))}
     End Function
 
 End Class
