@@ -325,11 +325,11 @@ Public Class IdentityPagesTests
     <Fact>
     Public Sub Roles_AddFromTheAvailableReorderChangeRemove()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"File W16,SQL W16,Web W16", "Roles", "Roles", "Web W16,SQL W16", "File W16", "Roles", "SQL W16,Web W16", "Web W16", "Roles", "SQL W16,File W16", "Roles", "File W16"}, domain.Run(AddressOf RolePages))
+            Assert.Equal({"File W16,SQL W16,Web W16", "Roles", "Roles", "Web W16,SQL W16", "File W16", "Roles", "SQL W16,Web W16", "Web W16", "Roles", "SQL W16,File W16", "Roles", "File W16"}, domain.Run(AddressOf IdentityRolePages))
         End Using
     End Sub
 
-    Private Shared Function RolePages() As String()
+    Private Shared Function IdentityRolePages() As String()
         For Each name In {"Web W16", "SQL W16", "File W16"}
             Call New RoleService().AddRole(New RoleDetailsModel With {.Role = name})
         Next
