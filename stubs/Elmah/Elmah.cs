@@ -206,11 +206,13 @@ namespace Elmah
                     return;
                 }
                 if (_resource.Length > 0) { response.StatusCode = 404; response.Write("Unknown resource."); return; }
+                // The detail links hang under the page's own path, as ELMAH's do (e.g. elmah.axd/detail?id=).
+                var detail = Enc(context.Request.FilePath.TrimEnd('/')) + "/detail?id=";
                 var entries = new List<ErrorLogEntry>();
                 var total = log.GetErrors(0, 50, entries);
                 response.Write("<html><body><h1>Error log (" + total + ")</h1><table>");
                 foreach (var entry in entries)
-                    response.Write("<tr><td>" + Enc(entry.Error.Time.ToString("u")) + "</td><td>" + Enc(entry.Error.Type) + "</td><td><a href=\"detail?id="
+                    response.Write("<tr><td>" + Enc(entry.Error.Time.ToString("u")) + "</td><td>" + Enc(entry.Error.Type) + "</td><td><a href=\"" + detail
                         + HttpUtility.UrlEncode(entry.Id) + "\">" + Enc(entry.Error.Message) + "</a></td><td>" + Enc(entry.Error.User) + "</td></tr>");
                 response.Write("</table></body></html>");
             }

@@ -11,6 +11,12 @@ Namespace Areas.Admin
         End Property
 
         Public Overrides Sub RegisterArea(ByVal context As AreaRegistrationContext)
+            ' The error log's pages (ELMAH's resource names: detail, ...)
+            context.MapRoute( _
+                "Admin_elmah", _
+                "Admin/Elmah/{type}", _
+                New With {.controller = "Elmah", .action = "Index", .type = UrlParameter.Optional} _
+            )
             context.MapRoute( _
                 "Admin_default", _
                 "Admin/{controller}/{action}/{id}", _

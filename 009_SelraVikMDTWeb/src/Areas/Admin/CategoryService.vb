@@ -10,6 +10,7 @@ Namespace Areas.Admin
         Private _ListRepository As ListRepository
         Private _Settings_CategoryRepository As Settings_CategoryRepository
         Private _SettingsRepository As Settings_Repository
+        Private _Context As MDTEntities
 
 
         ''' <summary>
@@ -24,6 +25,7 @@ Namespace Areas.Admin
             _ListRepository = New ListRepository(entities)
             _Settings_CategoryRepository = New Settings_CategoryRepository(entities)
             _SettingsRepository = New Settings_Repository(entities)
+            _Context = entities
         End Sub
 
         Sub New(ByVal CategoryRepository As CategoryRepository, ByVal ListRepository As ListRepository, ByVal Settings_CategoryRepository As Settings_CategoryRepository, SettingsRepository As Settings_Repository)
@@ -79,11 +81,59 @@ Namespace Areas.Admin
 
         End Function
 
+        ''' <summary>
+        ''' The identities whose Settings row holds a value in one of the category's settings: one
+        ''' reference per identity and setting, the setting's column as ElementType and its
+        ''' Sequence in the category as ElementSequence. Needs the context of the first constructor.
+        ''' </summary>
         Public Function GetCategoryReferences(ByVal Category As String) As IEnumerable(Of Settings_ElementReferenceModel)
-            Dim result As IEnumerable(Of Settings_ElementReferenceModel)
+            Dim result As New List(Of Settings_ElementReferenceModel)
+            Dim CategoryID As Integer = (From c In _CategoryRepository.Get() Where c.Name = Category Select c.ID).FirstOrDefault()
+
+            ' Type name and name of each identity by type code and ID, as the other reference lists show them
+            Dim Identities As New Dictionary(Of String, String())
+            For Each i In _Context.ComputerIdentities : Identities("C" & i.ID) = {MyRes.MDTResources.Computer, i.Description} : Next
+            For Each i In _Context.LocationIdentities : Identities("L" & i.ID) = {MyRes.MDTResources.Location, i.Location} : Next
+            For Each i In _Context.MakeModelIdentities : Identities("M" & i.ID) = {MyRes.MDTResources.MakeModel, i.Make & " " & i.Model} : Next
+            For Each i In _Context.RoleIdentities : Identities("R" & i.ID) = {MyRes.MDTResources.Role, i.Role} : Next
+
+            For Each Setting As Settings_Category In _Settings_CategoryRepository.Get(CategoryID).OrderBy(Function(s) s.Sequence).ToList()
+                ' A column name can't be a parameter; it is quoted as Settings_Repository quotes it.
+                Dim SQL As String = String.Format("SELECT [Type], [ID], [{0}] AS [Value] FROM dbo.Settings WHERE [{0}] <> ''", Replace(Setting.Column_Name, "]", "]]"))
+                For Each Row As SettingValue In _Context.ExecuteStoreQuery(Of SettingValue)(SQL).ToList()
+                    If Identities.ContainsKey(Row.Type & Row.ID) Then
+                        result.Add(New Settings_ElementReferenceModel With {
+                                   .IdentityID = Row.ID,
+                                   .IdentityType = Row.Type,
+                                   .IdentityTypeName = Identities(Row.Type & Row.ID)(0),
+                                   .IdentityName = Identities(Row.Type & Row.ID)(1),
+                                   .ElementType = Setting.Column_Name,
+                                   .ElementValue = Row.Value,
+                                   .ElementSequence = Setting.Sequence.GetValueOrDefault()})
+                    End If
+                Next
+            Next
 
             Return result
         End Function
+
+        ''' <summary>
+        ''' Clears the value of the category's setting at Sequence in the Settings row of the identity.
+        ''' </summary>
+        Public Sub DeleteCategoryReference(ByVal Category As String, ByVal IdentityType As String, ByVal IdentityID As Integer, ByVal Sequence As Integer)
+            Dim Setting As Settings_Category = (From s In _Settings_CategoryRepository.Get() Where s.Category.Name = Category And s.Sequence = Sequence).FirstOrDefault()
+
+            If Setting IsNot Nothing Then
+                _SettingsRepository.Edit(Left(IdentityType, 1), IdentityID, New List(Of SimpleSetting) From {New SimpleSetting With {.Name = Setting.Column_Name, .Value = ""}})
+            End If
+        End Sub
+
+        ''' <summary>A value of one setting column in a Settings row.</summary>
+        Public Class SettingValue
+            Public Property Type As String
+            Public Property ID As Integer
+            Public Property Value As String
+        End Class
 
         Public Function Add(ByVal Name As String, ByVal Description As String) As Category
             ' An empty name, or Nothing (which VB compares equal to ""), adds nothing and returns

@@ -66,6 +66,8 @@ Namespace Areas.Admin.Controllers
 
             logger.Info("Request to delete Category {0} for Identity {1} ({2}).", Category, IdentityType, IdentityID)
             If (access.UserIsAdmin(User)) Then
+                Context.DeleteCategoryReference(Category, IdentityType, IdentityID, Sequence)
+                Return RedirectToAction("List", New With {.Category = Category})
             Else
                 logger.Warn("User has no permission to execute requested action")
                 Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
@@ -208,7 +210,7 @@ Namespace Areas.Admin.Controllers
         Function _List(ByVal Category As String) As ActionResult
 
             Dim objList = Context.GetCategoryReferences(Category)
-
+            Return View(New GridModel(Of Settings_ElementReferenceModel)(objList))
         End Function
 
     End Class

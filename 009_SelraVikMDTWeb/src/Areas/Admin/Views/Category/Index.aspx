@@ -9,7 +9,8 @@
         <tr>
             <td><%: Html.ActionLink(c.Name, "Edit", New With {.id = c.ID}) %></td>
             <td><%: c.Description %></td>
-            <td><form method="post" action="<%: Url.Action("Delete", New With {.id = c.ID}) %>"><input type="submit" value="Delete" onclick="return confirm('Delete?');" /></form></td>
+            <td><%: Html.ActionLink("References", "List", New With {.Category = c.Name}) %>
+                <form method="post" action="<%: Url.Action("Delete", New With {.id = c.ID}) %>"><input type="submit" value="Delete" onclick="return confirm('Delete?');" /></form></td>
         </tr>
     <% Next %>
     </table>

@@ -12,5 +12,10 @@
         <li><%: Html.ActionLink("Administrators", "Index", "Administrator")%></li>
         <li><%: Html.ActionLink("AD sites", "Index", "ADSite")%></li>
         <li><%: Html.ActionLink("SCCM sites", "Index", "SCCMSite")%></li>
+        <li><%: Html.ActionLink("Users", "Index", "User")%></li>
+        <li><%: Html.ActionLink("Access roles", "Index", "AccessRole")%></li>
+        <li><%: Html.ActionLink("Roles", "Index", "Role")%></li>
+        <li><%: Html.ActionLink("Packages", "Index", "Package")%></li>
+        <li><%: Html.ActionLink("Error log", "Index", "Elmah")%></li>
     </ul>
 </asp:Content>
