@@ -111,13 +111,14 @@ Public Class AdminPagesTests
     End Class
 
     ''' <summary>The controller as the user's request reaches it, its URLs made from the program's routes.</summary>
-    Private Shared Function Request(Of T As Controller)(Controller As T, Optional Name As String = "LAB\alice") As T
+    Private Shared Function Request(Of T As Controller)(Controller As T, Optional Name As String = "LAB\alice", Optional Form As String = "") As T
         Dim routes As New RouteCollection
         Call New AdminAreaRegistration().RegisterArea(New AreaRegistrationContext("Admin", routes))
         MvcApplication.RegisterRoutes(routes)
         Dim http As New SignedIn With {.User = New GenericPrincipal(New GenericIdentity(Name), Nothing)}
         Controller.ControllerContext = New ControllerContext(http, New RouteData, Controller)
         Controller.Url = New UrlHelper(Controller.ControllerContext.RequestContext, routes)
+        Controller.ValueProvider = New NameValueCollectionValueProvider(HttpUtility.ParseQueryString(Form), System.Globalization.CultureInfo.InvariantCulture)
         Return Controller
     End Function
 
@@ -291,5 +292,116 @@ Public Class AdminPagesTests
 
     Private Shared Function Events() As String
         Return String.Join(",", Model(Of List(Of SelraVik.MDT.Monitoring.Model.MonitoringEvent))(New Areas.Monitor.Controllers.DeploymentController().Index()).Select(Function(e) e.ID).OrderBy(Function(i) i))
+    End Function
+
+    ''' <summary>Users: two added (one without a user name, refused), one edited, one deleted; the list searched.</summary>
+    <Fact>
+    Public Sub Users_AddRefuseEditDelete()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Index", "view Create Username", "LAB\erin:Erin:True", "Index", ""}, domain.Run(AddressOf UserPages))
+        End Using
+    End Sub
+
+    Private Shared Function UserPages() As String()
+        Dim form = Function(Fields As String) Request(New UserController, Form:=Fields)
+        Dim added = form("Username=LAB%5Cerin&Lastname=Example")
+        Dim refused = form("Username=&Lastname=Nobody")
+        Dim saved = {Said(added.Create(Bind(Of UserDetailsModel)(added), "Save")), Said(refused.Create(Bind(Of UserDetailsModel)(refused), "Save"))}
+        Dim erin = Model(Of IQueryable(Of UserListModel))(Request(New UserController).Index("erin")).Single.ID
+        Dim edit = form("ID=" & erin & "&Username=LAB%5Cerin&Firstname=Erin&IsAdmin=true")
+        edit.Update(Bind(Of UserDetailsModel)(edit), "Save")
+        Dim edited = Model(Of UserDetailsModel)(Request(New UserController).Edit(erin))
+        Return saved.Concat({edited.Username & ":" & edited.Firstname & ":" & edited.IsAdmin, Said(Request(New UserController).Delete(erin)),
+                            String.Join(",", Model(Of IQueryable(Of UserListModel))(Request(New UserController).Index("erin")).Select(Function(u) u.Username))}).ToArray
+    End Function
+
+    ''' <summary>Access roles: one made with its levels per area leads to its members; edited, found, deleted.</summary>
+    <Fact>
+    Public Sub AccessRoles_CreateEditDelete()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"AccessRoleMember/Index/ID", "Location editors:L:3:1:0", "Location editors", "Index", ""}, domain.Run(AddressOf AccessRoleEdits))
+        End Using
+    End Sub
+
+    Private Shared Function AccessRoleEdits() As String()
+        Dim create = Request(New AccessRoleController, Form:="Name=Location+keepers&Type=L&Details=3&Settings=1&Default=false&GroupID=1")
+        Dim created = CType(create.Create(Bind(Of AccessRoleDetailsModel)(create), "Save"), RedirectToRouteResult)
+        Dim id = CInt(created.RouteValues("ID"))
+        Dim update = Request(New AccessRoleController, Form:="ID=" & id & "&Name=Location+editors&Type=L&Details=3&Settings=1&GroupID=1")
+        update.Update(Bind(Of AccessRoleDetailsModel)(update), "Save")
+        Dim edited = Model(Of AccessRoleDetailsModel)(Request(New AccessRoleController).Edit(id))
+        Dim found = Function() String.Join(",", Model(Of IQueryable(Of AccessRoleDetailsModel))(Request(New AccessRoleController).Index("editors")).Select(Function(a) a.Name))
+        Return {Said(created).Replace("/" & id, "/ID"), String.Join(":", edited.Name, edited.Type, edited.Details, edited.Settings, edited.Roles),
+                found(), Said(Request(New AccessRoleController).Delete(id)), found()}
+    End Function
+
+    ''' <summary>Roles and packages: one used by two identities renamed for both, a reference deleted, then the name.</summary>
+    <Fact>
+    Public Sub RolesAndPackages_RenameListDeleteReference()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Index", "PC-R1:Sales EU,HQ-R1:Sales EU", "List", "HQ-R1", "False",
+                          "Index", "PC-R1:ZIP00002,HQ-R1:ZIP00002", "List", "HQ-R1", "False"}, domain.Run(AddressOf RoleAndPackagePages))
+        End Using
+    End Sub
+
+    Private Shared Function RoleAndPackagePages() As String()
+        Dim context As New MDTEntities(Utilities.GetMDTDBConnectionString(Utilities.ConnectionStringType.EFConnection))
+        Dim computer = New ComputerService().AddComputer(New ComputerDetailsModel With {.Description = "PC-R1", .AssetTag = "R1"}).ID
+        Dim location = New LocationService().AddLocation(New LocationDetailsModel With {.Location = "HQ-R1"}).ID
+        For Each identity In {Tuple.Create("C"c, computer), Tuple.Create("L"c, location)}
+            Call New Settings_RoleRepository(context).Add(identity.Item1, identity.Item2, "Sales")
+            Call New Settings_PackageRepository(context).Add(identity.Item1, identity.Item2, "ZIP00001")
+        Next
+        Dim references = Function(Result As ActionResult) String.Join(",", Model(Of List(Of Settings_ElementReferenceModel))(Result).Select(Function(r) r.IdentityName & ":" & r.ElementValue))
+        Dim role = {Said(Request(New RoleController).Update("Sales", "Sales EU", "Save")), references(Request(New RoleController).List("Sales EU")),
+                    Said(Request(New RoleController).DeleteReference("Sales EU", "C", 1, computer)), references(Request(New RoleController).List("Sales EU")).Split(":"c)(0)}
+        Request(New RoleController).Delete("Sales EU")
+        Dim package = {Said(Request(New PackageController).Update("ZIP00001", "ZIP00002", "Save")), references(Request(New PackageController).List("ZIP00002")),
+                       Said(Request(New PackageController).DeleteReference("ZIP00002", "Computer", 1, computer)), references(Request(New PackageController).List("ZIP00002")).Split(":"c)(0)}
+        Request(New PackageController).Delete("ZIP00002")
+        Return role.Concat({Model(Of IQueryable(Of Areas.Admin.RoleDetailsModel))(Request(New RoleController).Index()).Any(Function(r) r.Name = "Sales EU").ToString}).
+            Concat(package).Concat({Model(Of IQueryable(Of ElementDetailsModel))(Request(New PackageController).Index()).Any(Function(p) p.Name = "ZIP00002").ToString}).ToArray
+    End Function
+
+    ''' <summary>Category references: the identities with a value in one of the category's settings; one cleared.</summary>
+    <Fact>
+    Public Sub CategoryReferences_ListAndDelete()
+        Using domain As New SettingsDomain(db.Settings(False))
+            Assert.Equal({"Computer PC-K1 OrgName=Contoso 1,Location HQ-K1 OrgName=Contoso 1,Location HQ-K1 Home_Page=http://hq 2", "List", "HQ-K1 OrgName,HQ-K1 Home_Page"}, domain.Run(AddressOf CategoryReferences))
+        End Using
+    End Sub
+
+    Private Shared Function CategoryReferences() As String()
+        Dim context As New MDTEntities(Utilities.GetMDTDBConnectionString(Utilities.ConnectionStringType.EFConnection))
+        Dim computer = New ComputerService().AddComputer(New ComputerDetailsModel With {.Description = "PC-K1", .AssetTag = "K1"}).ID
+        Dim location = New LocationService().AddLocation(New LocationDetailsModel With {.Location = "HQ-K1"}).ID
+        context.CoreSettings.AddObject(New CoreSetting With {.Type = "C", .Id = computer, .OSInstall = "YES"})
+        context.CoreSettings.AddObject(New CoreSetting With {.Type = "L", .Id = location, .OSInstall = "YES"})
+        context.SaveChanges()
+        Dim settings As New Settings_Repository(context)
+        settings.Edit("C"c, computer, New List(Of SimpleSetting) From {New SimpleSetting With {.Name = "OrgName", .Value = "Contoso"}})
+        settings.Edit("L"c, location, New List(Of SimpleSetting) From {New SimpleSetting With {.Name = "OrgName", .Value = "Contoso"}, New SimpleSetting With {.Name = "Home_Page", .Value = "http://hq"}})
+        Dim category = New CategoryService().Add("Branding", "")
+        For Each column In {"OrgName", "Home_Page"}
+            Call New Settings_CategoryRepository(context).Add(New Settings_Category With {.CategoryID = category.ID, .Column_Name = column, .Type = "-2"})
+        Next
+        Dim listed = Model(Of List(Of Settings_ElementReferenceModel))(Request(New CategoryController).List("Branding"))
+        Dim deleted = Said(CType(Request(New CategoryController).DeleteReference("Branding", "Computer", 1, computer), ActionResult))
+        Return {String.Join(",", listed.Select(Function(r) String.Format("{0} {1} {2}={3} {4}", r.IdentityTypeName, r.IdentityName, r.ElementType, r.ElementValue, r.ElementSequence))), deleted,
+                Rows(Of Settings_ElementReferenceModel)(Request(New CategoryController)._List("Branding"), Function(r) r.IdentityName & " " & r.ElementType)}
+    End Function
+
+    ''' <summary>With enhanced security a user who is no administrator is sent from these Admin pages to NoAccess.</summary>
+    <Fact>
+    Public Sub UsersRolesPackagesErrorLog_NoAccessForOthers()
+        Using domain As New SettingsDomain(db.Settings(True))
+            Assert.Equal(Enumerable.Repeat("/Home/NoAccess", 6), domain.Run(AddressOf Others))
+        End Using
+    End Sub
+
+    Private Shared Function Others() As String()
+        Return {Said(Request(New UserController, "LAB\dave").Index()), Said(Request(New AccessRoleController, "LAB\dave").Delete(1)),
+                Said(Request(New RoleController, "LAB\dave").Update("a", "b", "Save")), Said(Request(New PackageController, "LAB\dave").List("a")),
+                Said(CType(Request(New CategoryController, "LAB\dave").DeleteReference("a", "C", 1, 1), ActionResult)), Said(Request(New ElmahController, "LAB\dave").Index(Nothing))}
     End Function
 End Class

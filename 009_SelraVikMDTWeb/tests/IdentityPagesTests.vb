@@ -57,13 +57,6 @@ Public Class IdentityPagesTests
         Return Controller
     End Function
 
-    ''' <summary>An action's model parameter, bound from the posted fields and validated as MVC does.</summary>
-    Private Shared Function Bind(Of M)(Controller As Controller) As M
-        Return CType(New DefaultModelBinder().BindModel(Controller.ControllerContext, New ModelBindingContext With {
-            .ModelMetadata = ModelMetadataProviders.Current.GetMetadataForType(Nothing, GetType(M)),
-            .ModelState = Controller.ModelState, .ValueProvider = Controller.ValueProvider}), M)
-    End Function
-
     ''' <summary>Where a result leads: "route/controller/action/id", or "view Name" with the fields in error.</summary>
     Private Shared Function Said(Result As ActionResult) As String
         Dim redirect = TryCast(Result, RedirectToRouteResult)

@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
+Imports System.Web.Mvc
 Imports EntityResources
 Imports SelraVik.MDT.Model
 
@@ -100,3 +101,12 @@ Public Class MDTDatabase
                 "MDTDBIntegratedSecurity", "False", "MDTDBUser", "sa", "MDTDBPassword", "sa"}
     End Function
 End Class
+
+Public Module ModelBinding
+    ''' <summary>An action's model parameter, bound from the posted fields and validated as MVC does.</summary>
+    Public Function Bind(Of M)(Controller As Controller) As M
+        Return CType(New DefaultModelBinder().BindModel(Controller.ControllerContext, New ModelBindingContext With {
+            .ModelMetadata = ModelMetadataProviders.Current.GetMetadataForType(Nothing, GetType(M)),
+            .ModelState = Controller.ModelState, .ValueProvider = Controller.ValueProvider}), M)
+    End Function
+End Module

@@ -171,3 +171,27 @@ Public Class W3_MDTHubRouteTests
         Assert.Contains("no method 'nosuch'", CStr(Web.CallHub("MDTHub", "nosuch").Item1("Error")))
     End Sub
 End Class
+
+''' <summary>An error of an Admin page, logged as for users who see the custom error page, read on the error log page (Admin/Elmah).</summary>
+Public Class ErrorLogPageTests
+    Implements IClassFixture(Of WebProgram)
+    Private ReadOnly Web As WebProgram
+
+    Sub New(Web As WebProgram)
+        Me.Web = Web
+    End Sub
+
+    <Fact>
+    Public Sub TheErrorOfAPageIsListedAndShownInFull()
+        Dim db As New MDTDatabase
+        Dim config = Path.Combine(Web.Root, "web.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("mode=""RemoteOnly""", "mode=""On"""))
+        Web.Request("/Admin/MDTConf/Update", "MDTDBServer=" & Uri.EscapeDataString(MDTDatabase.Server) & "&MDTDBUsername=sa&MDTDBPassword=sa&MDTDBIntegratedSecurity=false&EnhancedSecurity=false&MDTDBName=" & db.Name & "&SaveChanges=Save")
+
+        Assert.Equal(500, Web.Request("/Admin/User/Edit/999").Item1)
+        Dim log = Web.Request("/Admin/Elmah").Item3
+        Assert.Contains("System.NullReferenceException", log)
+        Dim detail = Text.RegularExpressions.Regex.Match(log, "href=""(/Admin/Elmah/detail\?id=[^""]+)""").Groups(1).Value
+        Assert.Contains("CORP\admin /Admin/User/Edit/999", Web.Request(detail).Item3)
+    End Sub
+End Class
