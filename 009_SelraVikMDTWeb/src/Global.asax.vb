@@ -22,7 +22,8 @@ Public Class MvcApplication
         routes.MapRoute( _
             "Default", _
             "{controller}/{action}/{id}", _
-            New With {.controller = "Home", .action = "Index", .id = UrlParameter.Optional} _
+            New With {.controller = "Home", .action = "Index", .id = UrlParameter.Optional}, _
+            New String() {"SelraVik.MDT.Web"} _
         )
 
     End Sub

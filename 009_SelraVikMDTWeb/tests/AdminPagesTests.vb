@@ -384,13 +384,13 @@ Public Class AdminPagesTests
             Call New Settings_PackageRepository(context).Add(identity.Item1, identity.Item2, "ZIP00001")
         Next
         Dim references = Function(Result As ActionResult) String.Join(",", Model(Of List(Of Settings_ElementReferenceModel))(Result).Select(Function(r) r.IdentityName & ":" & r.ElementValue))
-        Dim role = {Said(Request(New RoleController).Update("Sales", "Sales EU", "Save")), references(Request(New RoleController).List("Sales EU")),
-                    Said(Request(New RoleController).DeleteReference("Sales EU", "C", 1, computer)), references(Request(New RoleController).List("Sales EU")).Split(":"c)(0)}
-        Request(New RoleController).Delete("Sales EU")
+        Dim role = {Said(Request(New Areas.Admin.Controllers.RoleController).Update("Sales", "Sales EU", "Save")), references(Request(New Areas.Admin.Controllers.RoleController).List("Sales EU")),
+                    Said(Request(New Areas.Admin.Controllers.RoleController).DeleteReference("Sales EU", "C", 1, computer)), references(Request(New Areas.Admin.Controllers.RoleController).List("Sales EU")).Split(":"c)(0)}
+        Request(New Areas.Admin.Controllers.RoleController).Delete("Sales EU")
         Dim package = {Said(Request(New PackageController).Update("ZIP00001", "ZIP00002", "Save")), references(Request(New PackageController).List("ZIP00002")),
                        Said(Request(New PackageController).DeleteReference("ZIP00002", "Computer", 1, computer)), references(Request(New PackageController).List("ZIP00002")).Split(":"c)(0)}
         Request(New PackageController).Delete("ZIP00002")
-        Return role.Concat({Model(Of IQueryable(Of Areas.Admin.RoleDetailsModel))(Request(New RoleController).Index()).Any(Function(r) r.Name = "Sales EU").ToString}).
+        Return role.Concat({Model(Of IQueryable(Of Areas.Admin.RoleDetailsModel))(Request(New Areas.Admin.Controllers.RoleController).Index()).Any(Function(r) r.Name = "Sales EU").ToString}).
             Concat(package).Concat({Model(Of IQueryable(Of ElementDetailsModel))(Request(New PackageController).Index()).Any(Function(p) p.Name = "ZIP00002").ToString}).ToArray
     End Function
 
@@ -432,7 +432,7 @@ Public Class AdminPagesTests
 
     Private Shared Function Others() As String()
         Return {Said(Request(New UserController, "LAB\dave").Index()), Said(Request(New AccessRoleController, "LAB\dave").Delete(1)),
-                Said(Request(New RoleController, "LAB\dave").Update("a", "b", "Save")), Said(Request(New PackageController, "LAB\dave").List("a")),
+                Said(Request(New Areas.Admin.Controllers.RoleController, "LAB\dave").Update("a", "b", "Save")), Said(Request(New PackageController, "LAB\dave").List("a")),
                 Said(CType(Request(New CategoryController, "LAB\dave").DeleteReference("a", "C", 1, 1), ActionResult)), Said(Request(New ElmahController, "LAB\dave").Index(Nothing))}
     End Function
 End Class

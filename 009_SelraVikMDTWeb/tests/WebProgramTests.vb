@@ -188,6 +188,7 @@ Public Class ErrorLogPageTests
         File.WriteAllText(config, File.ReadAllText(config).Replace("mode=""RemoteOnly""", "mode=""On"""))
         Web.Request("/Admin/MDTConf/Update", "MDTDBServer=" & Uri.EscapeDataString(MDTDatabase.Server) & "&MDTDBUsername=sa&MDTDBPassword=sa&MDTDBIntegratedSecurity=false&EnhancedSecurity=false&MDTDBName=" & db.Name & "&SaveChanges=Save")
 
+        Assert.Equal(200, Web.Request("/Role").Item1) ' the roles pages beside the Admin area's RoleController
         Assert.Equal(500, Web.Request("/Admin/User/Edit/999").Item1)
         Dim log = Web.Request("/Admin/Elmah").Item3
         Assert.Contains("System.NullReferenceException", log)
