@@ -24,7 +24,7 @@ echo "slapd (Active Directory stand-in) on 127.0.0.1:3890"
 for db in SMS_PS1 SMS_PS2; do
   csharp -r:System.Data -r:"$webroot/bin/SelraVikMDTModel.dll" -e "using (var c = new System.Data.SqlClient.SqlConnection(\"Data Source=127.0.0.1,${SQLSERVER_PORT:-14330};Initial Catalog=master;User id=sa;password=sa\")) {
     c.Open(); new System.Data.SqlClient.SqlCommand(\"CREATE DATABASE [$db]\", c).ExecuteNonQuery(); c.ChangeDatabase(\"$db\");
-    foreach (var batch in new SelraVik.MDT.Model.SQLBatchReader(new System.IO.StreamReader(\"$webroot/assets/sql/SCCMSiteDB.sql\")).ReadAll()) new System.Data.SqlClient.SqlCommand(batch, c).ExecuteNonQuery(); }" || exit 1
+    foreach (var batch in new SelraVik.MDT.Model.SQLBatchReader(new System.IO.StreamReader(\"$webroot/assets/sql/SCCMSiteDB.sql\")).ReadAll()) new System.Data.SqlClient.SqlCommand(batch, c).ExecuteNonQuery(); }" < /dev/null || exit 1
 done
 echo "SCCM site databases SMS_PS1 (site PS1, 4.x: packages) and SMS_PS2 (site PS2, 5.x: applications) on 127.0.0.1,${SQLSERVER_PORT:-14330}:"
 echo "  after Discover on Admin/SCCMSite, Edit each site: database server 127.0.0.1,${SQLSERVER_PORT:-14330}, its database, user sa, any password"
