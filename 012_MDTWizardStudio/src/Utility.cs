@@ -29,6 +29,7 @@ namespace MDTWizardStudio
 					if (regKey != null) 
 					{
 						mdtInstallDir = regKey.GetValue("Install_Dir","").ToString();
+						regKey.Close();
 					}
 					else 
 					{ 
