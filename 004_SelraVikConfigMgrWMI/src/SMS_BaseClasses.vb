@@ -403,7 +403,7 @@ Public Class SMS_MachineSettings
     Public Property LocaleID As Integer
 
     <LazyAttribute>
-    Public Property MachineVariables As SMS_MachineVariable
+    Public Property MachineVariables As SMS_MachineVariable()
 
     <Key>
     Public Property ResourceID As Integer
