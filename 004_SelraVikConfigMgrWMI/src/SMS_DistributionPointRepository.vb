@@ -224,15 +224,17 @@ Public Class SMS_DistributionPointRepository
             Dim Query As String = "SELECT * FROM SMS_DistributionPoint WHERE ServerNALPath='{0}' AND SiteCode='{1}' AND PackageID='{2}'"
             Query = String.Format(Query, EscapeWql(DistributionPoint.NALPath), EscapeWql(DistributionPoint.SiteCode), EscapeWql(PackageID))
 
-            Dim MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
+            Using MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
 
             Dim Found As Boolean = False
             For Each DP As Management.ManagementObject In MOC
+                Using DP
                 _Logger.Debug("Deleting DistributionPoint {0} from Package {1}.", DP.Properties("ServerNALPath").Value, PackageID)
                 ' Deletes happen one at a time; if a later one fails, earlier deletions stay
                 ' done and the result still reports -1 with the provider's status.
                 DP.Delete()
                 Found = True
+                End Using
             Next
 
             If Found Then
@@ -240,6 +242,7 @@ Public Class SMS_DistributionPointRepository
             Else
                 _Logger.Debug("No DistributionPoint found. Skipping further processing")
             End If
+            End Using
 
         Catch ex As Management.ManagementException
             ' A ManagementException is logged at debug level and turned into
@@ -299,19 +302,22 @@ Public Class SMS_DistributionPointRepository
             Dim Query As String = "SELECT * FROM SMS_DistributionPoint WHERE ServerNALPath='{0}'"
             Query = String.Format(Query, EscapeWql(DistributionPoint.NALPath))
 
-            Dim MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
+            Using MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
             Dim Count As Integer
 
             For Each DP As Management.ManagementObject In MOC
+                Using DP
                 _Logger.Debug("Deleting DistributionPoint {0} from Package {1}.", DP.Properties("ServerNALPath").Value, DP.Properties("PackageID").Value)
                 DP.Delete()
                 Count += 1
+                End Using
             Next
 
             _Logger.Debug("Deleted DistributionPoints from {0} Packages.", Count)
             ' 0 is returned even when nothing matched; Count counts deleted entries, one per
             ' matching row.
             Result.ReturnValue = 0
+            End Using
 
         Catch ex As Management.ManagementException
             _Logger.DebugException("ManagementException on Delete: " & ex.ErrorInformation.Properties("Description").Value, ex)
@@ -346,7 +352,7 @@ Public Class SMS_DistributionPointRepository
             Dim Query As String = "SELECT * FROM SMS_DistributionPoint WHERE PackageID='{0}'"
             Query = String.Format(Query, EscapeWql(PackageID))
 
-            Dim MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
+            Using MOC As Management.ManagementObjectCollection = _ConnectionManager.ExecuteQuery(Query)
             Dim Count As Integer
 
             ' As in the other deletes, entries removed before a failing one stay removed.
@@ -358,6 +364,7 @@ Public Class SMS_DistributionPointRepository
 
             _Logger.Debug("Deleted {0} DistributionPoints from Package {1}.", Count, PackageID)
             Result.ReturnValue = 0
+            End Using
 
         Catch ex As Management.ManagementException
             _Logger.DebugException("ManagementException on Delete: " & ex.ErrorInformation.Properties("Description").Value, ex)
