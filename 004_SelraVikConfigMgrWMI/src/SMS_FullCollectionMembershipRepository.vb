@@ -20,7 +20,7 @@ Public Class SMS_FullCollectionMembershipRepository
 
         _Logger.Debug("Called GetCollection for Collection {0}.", CollectionID)
 
-        If String.IsNullOrEmpty(NameOf(CollectionID)) Then
+        If String.IsNullOrEmpty(CollectionID) Then
             _Logger.Error("No CollectionID supplied.")
             Throw New ArgumentNullException("CollectionID")
         End If
@@ -44,7 +44,7 @@ Public Class SMS_FullCollectionMembershipRepository
 
         _Logger.Debug("Called GetCollection for Resource {0}.", ResourceID)
 
-        If String.IsNullOrEmpty(NameOf(ResourceID)) Then
+        If String.IsNullOrEmpty(ResourceID) Then
             _Logger.Error("No ResourceID supplied.")
             Throw New ArgumentNullException("ResourceID")
         End If
