@@ -39,7 +39,7 @@ Public Class SMS_PackageBaseClass
     <Flags()> _
     Public Enum enuPkgFlags
         DO_NOT_DOWNLOAD = &H1000000
-        PERSIST_IN_CACHE = &H20000000
+        PERSIST_IN_CACHE = &H2000000
         USE_BINARY_DELTA_REP = &H4000000
         NO_PACKAGE = &H10000000
         USE_SPECIAL_MIF = &H20000000
@@ -65,7 +65,7 @@ Public Class SMS_PackageBaseClass
     Public Enum enuPreferedAddressType
         <Description("ADDR_NONE")> _
         ADDR_NONE = 0
-        <Description("ADR_LAN(MS_LAN)")> _
+        <Description("ADDR_LAN(MS_LAN)")> _
         MS_LAN = 1
         <Description("ADDR_MAPI(MS_MAPI)")> _
         MS_MAPI = 2
