@@ -15,7 +15,7 @@ Public Class SMS_SCI_SiteDefinitionRepository
     Public Function GetBySite(SiteCode As String) As SMS_SCI_SiteDefinition
         _Logger.Debug("Called GetBySite for SiteCode {0}.", SiteCode)
 
-        ' If the server call fails, this empty object is returned, not Nothing.
+        ' Placeholder; replaced by the lookup result, which may be Nothing.
         Dim result As New SMS_SCI_SiteDefinition
 
         If String.IsNullOrEmpty(SiteCode) Then
@@ -33,6 +33,7 @@ Public Class SMS_SCI_SiteDefinitionRepository
             result = Me.Find(query).FirstOrDefault
         Catch ex As Management.ManagementException
             _Logger.Error("Error on GetBySite: {0}", ex.ErrorInformation.Properties("Description"))
+            Throw
         Catch ex As Exception
             _Logger.ErrorException("Exception on GetBySite: " & ex.Message, ex)
             Throw
