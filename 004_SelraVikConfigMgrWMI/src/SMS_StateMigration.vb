@@ -22,7 +22,7 @@ Public Class SMS_StateMigration
     ''' A record is keyed by the restore and source resource IDs together.
     ''' </summary>
     <Key> Public Property RestoreClientResourceID As Int32
-    Public Property RestoreLastLogonUserDomain As Int32
+    Public Property RestoreLastLogonUserDomain As String
     Public Property RestoreLastLogonUserName As String
     Public Property RestoreMACAddresses As String
     Public Property RestoreName As String
