@@ -200,7 +200,9 @@ Namespace Global.SelraVik.ConfigMgr
 
             mos = _ConnectionManager.ExecuteQuery(query)
 
-            Return EnumerateResults(mos, GetLazyProperties)
+            Using mos
+                Return EnumerateResults(mos, GetLazyProperties)
+            End Using
         End Function
 
         ''' <summary>
@@ -258,7 +260,9 @@ Namespace Global.SelraVik.ConfigMgr
 
             mos = _ConnectionManager.ExecuteQuery(query)
 
-            Return EnumerateResults(mos)
+            Using mos
+                Return EnumerateResults(mos)
+            End Using
         End Function
 
         Public Function Find(SearchValues As Dictionary(Of String, String)) As IEnumerable(Of TEntity)
@@ -293,7 +297,9 @@ Namespace Global.SelraVik.ConfigMgr
             End If
 
             mos = _ConnectionManager.ExecuteQuery(query)
-            Return EnumerateResults(mos)
+            Using mos
+                Return EnumerateResults(mos)
+            End Using
         End Function
 
         ''' <summary>
@@ -315,7 +321,9 @@ Namespace Global.SelraVik.ConfigMgr
 
             Dim mos = _ConnectionManager.ExecuteQuery(Query)
 
-            Return EnumerateResults(mos)
+            Using mos
+                Return EnumerateResults(mos)
+            End Using
         End Function
 
         ''' <summary>
@@ -478,8 +486,10 @@ Namespace Global.SelraVik.ConfigMgr
 
             Catch ex As ManagementException
                 _Logger.ErrorException("Error on EnumerateResults : " & ex.ErrorInformation.Properties("Description").Value, ex)
+                Throw
             Catch ex As Exception
                 _Logger.ErrorException("Error on EnumerateResults : " & ex.Message, ex)
+                Throw
             End Try
 
             Dim Duration As TimeSpan = DateTime.Now - startTime
