@@ -244,7 +244,7 @@ Public Class SMS_CollectionRepository
     ''' Passing Approved = False sends the same call with approval set to false.
     ''' </summary>
     Public Function ApproveClients(ByVal ResourceIDs() As Integer, Optional Approved As Boolean = True) As WMI.SMS_BaseResult
-        _Logger.Debug("Called ApproveClients for {0} resources.", ResourceIDs.Count)
+        _Logger.Debug("Called ApproveClients for {0} resources.", If(IsNothing(ResourceIDs), 0, ResourceIDs.Count))
 
         Dim Result As New WMI.SMS_BaseResult With {.ReturnValue = -1}, mo As ManagementBaseObject
 
@@ -280,7 +280,7 @@ Public Class SMS_CollectionRepository
     ''' Passing Blocked = False sends the same call with blocking set to false.
     ''' </summary>
     Public Function BlockClients(ByVal ResourceIDs() As Integer, Optional Blocked As Boolean = True) As WMI.SMS_BaseResult
-        _Logger.Debug("Called BlockClients for {0} resources.", ResourceIDs.Count)
+        _Logger.Debug("Called BlockClients for {0} resources.", If(IsNothing(ResourceIDs), 0, ResourceIDs.Count))
 
         Dim Result As New WMI.SMS_BaseResult With {.ReturnValue = -1}, mo As ManagementBaseObject
         If IsNothing(ResourceIDs) Then
@@ -336,7 +336,7 @@ Public Class SMS_CollectionRepository
     End Function
 
     Public Function ClearLastNBSAdvForMachines(ByVal ResourceIDs() As Integer) As WMI.SMS_BaseResult
-        _Logger.Debug("Called ClearLastNBSAdvForMachines for {0} resources.", ResourceIDs.Count)
+        _Logger.Debug("Called ClearLastNBSAdvForMachines for {0} resources.", If(IsNothing(ResourceIDs), 0, ResourceIDs.Count))
 
         Dim Result As New WMI.SMS_BaseResult With {.ReturnValue = -1}, mo As ManagementBaseObject
         If IsNothing(ResourceIDs) Then
@@ -395,7 +395,7 @@ Public Class SMS_CollectionRepository
     ''' not by its other fields.
     ''' </summary>
     Public Function DeleteMembershipRule(ByVal CollectionID As String, ByVal CollectionRule As WMI.SMS_CollectionRule) As WMI.SMS_BaseResult
-        _Logger.Debug("Called DeleteMembershipRule for Collection {0} and Rule {1}.", CollectionID, CollectionRule.RuleName)
+        _Logger.Debug("Called DeleteMembershipRule for Collection {0} and Rule {1}.", CollectionID, If(IsNothing(CollectionRule), Nothing, CollectionRule.RuleName))
         Dim Result As New WMI.SMS_BaseResult With {.ReturnValue = -1}, mo As ManagementBaseObject
 
         If String.IsNullOrEmpty(CollectionID) Then
@@ -581,7 +581,7 @@ Public Class SMS_CollectionRepository
     Public Function VerifyNoLoops(ByVal ParentCollectionID As String, ByVal SubCollectionID As String) As WMI.SMS_VerifyNoLoopsResult
         _Logger.Debug("Called VerifyNoLoops for ParentCollection {0} and SubCollection {1}.", ParentCollectionID, SubCollectionID)
 
-        Dim Result As New WMI.SMS_BaseResult With {.ReturnValue = -1}, mo As ManagementBaseObject
+        Dim Result As New WMI.SMS_VerifyNoLoopsResult With {.ReturnValue = -1}, mo As ManagementBaseObject
         If String.IsNullOrEmpty(SubCollectionID) Then
             _Logger.Error("No SubCollectionID supplied.")
             Throw New ArgumentNullException("SubCollectionID")
