@@ -28,7 +28,8 @@ Public Class ADSiteRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate ADSiteRepository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -86,7 +87,7 @@ Public Class ADSiteRepository
 
             ' Loads the stored site into the context. ApplyCurrentValues copies values only
             ' onto an entity the context already tracks with the same key. Without a tracked
-            ' entity it throws, and the method returns Nothing.
+            ' entity it throws, and the exception reaches the caller.
             Dim ADSiteOrg = context.ADSites. _
                 FirstOrDefault(Function(s) s.SiteName = ADSite.SiteName)
 
@@ -97,6 +98,7 @@ Public Class ADSiteRepository
 
         Catch ex As Exception
             System.Diagnostics.Trace.WriteLine(ex.Message.ToString() + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
+            Throw
         End Try
 
         Return Nothing
