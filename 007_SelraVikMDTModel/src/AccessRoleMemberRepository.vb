@@ -21,7 +21,8 @@ Public Class AccessRoleMemberRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate AccessRoleMember Repository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
         
     End Sub
@@ -150,9 +151,9 @@ Public Class AccessRoleMemberRepository
             context.SaveChanges()
             _success = True
         Catch ex As Exception
-            'Ignore
+            logger.ErrorException("Error saving changes", ex)
         End Try
-        ' Returns False on any exception, and the exception is not logged.
+        ' Returns False on any exception, and the exception is logged.
         Return _success
     End Function
 
