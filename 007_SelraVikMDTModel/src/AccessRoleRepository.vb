@@ -18,7 +18,8 @@ Public Class AccessRoleRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate AccessRole Repository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
