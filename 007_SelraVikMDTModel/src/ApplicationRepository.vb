@@ -23,6 +23,7 @@ Public Class ApplicationRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
