@@ -22,7 +22,8 @@ Public Class CategoryRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate CategoryRepository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
