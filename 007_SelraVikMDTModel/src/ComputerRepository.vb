@@ -16,6 +16,7 @@ Public Class ComputerRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -76,6 +77,7 @@ Public Class ComputerRepository
             returnComputer = Computer
         Catch ex As Exception
             Trace.WriteLine(ex.Message.ToString() + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
+            Throw
         End Try
 
         Return returnComputer
