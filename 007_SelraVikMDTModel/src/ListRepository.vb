@@ -15,7 +15,7 @@ Public Class ListRepository
 #Region "Constructor"
 
     ''' <summary>
-    ''' An empty string leaves context as Nothing. Errors while building the context are logged, not
+    ''' An empty string leaves context as Nothing. Errors while building the context are logged and
     ''' rethrown.
     ''' </summary>
     Public Sub New(ConnectionString As String)
@@ -27,7 +27,8 @@ Public Class ListRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate ListRepository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
