@@ -1,7 +1,7 @@
 Imports System.Data.Objects
 
 ''' <summary>
-''' Wraps one MDTEntities context. A failing constructor only logs, so context can stay Nothing and
+''' Wraps one MDTEntities context. A missing argument only logs, so context can stay Nothing and
 ''' later calls then fail on it.
 ''' </summary>
 Public Class RoleRepository
@@ -12,7 +12,7 @@ Public Class RoleRepository
 #Region "Construktor/Destructor"
 
     ''' <summary>
-    ''' An empty string leaves context as Nothing; exceptions here are logged at Debug level and not
+    ''' An empty string leaves context as Nothing; exceptions here are logged at Error level and
     ''' rethrown.
     ''' </summary>
     Public Sub New(ByVal ConnectionString As String)
@@ -24,7 +24,8 @@ Public Class RoleRepository
                 logger.Warn("No ConnectionString supplied. Cannot instantiate RoleRepository.")
             End If
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -155,7 +156,7 @@ Public Class RoleRepository
         HierarchySQL = HierarchySQL & "UNION ALL "
         HierarchySQL = HierarchySQL & "SELECT dbo.RoleIdentity.ID AS RoleID, dbo.RoleIdentity.Role AS RoleName, dbo.Settings_Roles.ID AS ParentRoleID, RoleHierarchy.Level + 1 as [Level] "
         HierarchySQL = HierarchySQL & "FROM dbo.RoleIdentity INNER JOIN dbo.Settings_Roles ON dbo.RoleIdentity.Role = dbo.Settings_Roles.Role AND dbo.Settings_Roles.Type = 'R' "
-        HierarchySQL = HierarchySQL & "INNER JOIN RoleHierarchy ON RoleHierarchy.RoleID = dbo.Settings_Roles.ID ) "
+        HierarchySQL = HierarchySQL & "INNER JOIN RoleHierarchy ON RoleHierarchy.RoleID = dbo.Settings_Roles.ID WHERE RoleHierarchy.Level < 50 ) "
         HierarchySQL = HierarchySQL & "SELECT DISTINCT * FROM RoleHierarchy"
 
         Dim OriginalHierarchyList As List(Of RoleHierarchyModel) = context.ExecuteStoreQuery(Of RoleHierarchyModel)(HierarchySQL).ToList
@@ -174,7 +175,7 @@ Public Class RoleRepository
     Private Function GetChilden(ByRef OriginalList As List(Of RoleHierarchyModel), ByVal CurrentElement As RoleHierarchyModel) As List(Of RoleHierarchyModel)
         Dim ChildelList As New List(Of RoleHierarchyModel)
 
-        For Each role As RoleHierarchyModel In OriginalList.Where(Function(o) o.ParentRoleID = CurrentElement.RoleID)
+        For Each role As RoleHierarchyModel In OriginalList.Where(Function(o) o.ParentRoleID = CurrentElement.RoleID AndAlso o.Level = CurrentElement.Level + 1)
             role.Roles = GetChilden(OriginalList, role)
             ChildelList.Add(role)
         Next
