@@ -106,14 +106,14 @@ Public Class SCCMSiteRepository
             Dim ExistingSCCMSite = (From s In context.SCCMSites
                                 Where s.SiteCode = SCCMSite.SiteCode).FirstOrDefault
 
-            context.ApplyCurrentValues("SCCMSites", SCCMSite)
-
             SCCMSite.Updated = Now
             If (IsNothing(SCCMSite.IntegratedSecurity)) Then SCCMSite.IntegratedSecurity = True
             If (IsNothing(SCCMSite.DBIntegratedSecurity)) Then SCCMSite.DBIntegratedSecurity = True
             If (IsNothing(SCCMSite.Default)) Then SCCMSite.Default = False
             If (String.IsNullOrEmpty(SCCMSite.Username)) Then SCCMSite.IntegratedSecurity = True
             If (String.IsNullOrEmpty(SCCMSite.DBUsername)) Then SCCMSite.DBIntegratedSecurity = True
+
+            context.ApplyCurrentValues("SCCMSites", SCCMSite)
 
             context.SaveChanges()
 
