@@ -110,7 +110,6 @@ Public Class Settings_ADSiteRepository
             If Not IsNothing(newTaskDefinition) Then
                 ' Delete the old entry and recreate it with the new AD site
                 context.DeleteObject(LocationIdentity_ADSite)
-                context.SaveChanges()
 
                 LocationIdentity_ADSite = New LocationIdentity_ADSite
                 LocationIdentity_ADSite.ID = LocationID
@@ -133,12 +132,12 @@ Public Class Settings_ADSiteRepository
 
         If Not IsNothing(LocationIdentity_ADSiteToDelete) Then
             Try
-                ' Any exception from the delete or the save is swallowed, so the result is True
-                ' whether or not the row was removed.
+                ' Any exception from the delete or the save gives False.
                 context.DeleteObject(LocationIdentity_ADSiteToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-                ' Ignore already deleted.
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         End If
