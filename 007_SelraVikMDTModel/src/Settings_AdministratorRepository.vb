@@ -196,17 +196,17 @@ Public Class Settings_AdministratorRepository
     ''' Deletes the specified Settings_Administrator
     ''' </summary>
     ''' <param name="Settings_AdministratorToDelete">The Settings_Administrator to delete</param>
-    ''' <returns>Returns True if a Settings_Administrator was supplied, False otherwise</returns>
+    ''' <returns>Returns True if a Settings_Administrator was supplied and deleted, False otherwise</returns>
     Public Function Delete(ByVal Settings_AdministratorToDelete As Settings_Administrator) As Boolean
         ' A Nothing argument returns False.
         If (Settings_AdministratorToDelete IsNot Nothing) Then
-            ' Exceptions from DeleteObject or SaveChanges are discarded, so True is returned
-            ' whether or not the row was removed.
+            ' Exceptions from DeleteObject or SaveChanges are logged and False is returned.
             Try
                 context.DeleteObject(Settings_AdministratorToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         End If
