@@ -7,8 +7,7 @@ Public Class Settings_ApplicationRepository
     Private logger As Logger = NLog.LogManager.GetCurrentClassLogger()
 
     ''' <summary>
-    ''' If no context is created, the exception is only logged and context stays Nothing, so
-    ''' every later call fails.
+    ''' If creating the context throws, the exception is logged and passed on to the caller.
     ''' </summary>
     Public Sub New(ByVal ConnectionString As String)
         Try
@@ -20,6 +19,7 @@ Public Class Settings_ApplicationRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
 
     End Sub
@@ -122,9 +122,9 @@ Public Class Settings_ApplicationRepository
                 context.DeleteObject(Settings_ApplicationToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-
+                Return False
             End Try
-            ' True is returned for any non-null argument, whether or not the save succeeded.
+            ' True is returned only when the save succeeded.
             Return True
         End If
     End Function
