@@ -131,8 +131,10 @@ Public Class Settings_CategoryRepository
         Dim setting As Settings_Category
 
         setting = [Get](CategoryID, Column_Name)
-        context.DeleteObject(setting)
-        context.SaveChanges()
+        If setting IsNot Nothing Then
+            context.DeleteObject(setting)
+            context.SaveChanges()
+        End If
 
     End Sub
 
