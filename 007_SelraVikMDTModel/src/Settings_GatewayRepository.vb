@@ -101,8 +101,8 @@ Public Class Settings_GatewayRepository
 
         If LocationIdentity_DefaultGatewayToEdit IsNot Nothing AndAlso DefaultGateway <> "" AndAlso OldDefaultGateway <> DefaultGateway Then
 
-            Dim SettingToCheck As LocationIdentity_DefaultGateway = [Get](LocationID, OldDefaultGateway)
-            If SettingToCheck IsNot Nothing Then
+            Dim SettingToCheck As LocationIdentity_DefaultGateway = [Get](LocationID, DefaultGateway)
+            If SettingToCheck Is Nothing Then
 
                 context.DeleteObject(LocationIdentity_DefaultGatewayToEdit)
                 ' The delete is committed before the insert, so if the insert's save fails the
@@ -121,8 +121,8 @@ Public Class Settings_GatewayRepository
     End Function
 
     ''' <summary>
-    ''' Returns True for any non-Nothing argument, even when the delete or save threw, because
-    ''' the exception is discarded. Returns False for Nothing.
+    ''' Returns True for a non-Nothing argument that was deleted and saved. Returns False when
+    ''' the delete or save threw, or for Nothing.
     ''' </summary>
     Public Function Delete(ByVal LocationIdentity_DefaultGatewayToDelete As LocationIdentity_DefaultGateway) As Boolean
         If LocationIdentity_DefaultGatewayToDelete IsNot Nothing Then
@@ -130,7 +130,8 @@ Public Class Settings_GatewayRepository
                 context.DeleteObject(LocationIdentity_DefaultGatewayToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         End If
