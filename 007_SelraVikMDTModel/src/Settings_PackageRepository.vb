@@ -130,7 +130,8 @@ Public Class Settings_PackageRepository
                 context.DeleteObject(Settings_PackageToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
 
             Return True
