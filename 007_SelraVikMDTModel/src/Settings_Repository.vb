@@ -13,6 +13,7 @@ Public Class Settings_Repository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
     Public Sub New(ByVal MDTContext As MDTEntities)
@@ -60,6 +61,7 @@ Public Class Settings_Repository
         Catch ex As Exception
             logger.ErrorException(String.Format("Exception happend while getting list of settings for {0} {1}.", IdentityType, IdentityID), ex)
             Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+            Throw
         End Try
 
         Return Result
@@ -91,6 +93,7 @@ Public Class Settings_Repository
             Catch ex As Exception
                 logger.ErrorException(String.Format("Exception happend while Updating settings for {0} {1}.", IdentityType, IdentityID), ex)
                 Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                Throw
             End Try
 
         End If
@@ -122,6 +125,7 @@ Public Class Settings_Repository
             Catch ex As Exception
                 logger.ErrorException(String.Format("Exception happend while creating setting {0}.", Setting), ex)
                 Elmah.ErrorSignal.FromCurrentContext.Raise(ex)
+                Return False
             End Try
 
             RefreshViews()
