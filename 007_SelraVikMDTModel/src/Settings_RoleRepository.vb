@@ -95,6 +95,8 @@ Public Class Settings_RoleRepository
                 context.DeleteObject(Settings_RoleToDelete)
                 context.SaveChanges()
             Catch ex As Exception
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         Else
