@@ -64,11 +64,11 @@ Public Class AccessService
             _AccessRoles = _AccessRoleRepository.Get(Left(IdentityType, 1), IdentityID, _User.ID).ToList
             _GroupAccessLevel = GetAccessLevel(_AccessRoles, ConfigurationType)
 
-            ' Not binds tighter than And, so the Deny term acts as a mask. Access is granted when
+            ' A combined level that holds Deny refuses access. Otherwise access is granted when
             ' the combined level shares any of Read, Write, Create or Delete with the requested
-            ' level. Example: combined Read Or Write (3) and requested Write (2) give 2 And Not 0,
+            ' level. Example: combined Read Or Write (3) and requested Write (2) give 3 And 2,
             ' which is 2, so True.
-            If (_GroupAccessLevel And AccessLevel And Not (_GroupAccessLevel And AccessLevel.Deny)) Then
+            If (_GroupAccessLevel And AccessLevel.Deny) = 0 AndAlso (_GroupAccessLevel And AccessLevel) <> 0 Then
                 Return True
             End If
             Return False

@@ -67,9 +67,9 @@ Public Class AccessServiceTests
     End Function
 
     <Fact>
-    Public Sub EnhancedSecurityOn_RolesCombineAndDenyMasks()
+    Public Sub EnhancedSecurityOn_RolesCombineAndDenyRefuses()
         Using domain As New SettingsDomain(db.Settings(True))
-            Assert.Equal({True, False, False, True, True}, domain.Run(AddressOf Decide))
+            Assert.Equal({True, False, False, True, False}, domain.Run(AddressOf Decide))
             Assert.Equal({"7 0 1 0 True " & db.GroupID, "0 1 0 0 True 0", "15 15 15 15 True 0", "23 0 1 0 True " & db.GroupID}, domain.Run(AddressOf Sets))
         End Using
     End Sub
