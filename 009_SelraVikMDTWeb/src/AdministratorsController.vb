@@ -142,6 +142,8 @@ Public Class AdministratorsController
                         Return RedirectToRoute("Administrators", New With {.IdentityType = IdentityType, .IdentityID = IdentityID})
 
                     Catch ex As Exception
+                        logger.Error("Failed to update Administrator at sequence position ""{0}"" for Identity {1} ({2}): {3}", Sequence, IdentityType, IdentityID, ex.ToString())
+                        Throw
                     End Try
                 End If
             Else
@@ -160,9 +162,8 @@ Public Class AdministratorsController
 
         If ((accessLevel.Administrators <> AccessService.AccessLevel.None) AndAlso ((accessLevel.Administrators And AccessService.AccessLevel.Deny) = 0)) Then
 
-            ' Cancel is matched here against the literal text "Cancel", while Save below is
-            ' matched against the resource string.
-            If (NewAdministrator <> "") AndAlso (EditSequence <> "Cancel") Then
+            ' Cancel is matched here against the resource string, as is Save below.
+            If (NewAdministrator <> "") AndAlso (EditSequence <> MDTResources.Cancel) Then
                 Return Create(IdentityType, IdentityID, NewAdministrator)
             End If
 
