@@ -129,7 +129,8 @@ Public Class ApplicationsController
                         Context.Edit(IdentityType, IdentityID, Sequence, ApplicationID)
                         Return RedirectToRoute("Applications", New With {.IdentityType = IdentityType, .IdentityID = IdentityID})
                     Catch ex As Exception
-
+                        logger.Error("Failed to update Application at sequence position ""{0}"" for Identity {1} ({2}): {3}", Sequence, IdentityType, IdentityID, ex.Message)
+                        Throw
                     End Try
                 End If
             Else
@@ -151,8 +152,8 @@ Public Class ApplicationsController
         End If
 
         ' A non-empty NewApplication wins over reordering. The entry is added and any reorder
-        ' posted with it is not saved. Only the literal "Cancel" suppresses the add.
-        If Not String.IsNullOrEmpty(NewApplication) AndAlso EditSequence <> "Cancel" Then
+        ' posted with it is not saved. Only the localized Cancel caption suppresses the add.
+        If Not String.IsNullOrEmpty(NewApplication) AndAlso EditSequence <> Cancel Then
             ' Create checks the Create permission itself. The check above only demands some access
             ' without Deny.
             Return Create(IdentityType, IdentityID, NewApplication)
@@ -184,6 +185,8 @@ Public Class ApplicationsController
                 Try
                     Context.EditSequence(IdentityType, IdentityID, applicationList)
                 Catch valEx As xVal.ServerSide.RulesException
+                    logger.Error("Failed to save Application order for Identity {0} ({1}): {2}", IdentityType, IdentityID, valEx.Message)
+                    Throw
                 Catch ex2 As Exception
                     Throw ex2
                 End Try
