@@ -77,7 +77,7 @@ Namespace Areas.Admin
         <ScaffoldColumn(False)>
         Public Property UserID() As Int32
 
-        <LocalizedDisplayName("Description", NameResourceType:=GetType(MyRes.MDTResources))>
+        <LocalizedDisplayName("Username", NameResourceType:=GetType(MyRes.MDTResources))>
         Public Property Username() As String
 
         <ScaffoldColumn(False)>
