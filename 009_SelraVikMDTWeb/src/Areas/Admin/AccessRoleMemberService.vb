@@ -90,6 +90,7 @@ Namespace Areas.Admin
             End If
             ' Save new assignments
             _context.SaveChanges()
+            Return True
         End Function
 
         Public Function DeleteAccessRoleMember(ByVal ID As Integer) As Boolean
