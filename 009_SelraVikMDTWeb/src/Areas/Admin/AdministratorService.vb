@@ -34,9 +34,9 @@ Namespace Areas.Admin
             ' Distinct lists each administrator name once, however many identities it is assigned
             ' to.
             Return _Settings_AdministratorRepository.Get() _
-                .OrderBy(Function(a) a.Administrators) _
                 .Select(Function(a) New ElementDetailsModel() With {.Name = a.Administrators, .Type = "Administrator"}) _
-                .Distinct()
+                .Distinct() _
+                .OrderBy(Function(e) e.Name)
 
 
         End Function
