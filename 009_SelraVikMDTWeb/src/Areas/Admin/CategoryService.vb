@@ -174,7 +174,9 @@ Namespace Areas.Admin
             ' insert.
             If NewSetting IsNot Nothing AndAlso NewSetting.CategoryID > 0 AndAlso NewSetting.Column_Name <> "" Then
                 _Settings_CategoryRepository.Add(NewSetting)
+                Return NewSetting
             End If
+            Return Nothing
         End Function
     End Class
 
