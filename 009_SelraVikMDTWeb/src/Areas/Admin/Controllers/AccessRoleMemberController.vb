@@ -74,7 +74,7 @@ Namespace Areas.Admin.Controllers
             If access.UserIsAdmin(User) = True Then
                 Dim jobs As IQueryable(Of AccessRoleMemberDetailsModel)
 
-                jobs = Context.GetAccessRoleMembersByUser(ID, "")
+                jobs = Context.GetAccessRoleMembersByUser(ID, SearchString)
 
                 Return View(New GridModel(Of AccessRoleMemberDetailsModel)(jobs))
             Else
