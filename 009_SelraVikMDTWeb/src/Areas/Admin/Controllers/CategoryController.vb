@@ -46,6 +46,7 @@ Namespace Areas.Admin.Controllers
             Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
+        <HttpPost()>
         Function DeleteSetting(ByVal ID As Integer, ByVal Name As String) As ActionResult
 
             logger.Info("Requested to Delete Setting {0} from Category ID {1}", Name, ID)
@@ -142,6 +143,7 @@ Namespace Areas.Admin.Controllers
             logger.Info("Request to Edit Category ID {0}.", ID)
             If (access.UserIsAdmin(User)) Then
                 If (ID > 0) Then
+                    ViewData("Saved") = TempData("Saved")
                     Return View("Edit", Context.GetCategory(ID))
                 End If
                 logger.Debug("No valid ID Supplied. Returning to Index")
@@ -178,7 +180,7 @@ Namespace Areas.Admin.Controllers
                         Context.AddSetting(NewSetting)
                     End If
 
-                    ViewData("Saved") = "True"
+                    TempData("Saved") = "True"
                     Return RedirectToAction("Edit", New With {.id = ID})
                 Else
                     Return RedirectToAction("Index")

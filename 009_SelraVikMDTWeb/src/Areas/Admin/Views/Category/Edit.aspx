@@ -20,7 +20,7 @@
                 <td><%: s.Name %></td>
                 <td><%: s.Description %></td>
                 <td><%: s.Type %><% If s.List IsNot Nothing Then %> (<%: s.List.Name %>)<% End If %></td>
-                <td><%: Html.ActionLink("Delete", "DeleteSetting", New With {.ID = Model.Category.ID, .Name = s.Column_Name}) %></td>
+                <td><button type="submit" form="delete_<%: s.Column_Name %>">Delete</button></td>
             </tr>
         <% Next %>
             <tr>
@@ -36,4 +36,5 @@
         <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Save %>" />
         <input type="submit" name="SaveChanges" value="<%: MyRes.MDTResources.Cancel %>" />
     <% End Using %>
+    <% For Each s As SelraVik.MDT.Model.Settings_Category In Model.Category.Settings_Categories %><form id="delete_<%: s.Column_Name %>" method="post" action="<%: Url.Action("DeleteSetting", New With {.ID = Model.Category.ID, .Name = s.Column_Name}) %>"></form><% Next %>
 </asp:Content>
