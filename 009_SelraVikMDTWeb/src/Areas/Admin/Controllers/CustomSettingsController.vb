@@ -41,12 +41,12 @@ Namespace Areas.Admin.Controllers
                             ModelState.AddModelError("Name", "Please enter a name for the Custom Setting!")
 
                         Else
-                            CustomSetting = Context.CreateCustomSetting(CustomSetting)
+                            Dim createdSetting As String = Context.CreateCustomSetting(CustomSetting)
 
-                            if String.IsNullOrEmpty(CustomSetting) Then
+                            if String.IsNullOrEmpty(createdSetting) Then
                                 ModelState.AddModelError("Error", String.Format("Unable to create custom setting {0} !", CustomSetting))
                             Else
-                                ViewData("SettingCreated") = CustomSetting
+                                ViewData("SettingCreated") = createdSetting
                             End If
                         End If
                         Return View("Index")
@@ -58,7 +58,8 @@ Namespace Areas.Admin.Controllers
                 logger.Warn("User has no permission to execute requested action")
                 Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
 
-            Catch
+            Catch ex As Exception
+                logger.Error("Error happened while creating the custom setting: " & ex.ToString())
                 ModelState.AddModelError("Error", String.Format("Error happened while creating the custom setting {0} !", CustomSetting))
                 return View("Index")
 
