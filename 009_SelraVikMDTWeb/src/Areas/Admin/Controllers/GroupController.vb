@@ -72,6 +72,7 @@ Namespace Areas.Admin.Controllers
             Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
+        <HttpPost()>
         Function RemoveCategory(ByVal ID As Integer, ByVal CategoryID As Integer) As ActionResult
 
             logger.Info("Requested to Delete Category ID {0} from Group ID {1}", CategoryID, ID)
@@ -154,6 +155,7 @@ Namespace Areas.Admin.Controllers
             logger.Info("Request to Edit Group ID {0}.", ID)
             If (access.UserIsAdmin(User)) Then
                 If (ID > 0) Then
+                    ViewData("Saved") = TempData("Saved")
                     Return View("Edit", Context.GetGroup(ID))
                 End If
                 logger.Debug("No valid ID Supplied. Returning to Index")
@@ -189,7 +191,7 @@ Namespace Areas.Admin.Controllers
                         Context.AddCategory(ID, CInt(NewCategoryID))
                     End If
 
-                    ViewData("Saved") = "True"
+                    TempData("Saved") = "True"
                     Return RedirectToAction("Edit", New With {.id = ID})
 
                 Else

@@ -16,7 +16,7 @@
             <tr>
                 <td><input type="hidden" name="Category_<%: n %>" value="<%: cg.CategoryID %>" /><%: cg.Category.Name %></td>
                 <td><%: cg.Category.Description %></td>
-                <td><%: Html.ActionLink("Remove", "RemoveCategory", New With {.ID = Model.Group.ID, .CategoryID = cg.CategoryID}) %></td>
+                <td><button type="submit" formaction="<%: Url.Action("RemoveCategory", New With {.ID = Model.Group.ID, .CategoryID = cg.CategoryID}) %>">Remove</button></td>
             </tr>
         <% Next %>
         </table>
