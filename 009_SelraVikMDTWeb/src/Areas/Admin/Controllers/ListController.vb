@@ -125,6 +125,7 @@ Namespace Areas.Admin.Controllers
             logger.Info("Request to Edit List ID {0}.", ID)
             If (access.UserIsAdmin(User)) Then
                 If (ID > 0) Then
+                   ViewData("Saved") = TempData("Saved")
                    Return View(Context.GetList(ID))
                 End If
 
@@ -161,7 +162,7 @@ Namespace Areas.Admin.Controllers
                         Context.AddListEntry(NewEntry)
                     End If
 
-                    ViewData("Saved") = "True"
+                    TempData("Saved") = "True"
                     Return RedirectToAction("Edit", New With {.id = ID})
                 Else
                     Return RedirectToAction("Index")
