@@ -45,18 +45,18 @@ Namespace Areas.Admin
             If Not String.IsNullOrEmpty(connectionString) Then
                 Try
 
-                    Dim connection As SqlConnection = New SqlConnection(connectionString)
+                    Using connection As SqlConnection = New SqlConnection(connectionString)
                     Dim initialState As ConnectionState = connection.State
                     connection.Open()
                     If (connection.State = ConnectionState.Open) Then
-                        Dim databasesCommand As SqlCommand = New SqlCommand()
+                        Using databasesCommand As SqlCommand = New SqlCommand()
                         databasesCommand.Connection = connection
                         databasesCommand.CommandType = CommandType.StoredProcedure
                         ' sp_databases returns one row per database, with the database name in the
                         ' first column.
                         databasesCommand.CommandText = "sp_databases"
 
-                        Dim reader As SqlDataReader = databasesCommand.ExecuteReader()
+                        Using reader As SqlDataReader = databasesCommand.ExecuteReader()
 
                         While reader.Read()
                             Dim database1 As String = reader.GetString(0)
@@ -65,9 +65,12 @@ Namespace Areas.Admin
                                 databases.Add(database1)
                             End If
                         End While
+                        End Using
+                        End Using
 
                         connection.Close()
                     End If
+                    End Using
                 Catch ex As SqlException
                     Trace.WriteLine(ex.Message, "TestDatabaseConnection")
                     Trace.WriteLine(ex.InnerException, "TestDatabaseConnection")
