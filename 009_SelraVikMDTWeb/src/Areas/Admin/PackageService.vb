@@ -38,7 +38,7 @@ Namespace Areas.Admin
 
             ' Only Name and Type are set, so a package assigned to three computers and one role
             ' collapses into one entry.
-            Return packages.Distinct
+            Return packages.Distinct.OrderBy(Function(p) p.Name)
         End Function
 
         Public Function GetPackageReferences(ByVal Package As String) As IEnumerable(Of Settings_ElementReferenceModel)
