@@ -60,7 +60,7 @@ Namespace Areas.Admin
             Dim Result As IQueryable(Of ElementDetailsModel)
 
             Result = Roles.Select(Function(a) New ElementDetailsModel With {.Name = a.Role,
-                                                                        .Type = "Role"}).Distinct()
+                                                                        .Type = "Role"}).Distinct().OrderBy(Function(a) a.Name)
 
             Return Result
         End Function
