@@ -47,14 +47,14 @@ Namespace Areas.Admin
         Public Function GetUser(Username As String) As IQueryable(Of UserListModel)
             Dim entity As Model.User = _UserRepository.Get(Username)
 
-            Dim user As New UserDetailsModel
+            Dim user As New UserListModel
             user.ID = entity.ID
             user.Username = entity.Username
             user.Firstname = entity.Firstname
             user.Lastname = entity.Lastname
             user.IsAdmin = If(entity.IsAdmin, False)
 
-            Return user
+            Return New UserListModel() {user}.AsQueryable()
         End Function
 
         Public Function AddUser(NewUser As UserDetailsModel)
