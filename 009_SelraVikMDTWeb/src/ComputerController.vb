@@ -254,8 +254,9 @@ Public Class ComputerController
                     Try
                         logger.Debug("Form validation successful. Updating object in database.")
                         Dim _Computer = context.GetComputer(Computer.ID)
+                        If _Computer Is Nothing Then Return RedirectToAction("Index")
                         TryUpdateModel(_Computer)
-                        Computer = context.UpdateComputer(Computer)
+                        Computer = context.UpdateComputer(_Computer)
 
 
                         logger.Debug("Updated computer with ID {0}.", Computer.ID)
@@ -331,6 +332,7 @@ Public Class ComputerController
 
     ''' <summary>Deletes a Computer.</summary>
     ''' <param name="ID">ID of Computer to delete.</param>
+    <HttpPost>
     Function Delete(ByVal ID As Integer) As ActionResult
         logger.Info("Request to Delete Computer {0}.", ID)
 

@@ -32,7 +32,7 @@
                     var a = document.createElement("a");
                     a.href = gridLinks[name] + "?id=" + row.ID;
                     a.textContent = name;
-                    if (name == "Delete") a.onclick = function () { return confirm("Delete?"); };
+                    if (name == "Delete") a.onclick = function () { if (confirm("Delete?")) { var f = document.createElement("form"); f.method = "post"; f.action = this.href; document.body.appendChild(f); f.submit(); } return false; };
                     td.appendChild(a); td.appendChild(document.createTextNode(" "));
                 }
             });
