@@ -33,6 +33,7 @@ Public Class ComputerService
         Dim _ComputerModel As ComputerDetailsModel
 
         _Computer = _ComputerRepository.Get(ID)
+        If _Computer Is Nothing Then Return Nothing
         _ComputerModel = New ComputerDetailsModel
         _ComputerModel.InjectFrom(_Computer)
 
