@@ -40,6 +40,7 @@ Public Class FrontEndConfiguration
 
         ' Save writes the whole configuration file back to disk.
         _Config.Save()
+        Return True
 
     End Function
 
