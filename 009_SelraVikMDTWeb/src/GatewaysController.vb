@@ -166,6 +166,8 @@ Public Class GatewaysController
                         Return RedirectToRoute("Gateways", New With {.IdentityType = IdentityType,
                                                                      .IdentityID = IdentityID})
                     Catch ex As Exception
+                        logger.Error("Failed to update Gateway ""{0}"" for Identity {1} ({2}): {3}", OldDefaultGateway, IdentityType, IdentityID, ex.ToString())
+                        Throw
                     End Try
                 End If
 
