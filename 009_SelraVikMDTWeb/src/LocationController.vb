@@ -347,6 +347,7 @@ Public Class LocationController
     ''' <summary>
     ''' Deletes the supplied Location from the database
     ''' </summary>
+    <HttpPost()>
     Function Delete(ID As Integer) As ActionResult
         logger.Info("Request to Delete Location {0}.", ID)
         If access.HasAccess(User, "Location", ID, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Delete) Then
@@ -376,7 +377,7 @@ Public Class LocationController
             Return View(New Telerik.Web.Mvc.GridModel(context.GetLocations(SearchString)))
         End If
         logger.Warn("User has no permission to execute requested action")
-        Dim result As ActionResult
+        Dim result As ActionResult = RedirectToAction("NoAccess", "Home")
 
         Return result
 
