@@ -32,6 +32,7 @@ Public Class LocationService
         Dim _LocationModel As LocationDetailsModel
 
         _Location = _LocationRepository.Get(ID)
+        If _Location Is Nothing Then Return Nothing
         _LocationModel = New LocationDetailsModel
         _LocationModel.InjectFrom(_Location)
 
