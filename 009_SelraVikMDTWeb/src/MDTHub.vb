@@ -20,9 +20,9 @@ Public Class MDTHub
             Msg = "Connecting to domain " & Domain
         End If
         If String.IsNullOrEmpty(Username) Then
-            Msg += "using application pool account."
+            Msg += " using application pool account."
         Else
-            Msg += "using Username " & Username
+            Msg += " using Username " & Username
         End If
         Caller.setStatus(Msg)
 
@@ -365,7 +365,7 @@ Public Class MDTHub
                         Dim DBExists As Boolean = False
                         If Not IsNothing(Databases) AndAlso Databases.Rows.Count > 0 Then
                             For Each db As DataRow In Databases.Rows
-                                If db("database_name") = MDTDBName Then
+                                If String.Equals(CStr(db("database_name")), MDTDBName, StringComparison.OrdinalIgnoreCase) Then
                                     DBExists = True
                                     Exit For
                                 End If
@@ -381,6 +381,7 @@ Public Class MDTHub
                             SQLConn.Close()
 
                         End If
+                        SQLConn.Close()
                         SQLConn = New SqlClient.SqlConnection(SQLConnStr)
                         SQLConn.Open()
 
@@ -389,6 +390,9 @@ Public Class MDTHub
                         Caller.setEnhancedSecurity(False)
                     End If
                 Catch ex As Exception
+                    If Not IsNothing(SQLConn) Then
+                        SQLConn.Close()
+                    End If
                     Caller.setStatus(ex.Message)
                     If Not IsNothing(ex.InnerException) Then
                         Caller.setStatus(ex.InnerException.ToString)
@@ -400,27 +404,38 @@ Public Class MDTHub
 
                 If Not IsNothing(SQLConn) AndAlso SQLConn.State = ConnectionState.Open Then
                     DatabaseVersion = Utilities.GetDatabaseVersion(Sub(StatusMsg) Caller.setStatus(StatusMsg), MDTDBServer, MDTDBName, MDTDBIntegratedSecurity, MDTDBUsername, MDTDBPassword)
+                    Dim ScriptsOK As Boolean = True
                     If (DatabaseVersion And (Utilities.FrontEndDatabaseVersion.MDT2008 Or Utilities.FrontEndDatabaseVersion.MDT2010)) = 0 Then
                         ' No database present
                         Caller.setStatus("Creating MDT Database")
-                        ExecuteDatabaseScript("BDDAdminDB.sql", SQLConn)
+                        ScriptsOK = ExecuteDatabaseScript("BDDAdminDB.sql", SQLConn)
                     ElseIf (DatabaseVersion And (Utilities.FrontEndDatabaseVersion.MDT2008 Or Utilities.FrontEndDatabaseVersion.MDT2010)) = Utilities.FrontEndDatabaseVersion.MDT2008 Then
                         'MDT 2008 Database present
                         Caller.setStatus("Upgrading MDT Database.")
-                        ExecuteDatabaseScript("BDDAdminDB_Upgrade.sql", SQLConn)
+                        ScriptsOK = ExecuteDatabaseScript("BDDAdminDB_Upgrade.sql", SQLConn)
                     End If
 
                     ' Apply FrontEnd extensions
-                    Caller.setStatus("Adding FrontEnd extensions.")
-                    ExecuteDatabaseScript("UpgradeMDTDB6.sql", SQLConn)
-                    Caller.setStatus("Database has been created/updgraded. Please save your changes!")
-                    Caller.setEnhancedSecurity(True)
-                    Threading.Thread.Sleep(3000) ' Sleep for a small timeframe to avoid double screenupdate
-                    Caller.setStatus("Changes will be saved now automatically.")
-                    Caller.saveChanges()
+                    If ScriptsOK Then
+                        Caller.setStatus("Adding FrontEnd extensions.")
+                        ScriptsOK = ExecuteDatabaseScript("UpgradeMDTDB6.sql", SQLConn)
+                    End If
+                    If ScriptsOK Then
+                        Caller.setStatus("Database has been created/updgraded. Please save your changes!")
+                        Caller.setEnhancedSecurity(True)
+                        Threading.Thread.Sleep(3000) ' Sleep for a small timeframe to avoid double screenupdate
+                        Caller.setStatus("Changes will be saved now automatically.")
+                        Caller.saveChanges()
+                    Else
+                        Caller.setStatus("Database could not be created/upgraded.")
+                        Caller.setEnhancedSecurity(False)
+                    End If
                 Else
                     Caller.setStatus("Unable to connect to selected Database")
                     Caller.setEnhancedSecurity(False)
+                End If
+                If Not IsNothing(SQLConn) Then
+                    SQLConn.Close()
                 End If
             Else
                 Caller.setStatus("Please supply Username and Password or set to integrated security for authentication.")
@@ -443,7 +458,7 @@ Public Class MDTHub
             If Not String.IsNullOrEmpty(ScriptPath) Then
                 ScriptPath += "assets\sql\"
                 If Not String.IsNullOrEmpty(SQLScriptName) Then
-                    Dim SQLFile As New StreamReader(ScriptPath & SQLScriptName)
+                    Using SQLFile As New StreamReader(ScriptPath & SQLScriptName)
                     If Not IsNothing(SQLFile) Then
                         If SQLConn.State <> ConnectionState.Open Then
                             SQLConn.Open()
@@ -461,12 +476,14 @@ Public Class MDTHub
                                     SQLCmd.ExecuteNonQuery()
                                 End If
                             Next
+                            Return True
                         Else
                             Caller.setStatus("Unable to connect to the specified Database.")
                         End If
                     Else
                         Caller.setStatus("Unable to read SQL Script " & SQLScriptName)
                     End If
+                    End Using
                 End If
             Else
                 Caller.setStatus("Unable to get Base Directory.")
