@@ -370,7 +370,7 @@ Public Class MakeModelController
         End If
 
         logger.Warn("User has no permission to execute requested action")
-        Dim result As ActionResult
+        Dim result As ActionResult = RedirectToAction("NoAccess", "Home")
 
         Return result
     End Function
