@@ -33,6 +33,9 @@ Public Class MakeModelService
         Dim _MakeModelModel As MakeModelDetailsModel
 
         _MakeModel = _MakeModelRepository.Get(ID)
+        If _MakeModel Is Nothing Then
+            Return Nothing
+        End If
         _MakeModelModel = New MakeModelDetailsModel
         _MakeModelModel.InjectFrom(_MakeModel)
 
