@@ -33,6 +33,9 @@ Public Class RoleService
 
     Public Function GetRole(ByVal ID As Integer) As RoleDetailsModel
         Dim Role As RoleIdentity = _RoleRepository.Get(ID)
+        If Role Is Nothing Then
+            Return Nothing
+        End If
         Dim RoleDetails As New RoleDetailsModel
 
         ' InjectFrom copies properties with matching names from the stored role into the details
