@@ -26,7 +26,8 @@ Public Class SCCM2007Repository
             End If
 
         Catch ex As Exception
-            logger.DebugException("Unhandled exception", ex)
+            logger.ErrorException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
