@@ -24,6 +24,7 @@ Public Class SCCM2012Repository
 
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
