@@ -21,11 +21,12 @@ Public Class Settings_ApplicationService
     End Sub
 
     ''' <summary>
-    ''' Only the settings repository is set here. _ApplicationRepository stays Nothing, and Get
-    ''' calls it.
+    ''' Only the settings repository is passed in. _ApplicationRepository is built from the MDT
+    ''' connection string, as Get calls it.
     ''' </summary>
     Public Sub New(ByVal Settings_ApplicationRepository As Settings_ApplicationRepository)
         _Settings_ApplicationRepository = Settings_ApplicationRepository
+        _ApplicationRepository = New SelraVik.MDT.Model.ApplicationRepository(Utilities.GetMDTDBConnectionString(Utilities.ConnectionStringType.EFConnection))
     End Sub
 
     ''' <summary>
