@@ -163,7 +163,16 @@ Public Module Utilities
                 ConnectionString = ConnectionString & ";Integrated Security=SSPI;"
             End If
         Else
-            ConnectionString = ConnectionString & String.Format(";User id={0};password={1};", Username, Password)
+            ' Values are quoted where they hold a separator or quote; plain values stay as they are.
+            Dim Credentials As New StringBuilder()
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(Credentials, "User id", Username)
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(Credentials, "password", Password)
+            Dim CredentialText As String = Credentials.ToString()
+            ' The EF form is later wrapped in a double-quoted value, so inner quotes are doubled.
+            If (ConnectionType = ConnectionStringType.EFConnection) Then
+                CredentialText = CredentialText.Replace("""", """""")
+            End If
+            ConnectionString = ConnectionString & ";" & CredentialText & ";"
         End If
 
         Return ConnectionString
