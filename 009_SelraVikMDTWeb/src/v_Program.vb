@@ -1,4 +1,5 @@
 Imports System.ComponentModel.DataAnnotations
+Imports System.ComponentModel.DataAnnotations.Schema
 
 ''' <summary>
 ''' SCCM 2007 Package Program View
@@ -7,15 +8,18 @@ Imports System.ComponentModel.DataAnnotations
 Public Class v_Program
 
     ''' <summary>
-    ''' ProgramName alone is the key, so the context treats rows with the same program name as one
-    ''' entity, whatever their PackageID.
+    ''' ProgramName together with PackageID forms the key, so programs with the same name in
+    ''' different packages are distinct entities.
     ''' </summary>
     <Key()>
+    <Column(Order:=1)>
     Public Property ProgramName As String
 
     ''' <summary>
     ''' Foreign key to v_Package, required by the relationship set up in SCCM2007Entities.
     ''' </summary>
+    <Key()>
+    <Column(Order:=0)>
     Public Property PackageID As String
     Public Property CommandLine As String
     Public Property Comment As String
