@@ -99,18 +99,21 @@ Public Class ConnectionManagerBase
         ' With an empty Identifier the method is called on the class object. Otherwise it is
         ' called on the instance path "Class.Identifier", e.g. "Win32_Process" and "Handle='42'"
         ' give "Win32_Process.Handle='42'".
+        Dim _Object As ManagementObject = Nothing
         Try
-            Dim _Object As ManagementObject
 
             'Get current instance of the object
             If String.IsNullOrEmpty(Identifier) Then
                 _Logger.Debug("Called ExecuteMethod for Class {0} and method {1}.", methodClass, methodName)
-                ' The lookups log their own failures and return Nothing, so such a failure shows
+                ' GetClassObject logs its own failures and returns Nothing, so such a failure shows
                 ' up here as an exception on the first use of _Object.
                 _Object = GetClassObject(methodClass)
             Else
                 _Logger.Debug("Called ExecuteMethod for Instance {0}.{2} and method {1}.", methodClass, methodName, Identifier)
                 _Object = GetInstance(String.Format("{0}.{1}", methodClass, Identifier))
+                If _Object Is Nothing Then
+                    Throw New InvalidOperationException(String.Format("Unable to get instance {0}.{1}.", methodClass, Identifier))
+                End If
             End If
 
             ' InfiniteTimeout makes the call wait for the method to finish however long it takes.
@@ -213,6 +216,10 @@ Public Class ConnectionManagerBase
         Catch ex As Exception
             _Logger.DebugException("Exception on Execute method.", ex)
             Throw
+        Finally
+            If _Object IsNot Nothing Then
+                _Object.Dispose()
+            End If
         End Try
     End Function
 
