@@ -38,7 +38,7 @@ Public NotInheritable Class UtilityClass
             For Each inParameter In inParams.Properties
                 If methodParameters.ContainsKey(inParameter.Name) Then
                     inParameter.Value = methodParameters(inParameter.Name)
-                    _Logger.Debug("Setting parameter {0} to {1}.", inParameter.Name, inParameter.Value.ToString)
+                    _Logger.Debug("Setting parameter {0} to {1}.", inParameter.Name, inParameter.Value)
                 Else
                     _Logger.Debug("No value for parameter {0} supplied.", inParameter.Name)
                 End If
