@@ -125,8 +125,9 @@ Public Class AccessRoleMemberRepository
             Return AccessRole
         Catch ex As Exception
             Trace.WriteLine(ex.Message.ToString + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Throw
         End Try
-        ' Any failure is only traced, and the caller gets Nothing.
+        ' Any failure is traced and passed on to the caller.
         Return Nothing
     End Function
 

@@ -120,8 +120,8 @@ Public Class AccessRoleRepository
         Try
             Dim origItem = context.AccessRoles.Where(Function(c) c.ID = AccessRole.ID).FirstOrDefault()
             ' ApplyCurrentValues needs an entity with the same key already tracked by the context.
-            ' The query above loads it. On any failure the error is traced and Nothing is
-            ' returned.
+            ' The query above loads it. On any failure the error is traced and passed on to the
+            ' caller.
             context.ApplyCurrentValues("AccessRoles", AccessRole)
             context.SaveChanges()
             Role = AccessRole
@@ -131,6 +131,7 @@ Public Class AccessRoleRepository
             Else
                 System.Diagnostics.Trace.WriteLine(ex.Message.ToString())
             End If
+            Throw
         End Try
         Return Role
     End Function

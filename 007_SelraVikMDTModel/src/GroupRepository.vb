@@ -7,8 +7,8 @@ Public Class GroupRepository
     Private logger As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
 
     ''' <summary>
-    ''' With an empty string the context stays Nothing. Construction never throws; errors are only
-    ''' logged at debug level.
+    ''' With an empty string the context stays Nothing. Errors while building the context are
+    ''' logged at debug level and passed on.
     ''' </summary>
     Public Sub New(ByVal ConnectionString As String)
         Try
@@ -21,6 +21,7 @@ Public Class GroupRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 

@@ -91,8 +91,9 @@ Public Class LocationRepository
             result = Location
 
         Catch ex As Exception
-            ' Failures go to the trace output and are not rethrown, so the caller gets Nothing.
+            ' Failures go to the trace output and are rethrown to the caller.
             System.Diagnostics.Trace.WriteLine(ex.Message.ToString + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Throw
         End Try
 
         Return result

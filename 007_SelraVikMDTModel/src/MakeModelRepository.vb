@@ -15,7 +15,7 @@ Public Class MakeModelRepository
 #Region "Constructor"
 
     ''' <summary>
-    ''' An empty string leaves context as Nothing. Errors while building the context are logged, not
+    ''' An empty string leaves context as Nothing. Errors while building the context are logged and
     ''' rethrown.
     ''' </summary>
     Public Sub New(ConnectionString As String)
@@ -28,6 +28,7 @@ Public Class MakeModelRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 

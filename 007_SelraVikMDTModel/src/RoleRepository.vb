@@ -206,8 +206,9 @@ Public Class RoleRepository
             Return Role
 
         Catch ex As Exception
-            ' Errors are only traced, and the function then returns Nothing.
+            ' Errors are traced and passed on to the caller.
             Trace.WriteLine(ex.Message.ToString & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Throw
         End Try
     End Function
 

@@ -28,6 +28,7 @@ Public Class SCCMSiteRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -120,9 +121,10 @@ Public Class SCCMSiteRepository
             Return SCCMSite
 
         Catch ex As Exception
-            ' Any exception goes to Trace rather than the NLog logger, and the function then
-            ' returns Nothing.
+            ' Any exception goes to Trace rather than the NLog logger, and is then passed on to
+            ' the caller.
             Trace.WriteLine(String.Concat(ex.Message.ToString, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, "")))
+            Throw
         End Try
     End Function
 

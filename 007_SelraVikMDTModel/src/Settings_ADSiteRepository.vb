@@ -6,8 +6,7 @@ Public Class Settings_ADSiteRepository
 
     Public Sub New(ByVal ConnectionString As String)
 
-        ' A failure while building MDTEntities is only logged, which leaves context as Nothing,
-        ' and every later call then throws NullReferenceException.
+        ' A failure while building MDTEntities is logged and passed on to the caller.
         Try
             If (ConnectionString <> "") Then
                 logger.Debug("Creating new Settings_ADSiteRepository")
@@ -18,6 +17,7 @@ Public Class Settings_ADSiteRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
 
     End Sub

@@ -28,6 +28,7 @@ Public Class Settings_AdministratorRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 

@@ -6,8 +6,8 @@ Public Class Settings_CategoryRepository
     Private logger As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
 
     ''' <summary>
-    ''' If the string is empty or creating the context throws, the error is only logged and
-    ''' context stays Nothing, so later calls on this instance have no context to use.
+    ''' If the string is empty, a warning is logged and context stays Nothing, so later calls on
+    ''' this instance have no context to use. If creating the context throws, it is passed on.
     ''' </summary>
     Public Sub New(ByVal ConnectionString As String)
 
@@ -20,6 +20,7 @@ Public Class Settings_CategoryRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
 
     End Sub

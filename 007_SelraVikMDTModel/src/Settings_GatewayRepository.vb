@@ -17,6 +17,7 @@ Public Class Settings_GatewayRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
 
     End Sub

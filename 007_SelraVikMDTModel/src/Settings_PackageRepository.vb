@@ -21,6 +21,7 @@ Public Class Settings_PackageRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 

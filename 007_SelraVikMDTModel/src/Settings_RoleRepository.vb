@@ -11,6 +11,7 @@ Public Class Settings_RoleRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
     Public Sub New(ByVal MDTContext As MDTEntities)
