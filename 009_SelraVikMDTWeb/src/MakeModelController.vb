@@ -340,6 +340,7 @@ Public Class MakeModelController
     ''' <summary>
     ''' Deletes the supplied MakeModel from the database
     ''' </summary>
+    <HttpPost()>
     Function Delete(ID As Integer) As ActionResult
         logger.Info("Request to Delete MakeModel {0}.", ID)
         If access.HasAccess(User, "MakeModel", ID, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Delete) Then

@@ -221,6 +221,7 @@ Public Class RoleController
     ''' <summary>
     ''' Deletes the supplied Role from the database
     ''' </summary>
+    <HttpPost()>
     Function Delete(ID As Integer) As ActionResult
         logger.Info("Request to Delete Role {0}.", ID)
         If access.HasAccess(User, "Role", ID, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Delete) Then

@@ -6,6 +6,7 @@
     <%: Html.DisplayForModel() %>
     <p><%: Html.ActionLink("Overview", "Overview", New With {.id = Model.ID}) %>
     <% If Model.AccessLevelSet.Details And AccessService.AccessLevel.Write Then %> | <%: Html.ActionLink("Edit", "Edit", New With {.id = Model.ID}) %><% End If %>
-    <% If Model.AccessLevelSet.Details And AccessService.AccessLevel.Delete Then %> | <%: Html.ActionLink("Delete", "Delete", New With {.id = Model.ID}, New With {.onclick = "return confirm('Delete?');"}) %><% End If %>
+    <% If Model.AccessLevelSet.Details And AccessService.AccessLevel.Delete Then %> | <button type="submit" form="delete" onclick="return confirm('Delete?');">Delete</button><% End If %>
     | <%: Html.ActionLink("List", "Index") %></p>
+    <form id="delete" method="post" action="<%: Url.Action("Delete", New With {.id = Model.ID}) %>"></form>
 </asp:Content>

@@ -44,6 +44,7 @@ Namespace Areas.Admin.Controllers
             Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
+        <HttpPost()>
         Function DeleteEntry(ByVal ID As Integer, ByVal ListEntryID As Integer) As ActionResult
 
             logger.Info("Requested to Delete Entry {0} from List ID {1}", ListEntryID, ID)

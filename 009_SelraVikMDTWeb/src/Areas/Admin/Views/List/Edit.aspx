@@ -17,7 +17,7 @@
             <tr>
                 <td><input type="hidden" name="Entries_<%: n %>" value="<%: entry.ID %>" /><%: entry.Text %></td>
                 <td><%: entry.Value %></td>
-                <td><%: Html.ActionLink("Delete", "DeleteEntry", New With {.ID = Model.ID, .ListEntryID = entry.ID}) %></td>
+                <td><button type="submit" formaction="<%: Url.Action("DeleteEntry", New With {.ID = Model.ID, .ListEntryID = entry.ID}) %>">Delete</button></td>
             </tr>
         <% Next %>
             <tr><td><input type="text" name="NewEntry.Text" /></td><td><input type="text" name="NewEntry.Value" /></td><td></td></tr>
