@@ -199,7 +199,7 @@ Public Class GatewaysController
            (AccessLevelSet.Gateways And AccessService.AccessLevel.Deny) = 0 Then
 
             'Create new Gateways if maintained
-            If NewGateway <> "" AndAlso EditSequence <> "Cancel" Then
+            If NewGateway <> "" AndAlso EditSequence <> MyRes.MDTResources.Cancel Then
                 ' Create checks the Create bit again on its own, so this path needs that right
                 ' as well.
                 Return Create(IdentityType, IdentityID, NewGateway)

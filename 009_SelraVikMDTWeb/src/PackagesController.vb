@@ -106,7 +106,7 @@ Public Class PackagesController
         End If
 
         ' A typed package wins over reordering, as in the other lists.
-        If Not String.IsNullOrEmpty(NewPackage) AndAlso EditSequence <> "Cancel" Then
+        If Not String.IsNullOrEmpty(NewPackage) AndAlso EditSequence <> Cancel Then
             Return Create(IdentityType, IdentityID, NewPackage)
         End If
 

@@ -119,7 +119,7 @@ Public Class RolesController
         End If
 
         ' A chosen new role wins over reordering, as in the other lists.
-        If (NewRole <> "") AndAlso (EditSequence <> "Cancel") Then
+        If (NewRole <> "") AndAlso (EditSequence <> MDTResources.Cancel) Then
             Return Create(IdentityType, IdentityID, NewRole)
         End If
 

@@ -57,7 +57,7 @@ Namespace Areas.Admin.Controllers
 
             logger.Info("Requested Update of MDT Database configuration")
             If (access.UserIsAdmin(User)) Then
-                If (SaveChanges <> "Cancel") Then
+                If (SaveChanges <> MyRes.MDTResources.Cancel) Then
 
                     Dim configuration As SelraVik.MDT.Web.Configuration = Utilities.GetConfiguration
 
