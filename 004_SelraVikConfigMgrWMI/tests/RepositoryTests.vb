@@ -103,6 +103,7 @@ Public Class RepositoryTests
         Assert.Null(settings.GetAll().Single().CollectionVariables)
         Dim variables = settings.Get("PS100010").CollectionVariables
         Assert.Equal("OSDDomainOUName", variables.Single().Name)
+        Assert.Equal("OSDComputerName", New SMS_MachineSettingsRepository(conn).Get("16777220").MachineVariables.Single().Name)
         Assert.Equal(0, repo.ClearLastNBSAdvForCollection("PS100011").ReturnValue)
         Assert.Equal(0, repo.ApproveClients({16777223}).ReturnValue)
         Assert.Equal(1, conn.GetInstance("SMS_R_System.ResourceID=16777223")("IsApproved"))

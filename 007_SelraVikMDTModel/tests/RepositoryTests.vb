@@ -42,6 +42,8 @@ Public Class RepositoryTests
         gateways.Add(location.ID, "10.0.0.1")
         gateways.Add(location.ID, "10.0.1.1")
         gateways.Edit(location.ID, "10.0.0.1", "10.0.0.254")
+        ' A gateway edited to one the location already has leaves both as they were.
+        gateways.Edit(location.ID, "10.0.1.1", "10.0.0.254")
         Assert.Null(gateways.Add(0, "10.9.9.9"))
         Call New ADSiteRepository(Context).Add(New ADSite With {.SiteName = "Site-" & location.ID, .Location = "HQ"})
         Call New Settings_ADSiteRepository(Context).Add(location.ID, "Site-" & location.ID)
@@ -230,7 +232,9 @@ Public Class RepositoryTests
         ' Without a user name the site falls back to integrated security.
         Assert.True(New SCCMSiteRepository(Context).Get("P01").IntegratedSecurity)
         Assert.NotNull(New SCCMSiteRepository(Context).Update(New SCCMSite With {.SiteCode = "P01", .ServerName = "sccm02", .Username = "u", .Updated = Now}))
-        Assert.Equal("sccm02", New SCCMSiteRepository(Context).Get("P01").ServerName)
+        Dim updated = New SCCMSiteRepository(Context).Get("P01")
+        Assert.Equal("sccm02", updated.ServerName)
+        Assert.True(updated.DBIntegratedSecurity)
         Assert.True(New SCCMSiteRepository(Context).Delete("P01"))
         Assert.False(New SCCMSiteRepository(Context).Delete("P01"))
     End Sub

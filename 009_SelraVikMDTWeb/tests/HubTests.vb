@@ -47,6 +47,11 @@ Public Class HubTests
                           "c1 MDTHub.setStatus(Database has been created/updgraded. Please save your changes!)", "c1 MDTHub.setEnhancedSecurity(True)",
                           "c1 MDTHub.setStatus(Changes will be saved now automatically.)", "c1 MDTHub.saveChanges()"},
                          sent.TakeWhile(Function(m) m <> "--").Where(Function(m) Not m.Contains("Connecting to Database")))
+            ' The database named again in other letter case is found, not created a second time.
+            Assert.Equal({"c1 MDTHub.clearStatus()", "c1 MDTHub.setStatus(Adding FrontEnd extensions.)", "c1 MDTHub.setStatus(Executing SQL script UpgradeMDTDB6.sql)",
+                          "c1 MDTHub.setStatus(Database has been created/updgraded. Please save your changes!)", "c1 MDTHub.setEnhancedSecurity(True)",
+                          "c1 MDTHub.setStatus(Changes will be saved now automatically.)", "c1 MDTHub.saveChanges()"},
+                         sent.SkipWhile(Function(m) m <> "--").Skip(1).TakeWhile(Function(m) m <> "--").Where(Function(m) Not m.Contains("Connecting to Database")))
             Assert.StartsWith("c1 MDTHub.setStatus(Found <span class=""highlightversion"">MDT FrontEnd Version 2 Database</span>.", sent.Last)
         End Using
     End Sub
@@ -56,6 +61,8 @@ Public Class HubTests
         Dim hub = Connect(Of MDTHub)(connection, Nothing)
         Dim server = System.Web.Configuration.WebConfigurationManager.AppSettings("MDTDBServer"), name = System.Web.Configuration.WebConfigurationManager.AppSettings("MDTDBName")
         hub.upgradeMDTDatabase(server, name, False, "sa", "sa")
+        connection.Sent.Add("--")
+        hub.upgradeMDTDatabase(server, name.ToUpperInvariant, False, "sa", "sa")
         connection.Sent.Add("--")
         hub.evaluateMDTDatabase(server, name, False, "sa", "sa")
         Return connection.Sent.ToArray

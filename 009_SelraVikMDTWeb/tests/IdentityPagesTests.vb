@@ -82,7 +82,7 @@ Public Class IdentityPagesTests
         Using domain As New SettingsDomain(db.Settings(False))
             Dim seen = domain.Run(AddressOf ComputerPages)
             Dim id = seen(0).Split("/"c).Last
-            Assert.Equal({"Overview/" & id, "PC-W4", "view Details", "view", "Show/" & id, "PC-W4b SN-W4", "Index", "", "Index", ""}, seen)
+            Assert.Equal({"Overview/" & id, "PC-W4", "view Details", "view", "Show/" & id, "PC-W4b SN-W4", "Index", "Index", "", "Index", ""}, seen)
         End Using
     End Sub
 
@@ -98,6 +98,7 @@ Public Class IdentityPagesTests
                     Said(edit.Update(Bind(Of ComputerDetailsModel)(edit), "Save")),
                     Rows(Of ComputerDetailsModel)(Request(New ComputerController)._Index("PC-W4"), Function(c) c.Description & " " & c.SerialNumber),
                     Said(Request(New ComputerController).Delete(id)),
+                    Said(Request(New ComputerController).Show(id)),
                     Rows(Of ComputerDetailsModel)(Request(New ComputerController)._Index("PC-W4"), Function(c) c.Description)}
         Dim cancelled = Request(New ComputerController, "Description=PC-W4c&SerialNumber=SN-W4c")
         Return seen.Concat({Said(cancelled.Create(Bind(Of ComputerDetailsModel)(cancelled), MyRes.MDTResources.Cancel)),
@@ -109,7 +110,7 @@ Public Class IdentityPagesTests
         Using domain As New SettingsDomain(db.Settings(False))
             Dim seen = domain.Run(AddressOf LocationPages)
             Dim id = seen(0).Split("/"c).Last
-            Assert.Equal({"Overview/" & id, "HQ-W5", "Show/" & id, "HQ-W5b", "Gateways", "Gateways", "10.5.0.1,10.5.1.1", "Gateways", "Gateways", "10.5.0.254", "Index", ""}, seen)
+            Assert.Equal({"Overview/" & id, "HQ-W5", "Show/" & id, "HQ-W5b", "Gateways", "Gateways", "10.5.0.1,10.5.1.1", "Gateways", "Gateways", "10.5.0.254", "Index", "Index", ""}, seen)
         End Using
     End Sub
 
@@ -128,6 +129,7 @@ Public Class IdentityPagesTests
                 Said(Request(New GatewaysController).Delete("Location", id, "10.5.1.1")),
                 gateways(),
                 Said(Request(New LocationController).Delete(id)),
+                Said(Request(New LocationController).Show(id)),
                 Rows(Of LocationDetailsModel)(Request(New LocationController)._Index("W5"), Function(l) l.Location)}
     End Function
 
@@ -136,7 +138,7 @@ Public Class IdentityPagesTests
         Using domain As New SettingsDomain(db.Settings(False))
             Dim seen = domain.Run(AddressOf MakeModelPages)
             Dim id = seen(0).Split("/"c).Last
-            Assert.Equal({"Overview/" & id, "Contoso W6", "view Details", "Show/" & id, "Show/" & id, "Contoso W6b", "Index", ""}, seen)
+            Assert.Equal({"Overview/" & id, "Contoso W6", "view Details", "Show/" & id, "Show/" & id, "Contoso W6b", "Index", "Index", ""}, seen)
         End Using
     End Sub
 
@@ -150,6 +152,7 @@ Public Class IdentityPagesTests
                 Said(Request(New MakeModelController, "ID=" & id & "&Make=Other&MModel=W6c").Update(MyRes.MDTResources.Cancel)),
                 Rows(Of MakeModelDetailsModel)(Request(New MakeModelController)._Index("W6"), Function(m) m.Name),
                 Said(Request(New MakeModelController).Delete(id)),
+                Said(Request(New MakeModelController).Show(id)),
                 Rows(Of MakeModelDetailsModel)(Request(New MakeModelController)._Index("W6"), Function(m) m.Name)}
     End Function
 
@@ -158,7 +161,7 @@ Public Class IdentityPagesTests
         Using domain As New SettingsDomain(db.Settings(False))
             Dim seen = domain.Run(AddressOf RolePages)
             Dim id = seen(0).Split("/"c).Last
-            Assert.Equal({"Overview/" & id, "view Role", "Admins-W14", "view Details", "Show/" & id, "Admins-W14b", "Role: Role Admins-W14b", "Index", ""}, seen)
+            Assert.Equal({"Overview/" & id, "view Role", "Admins-W14", "view Details", "Show/" & id, "Admins-W14b", "Role: Role Admins-W14b", "Index", "Index", ""}, seen)
         End Using
     End Sub
 
@@ -174,6 +177,7 @@ Public Class IdentityPagesTests
                 Rows(Of RoleDetailsModel)(Request(New RoleController)._Index("W14"), Function(r) r.Role),
                 overview().Controller & ": " & overview().Identity.Type & " " & overview().Identity.Name,
                 Said(Request(New RoleController).Delete(id)),
+                Said(Request(New RoleController).Show(id)),
                 Rows(Of RoleDetailsModel)(Request(New RoleController)._Index("W14"), Function(r) r.Role)}
     End Function
 

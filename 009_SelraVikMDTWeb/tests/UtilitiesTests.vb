@@ -10,6 +10,7 @@ Public Class UtilitiesTests
         Assert.Equal("Data Source=sql01\SQLEXPRESS;Initial Catalog=MDT;Integrated Security=True;", Utilities.CreateConnectionString("sql01", "SQLEXPRESS\MDT", True, "", "", ef))
         Assert.Equal("Data Source=sql01;Initial Catalog=MDT;Integrated Security=SSPI;", Utilities.CreateConnectionString("sql01", "MDT", True, "", "", sql))
         Assert.Equal("Data Source=sql01;User id=sa;password=pw;", Utilities.CreateConnectionString("sql01", "", False, "sa", "pw", sql))
+        Assert.Equal("Data Source=sql01;User id=sa;password=""se;cret"";", Utilities.CreateConnectionString("sql01", "", False, "sa", "se;cret", sql))
         Assert.Equal("", Utilities.CreateConnectionString("", "MDT", True, "", "", sql))
     End Sub
 
