@@ -15,7 +15,7 @@ Public Class LocationRepository
 #Region "Constructor"
 
     ''' <summary>
-    ''' An empty string leaves context as Nothing. Errors while building the context are logged, not
+    ''' An empty string leaves context as Nothing. Errors while building the context are logged and
     ''' rethrown.
     ''' </summary>
     Public Sub New(ConnectionString As String)
@@ -28,6 +28,7 @@ Public Class LocationRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -90,8 +91,9 @@ Public Class LocationRepository
             result = Location
 
         Catch ex As Exception
-            ' Failures go to the trace output and are not rethrown, so the caller gets Nothing.
+            ' Failures go to the trace output and are rethrown to the caller.
             System.Diagnostics.Trace.WriteLine(ex.Message.ToString + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Throw
         End Try
 
         Return result

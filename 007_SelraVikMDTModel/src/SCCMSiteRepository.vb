@@ -28,6 +28,7 @@ Public Class SCCMSiteRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -106,8 +107,6 @@ Public Class SCCMSiteRepository
             Dim ExistingSCCMSite = (From s In context.SCCMSites
                                 Where s.SiteCode = SCCMSite.SiteCode).FirstOrDefault
 
-            context.ApplyCurrentValues("SCCMSites", SCCMSite)
-
             SCCMSite.Updated = Now
             If (IsNothing(SCCMSite.IntegratedSecurity)) Then SCCMSite.IntegratedSecurity = True
             If (IsNothing(SCCMSite.DBIntegratedSecurity)) Then SCCMSite.DBIntegratedSecurity = True
@@ -115,14 +114,17 @@ Public Class SCCMSiteRepository
             If (String.IsNullOrEmpty(SCCMSite.Username)) Then SCCMSite.IntegratedSecurity = True
             If (String.IsNullOrEmpty(SCCMSite.DBUsername)) Then SCCMSite.DBIntegratedSecurity = True
 
+            context.ApplyCurrentValues("SCCMSites", SCCMSite)
+
             context.SaveChanges()
 
             Return SCCMSite
 
         Catch ex As Exception
-            ' Any exception goes to Trace rather than the NLog logger, and the function then
-            ' returns Nothing.
+            ' Any exception goes to Trace rather than the NLog logger, and is then passed on to
+            ' the caller.
             Trace.WriteLine(String.Concat(ex.Message.ToString, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, "")))
+            Throw
         End Try
     End Function
 

@@ -6,8 +6,7 @@ Public Class Settings_ADSiteRepository
 
     Public Sub New(ByVal ConnectionString As String)
 
-        ' A failure while building MDTEntities is only logged, which leaves context as Nothing,
-        ' and every later call then throws NullReferenceException.
+        ' A failure while building MDTEntities is logged and passed on to the caller.
         Try
             If (ConnectionString <> "") Then
                 logger.Debug("Creating new Settings_ADSiteRepository")
@@ -18,6 +17,7 @@ Public Class Settings_ADSiteRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
 
     End Sub
@@ -110,7 +110,6 @@ Public Class Settings_ADSiteRepository
             If Not IsNothing(newTaskDefinition) Then
                 ' Delete the old entry and recreate it with the new AD site
                 context.DeleteObject(LocationIdentity_ADSite)
-                context.SaveChanges()
 
                 LocationIdentity_ADSite = New LocationIdentity_ADSite
                 LocationIdentity_ADSite.ID = LocationID
@@ -133,12 +132,12 @@ Public Class Settings_ADSiteRepository
 
         If Not IsNothing(LocationIdentity_ADSiteToDelete) Then
             Try
-                ' Any exception from the delete or the save is swallowed, so the result is True
-                ' whether or not the row was removed.
+                ' Any exception from the delete or the save gives False.
                 context.DeleteObject(LocationIdentity_ADSiteToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-                ' Ignore already deleted.
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         End If

@@ -21,6 +21,7 @@ Public Class Settings_PackageRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
 
@@ -130,7 +131,8 @@ Public Class Settings_PackageRepository
                 context.DeleteObject(Settings_PackageToDelete)
                 context.SaveChanges()
             Catch ex As Exception
-
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
 
             Return True

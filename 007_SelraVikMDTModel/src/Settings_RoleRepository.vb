@@ -11,6 +11,7 @@ Public Class Settings_RoleRepository
             End If
         Catch ex As Exception
             logger.DebugException("Unhandled exception", ex)
+            Throw
         End Try
     End Sub
     Public Sub New(ByVal MDTContext As MDTEntities)
@@ -95,6 +96,8 @@ Public Class Settings_RoleRepository
                 context.DeleteObject(Settings_RoleToDelete)
                 context.SaveChanges()
             Catch ex As Exception
+                logger.DebugException("Unhandled exception", ex)
+                Return False
             End Try
             Return True
         Else

@@ -166,6 +166,8 @@ Public Class GatewaysController
                         Return RedirectToRoute("Gateways", New With {.IdentityType = IdentityType,
                                                                      .IdentityID = IdentityID})
                     Catch ex As Exception
+                        logger.Error("Failed to update Gateway ""{0}"" for Identity {1} ({2}): {3}", OldDefaultGateway, IdentityType, IdentityID, ex.ToString())
+                        Throw
                     End Try
                 End If
 
@@ -197,7 +199,7 @@ Public Class GatewaysController
            (AccessLevelSet.Gateways And AccessService.AccessLevel.Deny) = 0 Then
 
             'Create new Gateways if maintained
-            If NewGateway <> "" AndAlso EditSequence <> "Cancel" Then
+            If NewGateway <> "" AndAlso EditSequence <> MyRes.MDTResources.Cancel Then
                 ' Create checks the Create bit again on its own, so this path needs that right
                 ' as well.
                 Return Create(IdentityType, IdentityID, NewGateway)

@@ -44,6 +44,7 @@ Namespace Areas.Admin.Controllers
             Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
+        <HttpPost()>
         Function DeleteEntry(ByVal ID As Integer, ByVal ListEntryID As Integer) As ActionResult
 
             logger.Info("Requested to Delete Entry {0} from List ID {1}", ListEntryID, ID)
@@ -125,6 +126,7 @@ Namespace Areas.Admin.Controllers
             logger.Info("Request to Edit List ID {0}.", ID)
             If (access.UserIsAdmin(User)) Then
                 If (ID > 0) Then
+                   ViewData("Saved") = TempData("Saved")
                    Return View(Context.GetList(ID))
                 End If
 
@@ -161,7 +163,7 @@ Namespace Areas.Admin.Controllers
                         Context.AddListEntry(NewEntry)
                     End If
 
-                    ViewData("Saved") = "True"
+                    TempData("Saved") = "True"
                     Return RedirectToAction("Edit", New With {.id = ID})
                 Else
                     Return RedirectToAction("Index")
