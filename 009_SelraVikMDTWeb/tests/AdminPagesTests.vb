@@ -13,7 +13,7 @@ Imports Telerik.Web.Mvc
 Imports Xunit
 
 ''' <summary>
-''' The Admin and Monitor pages (W11-W15) through their controllers and MDTHub, as a signed-in
+''' The Admin and Monitor pages through their controllers and MDTHub, as a signed-in
 ''' user's requests reach them, against an MDT database of their own on the SQL Server stand-in.
 ''' </summary>
 Public Class AdminPagesTests
@@ -140,7 +140,7 @@ Public Class AdminPagesTests
         Return CType(CType(Result, ViewResult).Model, M)
     End Function
 
-    ''' <summary>W11: a custom setting column, a list with entries, a category with two settings (one of the list), a group with it.</summary>
+    ''' <summary>A custom setting column, a list with entries, a category with two settings (one of the list), a group with it.</summary>
     <Fact>
     Public Sub Settings_CategoryGroupListAndCustomSetting()
         Using domain As New SettingsDomain(db.Settings(False))
@@ -170,7 +170,7 @@ Public Class AdminPagesTests
     End Function
 
     ''' <summary>
-    ''' W12: a user assigned to an access role for two computers, listed by role and by user, one removed;
+    ''' A user assigned to an access role for two computers, listed by role and by user, one removed;
     ''' with enhanced security the user may read the computer left, no other, and strangers leave the Admin area.
     ''' </summary>
     <Fact>
@@ -203,7 +203,7 @@ Public Class AdminPagesTests
                 access.HasAccess(dave, "Computer", 7, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Write).ToString}
     End Function
 
-    ''' <summary>W13: an Applications.xml with two applications uploaded (an empty file adds none); an application's references renamed, listed, deleted.</summary>
+    ''' <summary>An Applications.xml with two applications uploaded (an empty file adds none); an application's references renamed, listed, deleted.</summary>
     <Fact>
     Public Sub Applications_UploadRenameDelete()
         Using domain As New SettingsDomain(db.Settings(False))
@@ -231,7 +231,7 @@ Public Class AdminPagesTests
         Return {empty, uploaded, names, renamed, references, Said(Request(New ApplicationController).List("{A2}"))}
     End Function
 
-    ''' <summary>W13: AD sites discovered from the directory (MDTHub.getSites), SCCM sites from the site server over WMI (MDTHub.discoverEnvironment).</summary>
+    ''' <summary>AD sites discovered from the directory (MDTHub.getSites), SCCM sites from the site server over WMI (MDTHub.discoverEnvironment).</summary>
     <Fact>
     Public Sub Discovery_ADSitesAndSCCMSites()
         Using domain As New SettingsDomain(db.Settings(False))
@@ -262,7 +262,7 @@ Public Class AdminPagesTests
         Return {sites, afterSites, sccm, afterSCCM, connection.Calls.Last.Replace("setStatus ", "")}
     End Function
 
-    ''' <summary>W14: the applications of an SCCM site read from its site database (SCCM2012 repository) once the site's database is set on the SCCM site page.</summary>
+    ''' <summary>The applications of an SCCM site read from its site database (SCCM2012 repository) once the site's database is set on the SCCM site page.</summary>
     <Fact>
     Public Sub SCCMSiteDatabase_ApplicationsOfTheSite()
         Using domain As New SettingsDomain(db.Settings(False))
@@ -283,7 +283,7 @@ Public Class AdminPagesTests
     End Function
 
     ''' <summary>
-    ''' W16: a computer's packages, one typed and one found in the site database of an SCCM 2007 site (the search
+    ''' A computer's packages, one typed and one found in the site database of an SCCM 2007 site (the search
     ''' offers the sites of ProviderVersion 4.x, finds the programs a task sequence may install), reordered, one removed.
     ''' </summary>
     <Fact>
@@ -313,7 +313,7 @@ Public Class AdminPagesTests
                 list(Request(New PackagesController).Delete("Computer", 16, 1)), packages()}
     End Function
 
-    ''' <summary>W15: the deployments page shows the monitoring events of the MDT database (008).</summary>
+    ''' <summary>The deployments page shows the monitoring events of the MDT database (008).</summary>
     <Fact>
     Public Sub Deployments_ShowTheMonitoringEvents()
         Using domain As New SettingsDomain(db.Settings(False))

@@ -88,7 +88,7 @@ Public Class WebProgram
     End Sub
 End Class
 
-''' <summary>W1: the start page, and what it sends to before a database is configured.</summary>
+''' <summary>The start page, and what it sends to before a database is configured.</summary>
 Public Class W1_StartTests
     Implements IClassFixture(Of WebProgram)
     Private ReadOnly Web As WebProgram
@@ -117,7 +117,7 @@ Public Class W1_StartTests
     End Sub
 End Class
 
-''' <summary>W2: the MDT configuration page shows the server's databases and saves the settings.</summary>
+''' <summary>The MDT configuration page shows the server's databases and saves the settings.</summary>
 Public Class W2_MDTConfTests
     Implements IClassFixture(Of WebProgram)
     Private ReadOnly Web As WebProgram
@@ -149,7 +149,7 @@ Public Class W2_MDTConfTests
     End Sub
 End Class
 
-''' <summary>W3: the page's script creates and evaluates the database through MDTHub on ~/signalr.</summary>
+''' <summary>The page's script creates and evaluates the database through MDTHub on ~/signalr.</summary>
 Public Class W3_MDTHubRouteTests
     Implements IClassFixture(Of WebProgram)
     Private ReadOnly Web As WebProgram
