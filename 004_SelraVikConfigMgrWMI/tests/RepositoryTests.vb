@@ -6,7 +6,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The SCCM jobs (L4) through ConnectionManager and the repositories, against the System.Management
+''' The SCCM jobs through ConnectionManager and the repositories, against the System.Management
 ''' stand-in serving the seeded site PS1 (sccm01) and its child PS2 (sccm02).
 ''' </summary>
 Public Class RepositoryTests
