@@ -377,9 +377,7 @@ Public Class LocationController
             Return View(New Telerik.Web.Mvc.GridModel(context.GetLocations(SearchString)))
         End If
         logger.Warn("User has no permission to execute requested action")
-        Dim result As ActionResult = RedirectToAction("NoAccess", "Home")
-
-        Return result
+        Return RedirectToAction("NoAccess", "Home")
 
     End Function
 

@@ -371,9 +371,7 @@ Public Class MakeModelController
         End If
 
         logger.Warn("User has no permission to execute requested action")
-        Dim result As ActionResult = RedirectToAction("NoAccess", "Home")
-
-        Return result
+        Return RedirectToAction("NoAccess", "Home")
     End Function
 #End Region
 
