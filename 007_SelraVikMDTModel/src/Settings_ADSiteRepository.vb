@@ -106,8 +106,8 @@ Public Class Settings_ADSiteRepository
         ' With no matching row this returns Nothing. With an empty or unchanged ADSite it returns
         ' the existing row untouched.
         If Not LocationIdentity_ADSite Is Nothing AndAlso ADSite <> "" AndAlso OldADSite <> ADSite Then
-            Dim newTaskDefinition As LocationIdentity_ADSite = [Get](LocationID, OldADSite)
-            If Not IsNothing(newTaskDefinition) Then
+            Dim OldADSiteEntry As LocationIdentity_ADSite = [Get](LocationID, OldADSite)
+            If Not IsNothing(OldADSiteEntry) Then
                 ' Delete the old entry and recreate it with the new AD site
                 context.DeleteObject(LocationIdentity_ADSite)
 

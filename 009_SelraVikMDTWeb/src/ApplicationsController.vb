@@ -257,18 +257,18 @@ Public Class ApplicationsController
 
         ' The code "MDT" searches the local application list instead of connecting to a site.
         If SiteCode = "MDT" Then
-            Dim operatingSystems = Context.Search(searchstring)
+            Dim applications = Context.Search(searchstring)
 
-            Return View(New GridModel(Of ApplicationListModel)(operatingSystems))
+            Return View(New GridModel(Of ApplicationListModel)(applications))
         Else
             Dim SCCMSite = SCCMSiteContext.GetSCCMSite(SiteCode)
 
             If Not SCCMSite Is Nothing Then
                 ' This queries the site's own database with the connection settings stored for
                 ' that site.
-                Dim operatingSystems = appservice.Search(SCCMSite.DBServer, SCCMSite.DBName, SCCMSite.DBIntegratedSecurity, SCCMSite.DBUsername, SCCMSite.DBPassword, SCCMSite.ApplicationCollectionID, searchstring)
+                Dim applications = appservice.Search(SCCMSite.DBServer, SCCMSite.DBName, SCCMSite.DBIntegratedSecurity, SCCMSite.DBUsername, SCCMSite.DBPassword, SCCMSite.ApplicationCollectionID, searchstring)
 
-                Return View(New GridModel(Of ApplicationListModel)(operatingSystems))
+                Return View(New GridModel(Of ApplicationListModel)(applications))
             End If
         End If
 

@@ -45,11 +45,11 @@ Namespace Areas.Admin.Controllers
         <GridAction()> _
         Public Function _Index(ByVal ID As Integer, Optional ByVal SearchString As String = "") As ActionResult
             If access.UserIsAdmin(User) = True Then
-                Dim jobs As IQueryable(Of AccessRoleMemberDetailsModel)
+                Dim members As IQueryable(Of AccessRoleMemberDetailsModel)
 
-                jobs = Context.GetAccessRoleMembersByAccessRole(ID, SearchString)
+                members = Context.GetAccessRoleMembersByAccessRole(ID, SearchString)
 
-                Return View(New GridModel(Of AccessRoleMemberDetailsModel)(jobs))
+                Return View(New GridModel(Of AccessRoleMemberDetailsModel)(members))
             Else
                 _logger.Warn("User has no permission to execute requested action")
                 Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
@@ -72,11 +72,11 @@ Namespace Areas.Admin.Controllers
         <GridAction()> _
         Public Function _IndexUser(ByVal ID As Integer, Optional ByVal SearchString As String = "") As ActionResult
             If access.UserIsAdmin(User) = True Then
-                Dim jobs As IQueryable(Of AccessRoleMemberDetailsModel)
+                Dim members As IQueryable(Of AccessRoleMemberDetailsModel)
 
-                jobs = Context.GetAccessRoleMembersByUser(ID, SearchString)
+                members = Context.GetAccessRoleMembersByUser(ID, SearchString)
 
-                Return View(New GridModel(Of AccessRoleMemberDetailsModel)(jobs))
+                Return View(New GridModel(Of AccessRoleMemberDetailsModel)(members))
             Else
                 _logger.Warn("User has no permission to execute requested action")
                 Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
