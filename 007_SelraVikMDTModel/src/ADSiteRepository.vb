@@ -97,7 +97,7 @@ Public Class ADSiteRepository
             Return (ADSite)
 
         Catch ex As Exception
-            System.Diagnostics.Trace.WriteLine(ex.Message.ToString() + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
+            System.Diagnostics.Trace.WriteLine(ex.Message + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
             Throw
         End Try
 

@@ -124,7 +124,7 @@ Public Class AccessRoleMemberRepository
             context.SaveChanges()
             Return AccessRole
         Catch ex As Exception
-            Trace.WriteLine(ex.Message.ToString + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Trace.WriteLine(ex.Message + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
             Throw
         End Try
         ' Any failure is traced and passed on to the caller.

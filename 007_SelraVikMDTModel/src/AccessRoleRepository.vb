@@ -127,9 +127,9 @@ Public Class AccessRoleRepository
             Role = AccessRole
         Catch ex As Exception
             If ex.InnerException IsNot Nothing Then
-                System.Diagnostics.Trace.WriteLine(ex.Message.ToString() & ex.InnerException.ToString())
+                System.Diagnostics.Trace.WriteLine(ex.Message & ex.InnerException.ToString())
             Else
-                System.Diagnostics.Trace.WriteLine(ex.Message.ToString())
+                System.Diagnostics.Trace.WriteLine(ex.Message)
             End If
             Throw
         End Try

@@ -76,7 +76,7 @@ Public Class ComputerRepository
 
             returnComputer = Computer
         Catch ex As Exception
-            Trace.WriteLine(ex.Message.ToString() + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
+            Trace.WriteLine(ex.Message + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""))
             Throw
         End Try
 

@@ -92,7 +92,7 @@ Public Class MakeModelRepository
 
         Catch ex As Exception
             ' Failures go to the trace output and are rethrown to the caller.
-            System.Diagnostics.Trace.WriteLine(ex.Message.ToString + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            System.Diagnostics.Trace.WriteLine(ex.Message + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
             Throw
         End Try
 

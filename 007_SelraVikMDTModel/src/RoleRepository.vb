@@ -207,7 +207,7 @@ Public Class RoleRepository
 
         Catch ex As Exception
             ' Errors are traced and passed on to the caller.
-            Trace.WriteLine(ex.Message.ToString & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
+            Trace.WriteLine(ex.Message & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""))
             Throw
         End Try
     End Function

@@ -123,7 +123,7 @@ Public Class SCCMSiteRepository
         Catch ex As Exception
             ' Any exception goes to Trace rather than the NLog logger, and is then passed on to
             ' the caller.
-            Trace.WriteLine(String.Concat(ex.Message.ToString, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, "")))
+            Trace.WriteLine(String.Concat(ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, "")))
             Throw
         End Try
     End Function

@@ -53,7 +53,7 @@ Public Class SCCM2007Repository
 
         ' Keeps programs whose lowest flag bit is set: flags 5 pass, flags 4 do not. Package
         ' rows are loaded with each program.
-        Search = context.v_Program.Include("v_Package").Where(Function(p) p.ProgramFlags And CInt(1)).AsQueryable()
+        Search = context.v_Program.Include("v_Package").Where(Function(p) p.ProgramFlags And 1).AsQueryable()
 
         If String.IsNullOrEmpty(predicate_include) = False Then
             ' Include matches either the program or the package description.
