@@ -40,7 +40,7 @@ Public Class ADSitesController
         Dim accessLevel As AccessLevelSet = access.GetAccessLevelSet(User, IdentityType, IdentityID)
 
         ' An empty flag set blocks the list before any data is read.
-        If ((accessLevel.Gateways = AccessService.AccessLevel.None) OrElse ((accessLevel.Gateways And 16) > 0)) Then
+        If ((accessLevel.Gateways = AccessService.AccessLevel.None) OrElse ((accessLevel.Gateways And AccessService.AccessLevel.Deny) > 0)) Then
             logger.Warn("User has no permission to execute requested action")
             Return RedirectToAction("NoAccess", "Home")
         End If
