@@ -378,7 +378,6 @@ Public Class MDTHub
                             Dim CreateDBCmd = SQLConn.CreateCommand
                             CreateDBCmd.CommandText = "CREATE DATABASE [" & Replace(MDTDBName, "]", "]]") & "]"
                             CreateDBCmd.ExecuteNonQuery()
-                            SQLConn.Close()
 
                         End If
                         SQLConn.Close()
