@@ -422,17 +422,19 @@ Public Class AdminPagesTests
                 Rows(Of Settings_ElementReferenceModel)(Request(New CategoryController)._List("Branding"), Function(r) r.IdentityName & " " & r.ElementType)}
     End Function
 
-    ''' <summary>With enhanced security a user who is no administrator is sent from these Admin pages to NoAccess.</summary>
+    ''' <summary>With enhanced security a user who is no administrator is sent from these Admin pages and grids to NoAccess.</summary>
     <Fact>
     Public Sub UsersRolesPackagesErrorLog_NoAccessForOthers()
         Using domain As New SettingsDomain(db.Settings(True))
-            Assert.Equal(Enumerable.Repeat("/Home/NoAccess", 6), domain.Run(AddressOf Others))
+            Assert.Equal(Enumerable.Repeat("/Home/NoAccess", 10), domain.Run(AddressOf Others))
         End Using
     End Sub
 
     Private Shared Function Others() As String()
         Return {Said(Request(New UserController, "LAB\dave").Index()), Said(Request(New AccessRoleController, "LAB\dave").Delete(1)),
                 Said(Request(New Areas.Admin.Controllers.RoleController, "LAB\dave").Update("a", "b", "Save")), Said(Request(New PackageController, "LAB\dave").List("a")),
-                Said(CType(Request(New CategoryController, "LAB\dave").DeleteReference("a", "C", 1, 1), ActionResult)), Said(Request(New ElmahController, "LAB\dave").Index(Nothing))}
+                Said(CType(Request(New CategoryController, "LAB\dave").DeleteReference("a", "C", 1, 1), ActionResult)), Said(Request(New ElmahController, "LAB\dave").Index(Nothing)),
+                Said(Request(New ApplicationController, "LAB\dave")._Search()), Said(Request(New ApplicationController, "LAB\dave")._List("a")),
+                Said(Request(New AdministratorController, "LAB\dave")._List("a")), Said(Request(New CategoryController, "LAB\dave")._List("a"))}
     End Function
 End Class

@@ -122,9 +122,14 @@ Namespace Areas.Admin.Controllers
 
         <GridAction()> _
         Function _List(ByVal Administrator As String) As ActionResult
-            Dim model = Context.GetAdministratorReferences(Administrator)
+            If Access.UserIsAdmin(User) = True Then
+                Dim model = Context.GetAdministratorReferences(Administrator)
 
-            Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
+                Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
+            Else
+                _logger.Warn("User has no permission to execute requested action")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
+            End If
 
         End Function
 

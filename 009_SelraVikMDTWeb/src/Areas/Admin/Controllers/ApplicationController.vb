@@ -45,12 +45,17 @@ Namespace Areas.Admin.Controllers
 
         <GridAction()> _
         Function _Search(Optional ByVal searchstring As String = "") As ActionResult
-            Dim model As IQueryable(Of ApplicationListModel)
-            'build elements list
-            Dim packageCtx As New PackageService
-            ViewBag.Searchstring = searchstring
-            model = Context.GetApplications(searchstring)
-            Return View(New GridModel(Of ApplicationListModel)(model))
+            If access.UserIsAdmin(User) = True Then
+                Dim model As IQueryable(Of ApplicationListModel)
+                'build elements list
+                Dim packageCtx As New PackageService
+                ViewBag.Searchstring = searchstring
+                model = Context.GetApplications(searchstring)
+                Return View(New GridModel(Of ApplicationListModel)(model))
+            Else
+                _logger.Warn("User has no permission to execute requested action")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
+            End If
         End Function
 
         <HttpPost()> _
@@ -145,8 +150,13 @@ Namespace Areas.Admin.Controllers
 
         <GridAction()> _
         Function _List(ByVal Application As String) As ActionResult
-            Dim model = Context.GetApplicationReferences(Application)
-            Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
+            If access.UserIsAdmin(User) = True Then
+                Dim model = Context.GetApplicationReferences(Application)
+                Return View(New GridModel(Of Settings_ElementReferenceModel)(model))
+            Else
+                _logger.Warn("User has no permission to execute requested action")
+                Return RedirectToAction("NoAccess", "Home", New With {.area = ""})
+            End If
         End Function
 
         Function Upload() As ActionResult

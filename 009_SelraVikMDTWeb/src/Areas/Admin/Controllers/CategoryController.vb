@@ -211,8 +211,13 @@ Namespace Areas.Admin.Controllers
         <GridAction()>
         Function _List(ByVal Category As String) As ActionResult
 
-            Dim objList = Context.GetCategoryReferences(Category)
-            Return View(New GridModel(Of Settings_ElementReferenceModel)(objList))
+            If (access.UserIsAdmin(User)) Then
+                Dim objList = Context.GetCategoryReferences(Category)
+                Return View(New GridModel(Of Settings_ElementReferenceModel)(objList))
+            End If
+
+            logger.Warn("User has no permission to execute requested action")
+            Return RedirectToAction("NoAccess", "Home", New With {.area = "", .returnUrl = ""})
         End Function
 
     End Class
