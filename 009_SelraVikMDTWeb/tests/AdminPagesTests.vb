@@ -170,13 +170,14 @@ Public Class AdminPagesTests
     End Function
 
     ''' <summary>
-    ''' A user assigned to an access role for two computers, listed by role and by user, one removed;
+    ''' A user assigned to an access role for two computers, listed by role and by user, one removed, another assigned
+    ''' through the access role service;
     ''' with enhanced security the user may read the computer left, no other, and strangers leave the Admin area.
     ''' </summary>
     <Fact>
     Public Sub AccessRoles_AssignListRemove_AndEnhancedSecurity()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"/Admin/AccessRoleMember/Index/1", "LAB\dave:7,LAB\dave:9", "Computer readers,Computer readers", "LAB\dave:7"}, domain.Run(AddressOf AccessRolePages))
+            Assert.Equal({"/Admin/AccessRoleMember/Index/1", "LAB\dave:7,LAB\dave:9", "Computer readers,Computer readers", "LAB\dave:7", "True", "LAB\dave:7,LAB\dave:11"}, domain.Run(AddressOf AccessRolePages))
         End Using
         Using domain As New SettingsDomain(db.Settings(True))
             Assert.Equal({"/Home/NoAccess", "True", "False", "False"}, domain.Run(AddressOf EnhancedSecurity))
@@ -191,7 +192,9 @@ Public Class AdminPagesTests
         Return {CStr(CallByName(assigned, "redirect", CallType.Get)),
                 Rows(Of AccessRoleMemberDetailsModel)(member, Function(m) m.UserName & ":" & m.Instance),
                 Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._IndexUser(user), Function(m) m.AccessRoleName),
-                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Delete(ninth, AccessRoleID:=1), Function(m) m.UserName & ":" & m.Instance)}
+                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Delete(ninth, AccessRoleID:=1), Function(m) m.UserName & ":" & m.Instance),
+                New AccessRoleService().AssignUsers(1, {user.ToString}, {"11"}).ToString,
+                Rows(Of AccessRoleMemberDetailsModel)(Request(New AccessRoleMemberController)._Index(1), Function(m) m.UserName & ":" & m.Instance)}
     End Function
 
     Private Shared Function EnhancedSecurity() As String()

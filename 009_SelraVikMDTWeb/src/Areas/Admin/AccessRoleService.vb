@@ -238,14 +238,18 @@ Namespace Areas.Admin
                                 ' FormatException on non-numeric text.
                                 Assignment.UserID = Convert.ToInt32(User_ID)
                                 Assignment.Instance = Convert.ToInt32(Entity)
+                                AccessRole.Users_AccessRoles.Add(Assignment)
                             Next
                         Else
                             Dim Assignment As New AccessRoleMember
                             Assignment.AccessRoleID = AccessRole.ID
                             Assignment.UserID = Convert.ToInt32(User_ID)
                             Assignment.Instance = 0
+                            AccessRole.Users_AccessRoles.Add(Assignment)
                         End If
                     Next
+                    _AccessRoleRepository.Update(AccessRole)
+                    Return True
                 End If
             End If
         End Function
