@@ -59,9 +59,9 @@ Public Class ApplicationRepository
 
 
     ''' <summary>
-    ''' Apps is changed in place: matched entries are removed from it. Any error is swallowed,
-    ''' and the same message is returned whether or not the sync succeeded. With UpdateOnly
-    ''' False, an empty Apps deletes every stored application.
+    ''' Apps is changed in place: matched entries are removed from it. An error is returned as
+    ''' the message instead, and what was saved before it stays. With UpdateOnly False, an
+    ''' empty Apps deletes every stored application.
     ''' </summary>
     Public Function SynchronizeApplications(ByVal Apps As List(Of Application), Optional ByVal UpdateOnly As Boolean = False) As String
 
@@ -130,7 +130,7 @@ Public Class ApplicationRepository
             ' Save changes
             context.SaveChanges()
         Catch ex As Exception
-
+            Return "Error importing Applications: " & ex.Message
         End Try
 
         Return "Imported Applications"

@@ -129,6 +129,10 @@ Public Class RepositoryTests
         Assert.Equal("Reader 2", stored.Single.Name)
         Assert.False(stored.Single.enable)
         Assert.Equal("{A2}", New Settings_ApplicationRepository(Context).Get("C"c, 7).Single.Applications)
+
+        ' Two new entries with the same ID can't both be stored, and the import says so.
+        Assert.StartsWith("Error importing Applications", New ApplicationRepository(Context).SynchronizeApplications(New List(Of Application) From {
+            New Application With {.ApplicationID = "{A3}", .Name = "Viewer"}, New Application With {.ApplicationID = "{A3}", .Name = "Viewer"}}, True))
     End Sub
 
     <Fact>

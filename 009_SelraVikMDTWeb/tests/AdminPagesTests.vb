@@ -206,11 +206,11 @@ Public Class AdminPagesTests
                 access.HasAccess(dave, "Computer", 7, AccessService.ConfigurationType.Details, AccessService.AccessLevel.Write).ToString}
     End Function
 
-    ''' <summary>An Applications.xml with two applications uploaded (an empty file adds none); an application's references renamed, listed, deleted.</summary>
+    ''' <summary>An Applications.xml with two applications uploaded (an empty file adds none and says so); an application's references renamed, listed, deleted.</summary>
     <Fact>
     Public Sub Applications_UploadRenameDelete()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"", "Admin/Application/Index", "7-Zip,Adobe Reader X", "Index", "HQ-W13:{A2}", "Index"}, domain.Run(AddressOf ApplicationPages))
+            Assert.Equal({"Admin/Application/Index:File is empty!", "", "Admin/Application/Index:Imported Applications", "7-Zip,Adobe Reader X", "Index", "HQ-W13:{A2}", "Index"}, domain.Run(AddressOf ApplicationPages))
         End Using
     End Sub
 
@@ -219,9 +219,9 @@ Public Class AdminPagesTests
         Dim upload = Function(Data As String)
                          Dim controller = Request(New ApplicationController)
                          CType(controller.Request.Files, Files).Posted("file") = New Posted With {.Name = "Applications.xml", .Data = Text.Encoding.UTF8.GetBytes(Data)}
-                         Return Said(controller.Upload("Upload", "Synchronize"))
+                         Return Said(controller.Upload("Upload", "Synchronize")) & ":" & CStr(controller.TempData("Message"))
                      End Function
-        upload("")
+        Dim emptyFile = upload("")
         Dim empty = apps()
         Dim uploaded = upload("<applications><application guid=""{A}"" enable=""True""><Name>7-Zip</Name><Version>9.20</Version></application>" &
                               "<application guid=""{B}"" hide=""True""><FullName>Adobe Reader X</FullName><Name>Reader</Name></application></applications>")
@@ -231,7 +231,7 @@ Public Class AdminPagesTests
         Dim renamed = Said(Request(New ApplicationController).Update("{A}", "{A2}", "Save"))
         Dim references = String.Join(",", Model(Of List(Of Settings_ElementReferenceModel))(Request(New ApplicationController).List("{A2}")).Select(Function(r) r.IdentityName & ":" & r.ElementValue))
         Request(New ApplicationController).Delete("{A2}")
-        Return {empty, uploaded, names, renamed, references, Said(Request(New ApplicationController).List("{A2}"))}
+        Return {emptyFile, empty, uploaded, names, renamed, references, Said(Request(New ApplicationController).List("{A2}"))}
     End Function
 
     ''' <summary>AD sites discovered from the directory (MDTHub.getSites), SCCM sites from the site server over WMI (MDTHub.discoverEnvironment).</summary>

@@ -254,6 +254,7 @@ Namespace Areas.Admin.Controllers
 
                 End If
 
+                TempData("Message") = erroMessage & resultmessage
                 Return RedirectToAction("Index", "Application", New With {.area = "Admin"})
             Else
                 _logger.Warn("User has no permission to execute requested action")

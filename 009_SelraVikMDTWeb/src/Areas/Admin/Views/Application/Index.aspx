@@ -4,6 +4,7 @@
 <asp:Content ContentPlaceHolderID="HeadContent" runat="server"><script src="<%: Url.Script("admin.js") %>" type="text/javascript"></script></asp:Content>
 <asp:Content ContentPlaceHolderID="MainContent" runat="server">
     <h2><%: MyRes.MDTResources.Applications %></h2>
+    <p><%: TempData("Message") %></p>
     <p><%: Html.ActionLink("Upload Applications.xml", "Upload") %></p>
     <form id="search"><input type="text" name="searchstring" /> <input type="submit" value="Search" /></form>
     <table id="applications">
