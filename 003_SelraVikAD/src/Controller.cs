@@ -921,7 +921,7 @@ namespace SelraVik.AD
                         }
                         if (Rst.Properties.Contains("Description"))
                         {
-                            _ADSite.Location = Rst.Properties["Description"][0].ToString();
+                            _ADSite.Description = Rst.Properties["Description"][0].ToString();
                         }
                         _Result.Add(_ADSite);
                     }

@@ -23,6 +23,7 @@ namespace SelraVik.AD
     {
         public string Name { get; set; }
         public string Location { get; set; }
+        public string Description { get; set; }
     }
 
     public class Site

@@ -45,6 +45,7 @@ Public Class MDTHub
 
                 ADSiteDetails.SiteName = SiteInfo.Name
                 ADSiteDetails.Location = SiteInfo.Location
+                ADSiteDetails.Description = SiteInfo.Description
                 ADSiteDetails.Hide = False
                 ADSiteSvc.UpdateADSite(ADSiteDetails)
 

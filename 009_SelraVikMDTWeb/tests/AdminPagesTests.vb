@@ -238,7 +238,7 @@ Public Class AdminPagesTests
     <Fact>
     Public Sub Discovery_ADSitesAndSCCMSites()
         Using domain As New SettingsDomain(db.Settings(False))
-            Assert.Equal({"Branch:Hamburg,Default-First-Site-Name:Berlin", "refreshGrid", "PS1:SMS_PS1:True,PS2:SMS_PS2:False", "refreshGrid", "Please enter a servername."}, domain.Run(AddressOf Discovery))
+            Assert.Equal({"Branch:Hamburg:Branch office,Default-First-Site-Name:Berlin:", "refreshGrid", "PS1:SMS_PS1:True,PS2:SMS_PS2:False", "refreshGrid", "Please enter a servername."}, domain.Run(AddressOf Discovery))
         End Using
     End Sub
 
@@ -256,7 +256,7 @@ Public Class AdminPagesTests
         Dim connection As New Recorder
         Dim hub As New MDTHub With {.Context = New HubCallerContext("c1", Nothing), .Caller = New StatefulSignalProxy(connection, "c1", "MDTHub", Nothing), .Clients = New ClientProxy(connection, "MDTHub")}
         hub.getSites("selravik.test", "CN=Administrator,CN=Users,DC=selravik,DC=test", "Passw0rd!")
-        Dim sites = Rows(Of ADSiteDetailsModel)(Request(New ADSiteController)._Index(), Function(s) s.SiteName & ":" & s.Location)
+        Dim sites = Rows(Of ADSiteDetailsModel)(Request(New ADSiteController)._Index(), Function(s) s.SiteName & ":" & s.Location & ":" & s.Description)
         Dim afterSites = connection.Calls.Last
         hub.discoverEnvironment("sccm01")
         Dim sccm = Rows(Of SCCMSiteDetailsModel)(Request(New SCCMSiteController)._Index(), Function(s) s.SiteCode & ":" & s.DBName & ":" & s.Default)
