@@ -272,7 +272,10 @@ namespace SelraVik.AD
 
                     logger.Debug("Copy Active Directory object \"{0}\".", SourceObject.Name);
 
-                    if (NewParent == null || NewParent.Path == SourceObject.Parent.Path || string.IsNullOrEmpty(NewName) || NewName == SourceObject.Name)
+                    // DirectoryEntry.Name holds the "CN=" prefix; the name is what follows it.
+                    var SourceName = SourceObject.Name.Substring(SourceObject.Name.IndexOf('=') + 1);
+
+                    if (NewParent == null || NewParent.Path == SourceObject.Parent.Path || string.IsNullOrEmpty(NewName) || NewName == SourceName)
                     {
                         if (NewParent == null)
                         {
@@ -280,16 +283,16 @@ namespace SelraVik.AD
                             NewParent = SourceObject.Parent;
                         }
 
-                        if (string.IsNullOrEmpty(NewName) || NewName == SourceObject.Name)
+                        if (string.IsNullOrEmpty(NewName) || NewName == SourceName)
                         {
                             logger.Debug("No new Name supplied or identical to SourceObject name. Creating new name based on name of SourceObject.");
-                            if (SourceObject.Name.Length >= 10)
+                            if (SourceName.Length >= 10)
                             {
-                                NewName = SourceObject.Name.Substring(0, 10);
+                                NewName = SourceName.Substring(0, 10);
                             }
                             else
                             {
-                                NewName = SourceObject.Name;
+                                NewName = SourceName;
                             }
                             NewName = NewName + "-" + SelraVik.Utilities.Random.RandomString(4);
                         }

@@ -117,8 +117,7 @@ namespace SelraVik.AD.Tests
             Assert.False(ad.MoveObject(dn, "OU=Nowhere," + Domain));
 
             var copy = ad.CopyObject("CN=TEMPLATE-PC," + Workstations);
-            // The new name is cut from DirectoryEntry.Name, which as in ADSI includes "CN=".
-            Assert.Matches("^CN=TEMPLAT-[A-Z0-9]{4}$", copy.Properties["cn"].Value.ToString());
+            Assert.Matches("^TEMPLATE-P-[A-Z0-9]{4}$", copy.Properties["cn"].Value.ToString());
             Assert.Equal("computer", copy.SchemaClassName);
             Assert.Equal("Template for new computers", copy.Properties["description"].Value);
             Assert.True(ad.DeleteObject(copy.Properties["distinguishedName"].Value.ToString()));
