@@ -660,7 +660,7 @@ namespace SelraVik.AD
                         logger.Debug("Just a simple name has been supplied. Try as OU name on Root.");
                     }
 
-                    var _RootEntry = GetDirectoryEntry(LDAPPath + "," + _LdapDomain);
+                    var _RootEntry = GetDirectoryEntry(LDAPPath + "," + DomainDN(_LdapDomain));
 
                     if (_RootEntry != null)
                     {
@@ -2824,7 +2824,7 @@ namespace SelraVik.AD
 
             if (string.IsNullOrEmpty(Domain))
             {
-                Domain = _LdapDomain;
+                Domain = DomainDN(_LdapDomain);
             }
 
             DirectoryEntry _Wko = null;
@@ -2905,6 +2905,13 @@ namespace SelraVik.AD
             }
             logger.Trace("leaving method");
             return _Result;
+        }
+
+        // The domain as a distinguished name: the DNS name the constructors take from the current
+        // domain (selravik.test) gives DC=selravik,DC=test; a distinguished name stays as it is.
+        private static string DomainDN(string Domain)
+        {
+            return Domain.Contains("DC=") ? Domain : "DC=" + Domain.Replace(".", ",DC=");
         }
 
         private static string EscapeFilterValue(string Value)

@@ -155,6 +155,8 @@ namespace SelraVik.AD.Tests
             Assert.Equal(new[] { "Berlin", "Hamburg" }, withChildren.ChildOUs.Select(o => o.Name).OrderBy(n => n));
             Assert.Equal(new[] { "Berlin", "Hamburg" }, ad.GetOUs("Workstations").Select(o => o.Name).OrderBy(n => n));
             Assert.Equal(new[] { "Berlin", "Hamburg" }, ad.GetOUs(Workstations).Select(o => o.Name).OrderBy(n => n));
+            // Without a domain the controller takes the current domain's DNS name.
+            Assert.Equal(new[] { "Berlin", "Hamburg" }, new Controller().GetOUs("Workstations").Select(o => o.Name).OrderBy(n => n));
         }
 
         [Fact]
@@ -246,6 +248,7 @@ namespace SelraVik.AD.Tests
             Assert.Equal("CN=Computers," + Domain, ad.GetWellKnownObject(WKOType.Computers, ""));
             Assert.Equal("OU=Domain Controllers,DC=branch," + Domain, ad.GetWellKnownObject(WKOType.DomainControllers, "DC=branch," + Domain));
             Assert.Equal("", ad.GetWellKnownObject((WKOType)99, ""));
+            Assert.Equal("CN=Computers," + Domain, new Controller().GetWellKnownObject(WKOType.Computers, ""));
         }
     }
 }
