@@ -2682,9 +2682,10 @@ namespace SelraVik.AD
             var _Result = string.Empty;
             if (Controller.Exists(ObjectDN))
             {
-                var _ADObject = new DirectoryEntry(AddLDAP(ObjectDN));
+                var _ADObject = GetDirectoryEntry(ObjectDN);
 
                 _Result = _ADObject.Guid.ToString();
+                _ADObject.Dispose();
             }
 
             if (!string.IsNullOrEmpty(_Result))
