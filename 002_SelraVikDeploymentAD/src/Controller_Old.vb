@@ -659,10 +659,10 @@ Public Class Controller_Old
                     Dim objToIP As Long = Convert.ToInt64(result.Properties("mSSMSRangedIPHigh")(i))
                     If ipLong >= objFromIP AndAlso ipLong <= objToIP Then
                         Try
-                            bFound = True
                             ' Same three-stage lookup as GetSCCMSite, but it reads
                             ' mSSMSAssignmentSiteCode instead of mSSMSSiteCode.
                             siteCode = result.Properties("mSSMSAssignmentSiteCode")(0)
+                            bFound = True
                             Trace.WriteLine("Found SCCM Site " & siteCode & " for IP Address " & IPAddress, "GetSCCMAssignedSite")
                             Exit For
                         Catch ex As Exception

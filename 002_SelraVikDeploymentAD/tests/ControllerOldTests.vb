@@ -101,6 +101,8 @@ Public Class ControllerOldTests
         Assert.Equal("CEN", ad.GetSCCMAssignedSite("10.2.0.5"))
         Assert.Equal("BR1", ad.GetSCCMSite("192.168.10.5"))
         Assert.Equal("LAB", ad.GetSCCMAssignedSite("192.168.10.5"))
+        ' A boundary range without an assignment site code leaves the lookup to the site's boundaries.
+        Assert.Equal("LAB", ad.GetSCCMAssignedSite("10.1.2.7"))
         Assert.Equal("LAB", ad.GetSCCMSite("10.1.9.9"))
         Assert.Equal("", ad.GetSCCMSite("10.4.5.77"))
         Assert.Throws(Of FormatException)(Function() ad.GetSCCMSite("not-an-ip"))
