@@ -926,7 +926,7 @@ Public Class Controller_Old
     Public Function AttributeValuesSingleString(attributeName As String, objectDN As String) As String
 
         Dim ent As DirectoryEntry = New DirectoryEntry(objectDN)
-        Dim aString As String = ent.Properties(attributeName).Value.ToString()
+        Dim aString As String = Convert.ToString(ent.Properties(attributeName).Value)
         ent.Close()
         ent.Dispose()
         Return aString

@@ -37,6 +37,7 @@ Public Class ControllerOldTests
     <Fact>
     Public Sub ReadsAttributes()
         Assert.Equal("Deployment engineer", ad.AttributeValuesSingleString("description", "LDAP://" & Jane))
+        Assert.Equal("", ad.AttributeValuesSingleString("mail", "LDAP://" & Jane))
         Dim names As ArrayList = Controller_Old.GetUsedAttributes(Jane)
         Assert.Contains("sAMAccountName", names.Cast(Of String))
         Assert.Contains("memberOf", names.Cast(Of String))
