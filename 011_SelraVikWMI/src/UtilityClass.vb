@@ -88,8 +88,8 @@ Public NotInheritable Class UtilityClass
             If TargetType.IsArray Then
                 ' We return an array
                 Dim result As New ArrayList
-                If WMIObject.Item(TargetType.Name) IsNot Nothing Then
-                    For Each element As ManagementBaseObject In CType(WMIObject.Item(TargetType.Name), IEnumerable)
+                If WMIObject.Item(TargetType.GetElementType.Name) IsNot Nothing Then
+                    For Each element As ManagementBaseObject In CType(WMIObject.Item(TargetType.GetElementType.Name), IEnumerable)
                         result.Add(ConvertFromWMI(element, TargetType.GetElementType))
                     Next
                 End If

@@ -64,6 +64,7 @@ Public Class UtilityTests
         wmi("Tags") = New String() {"a", "b"}
         wmi("Blob") = New Byte() {1, 2, 3}
         wmi("Rules") = New ManagementBaseObject() {NewRule("one", 1, conn), NewRule("two", 2, conn)}
+        wmi("Rule") = New ManagementBaseObject() {NewRule("three", 3, conn)}
 
         Dim t = CType(UtilityClass.ConvertFromWMI(wmi, GetType(Target)), Target)
         Assert.Equal("WS-0042", t.Name)
@@ -77,6 +78,8 @@ Public Class UtilityTests
         Assert.Equal({"one", "two"}, t.Rules.Select(Function(r) r.RuleName).ToArray())
         Assert.Equal(2, t.Rules(1).ResourceID)
         Assert.Equal("kept", t.Missing)
+        ' An array target is read from the property named after its element type.
+        Assert.Equal({"three"}, CType(UtilityClass.ConvertFromWMI(wmi, GetType(Rule())), Rule()).Select(Function(r) r.RuleName).ToArray())
         Assert.Null(UtilityClass.ConvertFromWMI(Nothing, GetType(Target)))
     End Sub
 
