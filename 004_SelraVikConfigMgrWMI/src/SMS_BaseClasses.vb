@@ -95,11 +95,6 @@ Public Class SMS_ComponentSummarizer
 
     Public Property Errors As Integer
 
-    ''' <summary>
-    ''' The identity is the combination of all four Key properties, HeartbeatInterval included, so
-    ''' two records that differ only in interval count as distinct.
-    ''' </summary>
-    <Key>
     Public Property HeartbeatInterval As Integer
 
     Public Property Infos As Integer
@@ -122,6 +117,11 @@ Public Class SMS_ComponentSummarizer
 
     Public Property Status As enuStatus
 
+    ''' <summary>
+    ''' The identity is the combination of all four Key properties, TallyInterval included, so
+    ''' two records that differ only in tally interval count as distinct.
+    ''' </summary>
+    <Key>
     Public Property TallyInterval As String
 
     Public Property Type As enuType
